@@ -1,0 +1,23 @@
+Imports System.Data.SqlClient
+
+Partial Public Class Cobranzas
+    Dim sentfuncion As New Funcion.Funcion
+    Dim sentfuncion2 As New Funcion.Cadenas
+    Dim sql As String
+    ' *** Objetos de conexion
+    Dim cmd As SqlCommand
+    Dim ds As DataSet
+    Dim dr As SqlDataReader
+    Dim da As SqlDataAdapter
+    Dim cnn As SqlConnection
+    Dim myTrans As SqlTransaction
+    Dim ser As New BD.ABD
+    Dim strFecha As String
+    ''' <summary>
+    ''' True lets this machine's regional settings override the es-PY date and number formats.
+    ''' </summary>
+    Dim formato As New System.Globalization.CultureInfo("es-PY", True)
+    Dim fecha As DateTime
+    Dim b As DateTime
+    Dim dtBilletes As New DataTable("BILLETES")
+End Class
