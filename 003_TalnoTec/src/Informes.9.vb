@@ -292,7 +292,7 @@ Partial Public Class Informes
                 row.Item("Campo5") = fechaVta.Day & "                        " & _
                 textomes(fechaVta.Month).ToUpper & "                       " & CStr(fechaVta).Substring(8, 2)
                 row.Item("Campo6") = dtRecibo.Rows(i)("CLIENTE") & " ( " & dtRecibo.Rows(i)("NUMCLIENTE") & " )"
-                row.Item("Campo9") = Funcion.Funcion.NumeroaLetras(CDec(dtRecibo.Rows(i)("IMPORTERECIBO"))) & ".------"
+                row.Item("Campo9") = Global.Funcion.Funcion.NumeroaLetras(CDec(dtRecibo.Rows(i)("IMPORTERECIBO"))) & ".------"
                 row.Item("Numero9") = dtRecibo.Rows(i)("IMPORTERECIBO")
                 dtVenta.Rows.Clear()
                 dtVenta = RetornaVentasCobradas(dtRecibo.Rows(i)("CODCOBRANZA"))

@@ -7,24 +7,8 @@ using System.Data.SqlClient;
 
 namespace Funcion
 {
-	public class Funcion
+	public partial class Funcion
 	{
-
-		private BD.ABD ser;
-
-		private string sql;
-
-		private SqlCommand cmd;
-
-		private SqlDataReader dr;
-
-		private SqlDataAdapter da;
-
-		private SqlConnection cnn;
-
-
-
-		private string a;
 		public SqlDataReader BuscarComprobanteCompra(long Codigo_De_Empresa, int Orden, string Nombre_Campo_Codigo = "", string Nombre_Campo_NumCodigo = "", string Nombre_Campo_Descripcion = "", string Nombre_Campo_Order = "", string Nombre_Tabla = "", string Nombre_Campo_Empresa = "")
 		{
 			ser = new BD.ABD();

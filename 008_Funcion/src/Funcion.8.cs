@@ -223,24 +223,7 @@ namespace Funcion
 
 
 
-				string _decimal;
-				int ScanIndex;
-				string[] Valores;
-
-				_decimal = Conversion.Str(_num);
-
-				for(ScanIndex = _decimal.Length - 1;ScanIndex >= 0;ScanIndex--)
-				{
-					if(_decimal.Substring(ScanIndex,1) != "0")
-					{
-						_decimal = _decimal.Substring(0,ScanIndex + 1);
-						break;
-					}
-				}
-
-				Valores = Strings.Split(_decimal,".",-1,Microsoft.VisualBasic.CompareMethod.Binary);
-
-				_num = Convert.ToDecimal(Valores[1]);
+				_num = Math.Round((_num - Conversion.Int(_num)) * 100, 0);
 
 
 				Resultado += "CON " + AllTrim(Conversion.Str(_num)) + "/100";

@@ -5,7 +5,7 @@ using System.Globalization;
 
 namespace Funcion
 {
-    public class Funcion
+    public partial class Funcion
     {
         private BD.ABD ser;
         private string sql;
