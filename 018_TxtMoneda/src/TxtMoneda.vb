@@ -5,23 +5,26 @@
 Public Class TxtMoneda
     Inherits TextBox
 
+    ' The value last assigned to Text, kept with its type while the box shows it.
+    Private valor As Object
+
     ''' <summary>Decimals shown by TextoSQL.</summary>
     Public Property TxtMonedaDecimales As Integer
 
     ''' <summary>
-    ''' The text as Object, so callers can assign any value and pass it to Math.Round, add it to a
-    ''' number or call String methods on it (resolved at run time).
+    ''' The text as Object: callers pass it to Math.Round, add it to numbers and call String
+    ''' methods on it, resolved at run time. It gives back the value assigned with its type (a
+    ''' Decimal from the database stays a Decimal, which Math.Round accepts and a String is not)
+    ''' until TextoSQL, Clear or typing changes the text; then the text itself.
     ''' </summary>
     Public Shadows Property Text As Object
         Get
+            If valor IsNot Nothing AndAlso CStr(valor) = MyBase.Text Then Return valor
             Return MyBase.Text
         End Get
         Set(ByVal value As Object)
-            If value Is Nothing OrElse IsDBNull(value) Then
-                MyBase.Text = ""
-            Else
-                MyBase.Text = CStr(value)
-            End If
+            valor = If(IsDBNull(value), Nothing, value)
+            MyBase.Text = CStr(valor)
         End Set
     End Property
 
@@ -30,6 +33,7 @@ Public Class TxtMoneda
     ''' separator and TxtMonedaDecimales decimals. Text that is not a number is shown empty.
     ''' </summary>
     Public Sub TextoSQL(ByVal texto As String)
+        valor = Nothing
         If IsNumeric(texto) Then
             MyBase.Text = CDec(texto).ToString("N" & TxtMonedaDecimales)
         Else

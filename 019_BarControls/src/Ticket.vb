@@ -69,14 +69,20 @@ Public Class Ticket
     End Sub
 
     Private Sub ImprimirPagina(ByVal sender As Object, ByVal e As PrintPageEventArgs)
+        ' Drawn in points (MarginBounds is in hundredths of an inch): Mono places text drawn in
+        ' the default unit as if it were points, and would lose the lines below the page.
+        e.Graphics.PageUnit = GraphicsUnit.Point
+        Dim x As Single = e.MarginBounds.Left * 0.72F
+        Dim y As Single = e.MarginBounds.Top * 0.72F
+        Dim abajo As Single = e.MarginBounds.Bottom * 0.72F
         Dim alto As Single = fuente.GetHeight(e.Graphics)
-        Dim y As Single = e.MarginBounds.Top
+        Dim primera As Integer = siguiente
         Do While siguiente < lineas.Count
-            If y + alto > e.MarginBounds.Bottom AndAlso y > e.MarginBounds.Top Then
+            If y + alto > abajo AndAlso siguiente > primera Then
                 e.HasMorePages = True
                 Return
             End If
-            e.Graphics.DrawString(lineas(siguiente), fuente, Brushes.Black, e.MarginBounds.Left, y)
+            e.Graphics.DrawString(lineas(siguiente), fuente, Brushes.Black, x, y)
             y += alto
             siguiente += 1
         Loop
