@@ -67,6 +67,7 @@ Public Class CierreMedidor
                 cotizacion2 = dtSaldo.Rows(i)("COTIZACION2")
                 cotizacion2 = cotizacion2.Replace(".", "")
                 cotizacion2 = cotizacion2.Replace(",", ".")
+                moneda = dtSaldo.Rows(i)("CODMONEDA")
                 importe = dtSaldo.Rows(i)("CANTIDAD")
                 importe = importe.Replace(".", "")
                 importe = importe.Replace(",", ".")

@@ -87,6 +87,7 @@ Public Class CierreCaja
                 cotizacion2 = dtSaldo.Rows(i).Item("Cotizacion2")
                 cotizacion2 = cotizacion2.Replace(".", "")
                 cotizacion2 = cotizacion2.Replace(",", ".")
+                moneda = dtSaldo.Rows(i).Item("CodMoneda")
                 importe = dtSaldo.Rows(i).Item("Importe")
                 importe = importe.Replace(".", "")
                 importe = importe.Replace(",", ".")

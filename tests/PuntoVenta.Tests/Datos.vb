@@ -1,0 +1,63 @@
+' What the tests share: plain statements through BD.ABD for the master rows that no class of the
+' project writes, and a closer for the message boxes that the code shows on an error.
+Friend Module Datos
+    ' Message boxes closed so far: MsgBox is modal, so a watcher thread closes every open form.
+    Friend Mensajes As Integer
+    Private ReadOnly vigilante As Threading.Thread = Vigilar()
+
+    Private Function Vigilar() As Threading.Thread
+        Dim hilo As New Threading.Thread(
+            Sub()
+                Do
+                    Threading.Thread.Sleep(200)
+                    For Each f As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+                        Threading.Interlocked.Increment(Mensajes)
+                        f.BeginInvoke(New Action(AddressOf f.Close))
+                    Next
+                Loop
+            End Sub)
+        hilo.IsBackground = True
+        hilo.Start()
+        Return hilo
+    End Function
+
+    ' Runs sql with @p0, @p1... bound to valores and returns the first column of the first row.
+    Friend Function Ejecutar(ByVal sql As String, ByVal ParamArray valores() As Object) As Object
+        Dim ser As New BD.ABD
+        Dim cnn As SqlClient.SqlConnection = ser.Abrir()
+        Try
+            Dim cmd As New SqlClient.SqlCommand(sql, cnn)
+            For i As Integer = 0 To valores.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, valores(i))
+            Next
+            Return cmd.ExecuteScalar()
+        Finally
+            ser.Cerrar(cnn)
+        End Try
+    End Function
+
+    ' The next free code of a table, so every test makes rows of its own.
+    Friend Function Nuevo(ByVal tabla As String, ByVal campo As String) As Long
+        Return CLng(Ejecutar("SELECT ISNULL(MAX(" & campo & "), 0) + 1 FROM " & tabla))
+    End Function
+
+    ' A company with one branch, collector, user and currency of its own.
+    Friend Class Empresa
+        Public Codigo, Sucursal, Cobrador, Usuario, Moneda As Long
+
+        Sub New()
+            Codigo = Nuevo("EMPRESA", "CODEMPRESA")
+            Ejecutar("INSERT INTO EMPRESA (CODEMPRESA, NOMFANTASIA) VALUES (@p0, @p1)", Codigo, "EMPRESA " & Codigo)
+            Sucursal = Nuevo("SUCURSAL", "CODSUCURSAL")
+            Ejecutar("INSERT INTO SUCURSAL (CODSUCURSAL, NUMSUCURSAL, DESSUCURSAL, CODEMPRESA) VALUES (@p0, @p1, @p2, @p3)", _
+                Sucursal, CStr(Sucursal), "CENTRAL " & Sucursal, Codigo)
+            Cobrador = Nuevo("COBRADOR", "CODCOBRADOR")
+            Ejecutar("INSERT INTO COBRADOR (CODCOBRADOR, NUMCOBRADOR, DESCOBRADOR, CODEMPRESA) VALUES (@p0, @p1, @p2, @p3)", _
+                Cobrador, CStr(Cobrador), "COBRADOR " & Cobrador, Codigo)
+            Usuario = Nuevo("USUARIO", "CODUSUARIO")
+            Ejecutar("INSERT INTO USUARIO (CODUSUARIO, DESUSUARIO, CODEMPRESA) VALUES (@p0, @p1, @p2)", Usuario, "USUARIO " & Usuario, Codigo)
+            Moneda = Nuevo("MONEDA", "CODMONEDA")
+            Ejecutar("INSERT INTO MONEDA (CODMONEDA, DESMONEDA, CODEMPRESA) VALUES (@p0, @p1, @p2)", Moneda, "GUARANIES", Codigo)
+        End Sub
+    End Class
+End Module
