@@ -12,7 +12,7 @@ if [ -n "$need" ]; then
     DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null
 fi
 dotnet build PuntoVenta.slnx -nologo -v q -clp:ErrorsOnly
-bash stubs/SqlServer/start.sh
+bash stubs/SqlServer/start.sh fresh
 bash stubs/printer/setup.sh >/dev/null
 export LANG=es_PY.UTF-8 MONO_IOMAP=all
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"

@@ -4,14 +4,16 @@
 #                                        builds and (re)starts the stand-in on 127.0.0.1 (SQLSTANDIN_PORT,
 #                                        default 14330) and loads db/schema.sql through it when the
 #                                        database has no tables yet.
+#   bash stubs/SqlServer/start.sh fresh  the same on a new, empty database (the tests use it).
 #   bash stubs/SqlServer/start.sh stop   stops the stand-in.
-# Log: /tmp/sqlserver-standin.log, pid: /tmp/sqlserver-standin.pid.
+# The database is SQLSTANDIN_DB (default ventas). Log: /tmp/sqlserver-standin-PORT.log, pid: .pid beside it.
 set -euo pipefail
 
 here="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
 port="${SQLSTANDIN_PORT:-14330}"
-log=/tmp/sqlserver-standin.log
-pidfile=/tmp/sqlserver-standin.pid
+db="${SQLSTANDIN_DB:-ventas}"
+log="/tmp/sqlserver-standin-$port.log"
+pidfile="/tmp/sqlserver-standin-$port.pid"
 dll="$here/bin/Release/net10.0/SqlServerStandIn.dll"
 
 stop() {
@@ -39,11 +41,12 @@ for _ in $(seq 30); do as_pg psql -qtAc 'SELECT 1' >/dev/null 2>&1 && break; sle
 if [ -z "$(as_pg psql -qtAc "SELECT 1 FROM pg_roles WHERE rolname = 'root'")" ]; then
     as_pg psql -qc 'CREATE ROLE root SUPERUSER LOGIN'
 fi
-if [ -z "$(as_pg psql -qtAc "SELECT 1 FROM pg_database WHERE datname = 'ventas'")" ]; then
-    as_pg createdb -E UTF8 -T template0 --locale=C.UTF-8 -O root ventas
+if [ "${1:-}" = fresh ]; then stop; as_pg dropdb --if-exists --force "$db"; fi
+if [ -z "$(as_pg psql -qtAc "SELECT 1 FROM pg_database WHERE datname = '$db'")" ]; then
+    as_pg createdb -E UTF8 -T template0 --locale=C.UTF-8 -O root "$db"
 fi
 if [ -f "$here/compat.sql" ]; then
-    psql -q -v ON_ERROR_STOP=1 -d ventas -f "$here/compat.sql" >/dev/null
+    psql -q -v ON_ERROR_STOP=1 -d "$db" -f "$here/compat.sql" >/dev/null
 fi
 
 # Build and (re)start the stand-in.
@@ -51,7 +54,7 @@ fi
     || { cat /tmp/sqlserver-standin-build.log; exit 1; }
 stop
 if (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null; then echo "port $port is in use by another process" >&2; exit 1; fi
-nohup dotnet "$dll" --port "$port" >"$log" 2>&1 &
+nohup dotnet "$dll" --port "$port" --pg "Host=/var/run/postgresql;Username=root;Database=$db" >"$log" 2>&1 &
 echo $! >"$pidfile"
 for _ in $(seq 100); do
     if (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null; then break; fi
@@ -61,8 +64,8 @@ done
 
 # The project's schema, once: only into a database without tables.
 schema="$here/../../db/schema.sql"
-tables="$(psql -qtA -d ventas -c "SELECT count(*) FROM information_schema.tables WHERE table_schema IN ('public', 'dbo')")"
+tables="$(psql -qtA -d "$db" -c "SELECT count(*) FROM information_schema.tables WHERE table_schema IN ('public', 'dbo')")"
 if [ "$tables" = 0 ] && [ -f "$schema" ]; then
-    dotnet "$dll" --load "$schema"
+    dotnet "$dll" --pg "Host=/var/run/postgresql;Username=root;Database=$db" --load "$schema"
 fi
 echo "SQL Server stand-in listening on 127.0.0.1,$port (log $log)"
