@@ -75,4 +75,16 @@ Public Class CajaTests
             ser.Cerrar(cnn)
         Next
     End Sub
+
+    <Fact>
+    Public Sub AnularComprobante_GuardaLaAnulacionYSuAuditoria()
+        Assert.True(New SentTipoComprobante.TipoComprobante().Insertar("FAC", "FACTURA CONTADO", "0", "1", "0", "0", "1", "0", "0", "0", "0", "0", "", emp.Usuario, emp.Codigo, "0", 0))
+        Dim tipo As Long = CLng(Ejecutar("SELECT CODCOMPROBANTE FROM TIPOCOMPROBANTE WHERE CODEMPRESA = @p0", emp.Codigo))
+        Dim antes As Long = CLng(Ejecutar("SELECT ISNULL(MAX(CODANULADO), 0) FROM COMPROBANTEANULADO"))
+        Assert.True(caja.AnularComprobante(emp.Sucursal, tipo, "001-001-0000123", "10/11/2026", 0, emp.Cobrador, 1, emp.Moneda, "1", "7350", emp.Usuario, emp.Codigo))
+        Assert.Equal(CDec(antes + 1), Ejecutar("SELECT CODANULADO FROM COMPROBANTEANULADO WHERE CODEMPRESA = @p0 AND CODCOMPROBANTE = @p1 AND NUMCOMPROBANTE = '001-001-0000123' " & _
+            "AND FECHACOMPROBANTE = '20261110' AND IMPORTE = 0 AND COTIZACION2 = 7350 AND TIPO = 1 AND FECHAANULADO IS NOT NULL", emp.Codigo, tipo))
+        Assert.Equal("001-001-0000123", Ejecutar("SELECT NUMERO FROM AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Ventas' AND SUCURSAL = @p0 AND MONEDA = 'GUARANIES' " & _
+            "AND COMPROBANTE = 'FACTURA CONTADO ANULACIÓN DE FACTURAS. ' AND FECHA1 = '10/11/2026' AND ELIMINAR = 1 AND CODEMPRESA = @p1", "CENTRAL " & emp.Sucursal, emp.Codigo))
+    End Sub
 End Class
