@@ -138,4 +138,162 @@ Public Class VentasTests
         Assert.Equal(41D, CDec(Ejecutar("SELECT ULTIMO FROM DETPC WHERE CODEMPRESA = @p0", emp.Codigo)))
         Assert.Equal(10D, venta.ProductoSucursal(prodA, emp.Sucursal))
     End Sub
+    ' Wholesale lines as the sales screen fills them: 3 x A at 12.500 (taxed), 2 x B at 4.000 (exempt).
+    Private Function LineasMayorista() As DataTable
+        Dim d As DataTable = Tabla("Cantidad", "PrecioVentaBruto", "PrecioVentaNeto", "PrecioVentaLista", "CostoPromedio", "UltimoCosto", _
+            "PorIva", "PorDesc", "PorcenComi", "Exenta", "Gravada", "CodProducto", "CodMonedaProducto")
+        d.Rows.Add("3", "12.500", "12.500", "13.000", "8.000", "8.100", "10", "0", "2,5", "0", "37.500", prodA, emp.Moneda)
+        d.Rows.Add("2", "4.000", "4.000", "4.000", "3.000", "3.100", "0", "0", "0", "8.000", "0", prodB, emp.Moneda)
+        Return d
+    End Function
+
+    Private Function Mayorista(ByVal modalidad As String, ByVal cuotas As DataTable, ByVal formas As DataTable, ByVal cheques As DataTable, _
+            ByVal tarjetas As DataTable, ByVal notas As DataTable, ByVal presupuestos As DataTable, ByVal timbrado As String) As Long
+        Return venta.Insertar_Mayorista(emp.Moneda, emp.Usuario, emp.Codigo, CInt(emp.Sucursal), "001", cliente, CInt(comprobante), "F-77", "", fecha, _
+            "1", "1", "8000", "37500", "3409", "0", "0", CInt(vendedor), 0, "1", LineasMayorista(), cuotas, modalidad, "RUTA 2", Ip, 7, "0", _
+            formas, cheques, tarjetas, notas, presupuestos, 3, "0", "0", 9, "001", "002", timbrado, 4, 5, 6, "15.000")
+    End Function
+
+    <Fact>
+    Public Sub InsertarMayorista_Credito_GuardaCuotasYPresupuesto()
+        Dim tipoPre As Long = Nuevo("TIPOCOMPROBANTE", "CODCOMPROBANTE")
+        Ejecutar("INSERT INTO TIPOCOMPROBANTE (CODCOMPROBANTE, CODEMPRESA, NUMTIPOCOMPRO, DESCOMPROBANTE) VALUES (@p0, @p1, 'PRE', 'PRESUPUESTO')", tipoPre, emp.Codigo)
+        Dim pre As Long = Nuevo("PRESUPUESTOVENTAS", "CODPRESUPUESTO")
+        Ejecutar("INSERT INTO PRESUPUESTOVENTAS (CODPRESUPUESTO, CODCOMPROBANTE, NUMPRESUPUESTO, CODCLIENTE, CODMONEDA, COTIZACION1) VALUES (@p0, @p1, 'P-9', @p2, @p3, 1)", pre, tipoPre, cliente, emp.Moneda)
+        Ejecutar("INSERT INTO PRESUPUESTOVENTASDETALLE (CODPRESUPUESTO, LINEANUMERO, CODPRODUCTO, CANTIDAD, PRECIOVENTANETO, IMPORTELINEA) VALUES (@p0, 1, @p1, 2, 4000, 8000)", pre, prodB)
+        Ejecutar("INSERT INTO PRESUPUESTOVENTASDETALLE (CODPRESUPUESTO, LINEANUMERO, CODPRODUCTO, CANTIDAD, PRECIOVENTANETO, IMPORTELINEA) VALUES (@p0, 0, @p1, 3, 12500, 37500)", pre, prodA)
+        Dim cuotas As DataTable = Tabla("CUOTA", "Importe", "VENCIMIENTO")
+        cuotas.Rows.Add("1", "22.750", "10/12/2026")
+        cuotas.Rows.Add("2", "22.750", "10/1/2027")
+        Dim presupuestos As DataTable = Tabla("CODPRESUPUESTOVENTA")
+        presupuestos.Rows.Add(pre)
+
+        Dim cod As Long = Mayorista("1", cuotas, New DataTable, New DataTable, New DataTable, New DataTable, presupuestos, "")
+        Assert.NotEqual(0L, cod)
+        Dim v As DataRow = Fila("SELECT * FROM VENTAS WHERE CODVENTA = @p0", cod)
+        Assert.Equal("0010020000042", v("NUMVENTA"))
+        Assert.Equal("12345678", v("NROTIMBRADO"))
+        Assert.Equal(15000D, CDec(v("IMPORTEFLETE")))
+        Assert.Equal(4D, CDec(v("CODVEHICULO")))
+        Assert.Equal(37500D, CDec(v("TOTALGRAVADA")))
+        Assert.Equal(1, CInt(v("MODALIDADPAGO")))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJAFACTURASCOBRADAS WHERE CODVENTA = @p0", cod)))
+
+        Dim lineas As DataTable = venta.DsRecorrerDetalle(cod)
+        Assert.Equal(2, lineas.Rows.Count)
+        Assert.Equal(37500D, CDec(lineas.Rows(0)("IMPORTELINEA")))
+        Assert.Equal(13000D, CDec(lineas.Rows(0)("PRECIOVENTALISTA")))
+        Assert.Equal(2.5D, CDec(lineas.Rows(0)("PORCENCOMI")))
+        Assert.Equal(8000D, CDec(lineas.Rows(1)("IMPORTELINEA")))
+        Assert.Equal(7D, venta.ProductoSucursal(prodA, emp.Sucursal))
+        Assert.Equal(-2D, venta.ProductoSucursal(prodB, emp.Sucursal))
+
+        Dim c As DataTable = venta.DsRecorrerCuotas(cod)
+        Assert.Equal(2, c.Rows.Count)
+        Assert.Equal(22750D, CDec(c.Select("CUOTA = 2")(0)("IMPORTE")))
+        Assert.Equal(New Date(2027, 1, 10), CDate(c.Select("CUOTA = 2")(0)("VENCIMIENTO")))
+        Assert.Equal(22750D, CDec(Ejecutar("SELECT SALDOCUOTA FROM FACTURACOBRAR WHERE CODVENTA = @p0 AND CODNUMEROCUOTA = 1", cod)))
+
+        Dim p As DataTable = venta.DsRecorrerPresupuestoVenta(cod)
+        Assert.Equal(1, p.Rows.Count)
+        Assert.Equal("PRE", p.Rows(0)("COMPROBANTE"))
+        Assert.Equal("P-9", p.Rows(0)("NUMPRESUPUESTO"))
+        Dim pl As DataTable = venta.DsRecorrerDetalle(pre, 1)
+        Assert.Equal(2, pl.Rows.Count)
+        Assert.Equal(CDec(prodA), CDec(pl.Rows(0)("CODPRODUCTO")))
+        Assert.Equal(8000D, CDec(pl.Rows(1)("IMPORTELINEA")))
+
+        Dim au As DataRow = Fila("SELECT * FROM AUDITORIAMOVIMIENTO WHERE CODEMPRESA = @p0 AND INSERTAR = 1", emp.Codigo)
+        Assert.Equal("22750", au("IMPORTE"))
+    End Sub
+
+    ' Payment lines of a cash wholesale sale (45.500): cash, cheque, card in 3 instalments, credit note.
+    Private Function CobroCompleto(ByRef formas As DataTable, ByRef cheques As DataTable, ByRef tarjetas As DataTable, ByRef notas As DataTable) As Long
+        Dim efectivo As Long = Nuevo("TIPOFORMACOBRO", "CODFORCOBRO")
+        For k As Integer = 0 To 3
+            Ejecutar("INSERT INTO TIPOFORMACOBRO (CODFORCOBRO, CODEMPRESA, NUMFORCOBRO, DESFORCOBRO) VALUES (@p0, @p1, @p2, @p2)", efectivo + k, emp.Codigo, {"EFE", "CHE", "TAR", "NC"}(k))
+        Next
+        Dim banco As Long = Nuevo("BANCO", "CODBANCO")
+        Ejecutar("INSERT INTO BANCO (CODBANCO, NUMBANCO, DESBANCO) VALUES (@p0, 'B1', 'BANCO UNO')", banco)
+        Dim emisora As Long = NuevoCliente("PROCARD")
+        Dim tarjeta As Long = Nuevo("TIPOTARJETA", "CODTARJETA")
+        Ejecutar("INSERT INTO TIPOTARJETA (CODTARJETA, CODEMPRESA, NUMTIPOTARJE, DESTARJETA, CODCLIENTE) VALUES (@p0, @p1, 'V', 'VISA', @p2)", tarjeta, emp.Codigo, emisora)
+        For Each t As String() In {New String() {"TAR", "0"}, New String() {"NC", "1"}}
+            Ejecutar("INSERT INTO TIPOCOMPROBANTE (CODCOMPROBANTE, CODEMPRESA, NUMTIPOCOMPRO, DESCOMPROBANTE, NCREDITO) VALUES (@p0, @p1, @p2, @p2, @p3)", _
+                Nuevo("TIPOCOMPROBANTE", "CODCOMPROBANTE"), emp.Codigo, t(0), CInt(t(1)))
+        Next
+        formas = Tabla("LINEA", "CODFORCOBRO", "CODMONEDA", "cotizacion1", "cotizacion2", "importeformacobro")
+        formas.Columns("LINEA").DataType = GetType(Integer)
+        formas.PrimaryKey = {formas.Columns("LINEA")}
+        formas.Rows.Add(1, efectivo, emp.Moneda, "1", "1", "5.500")
+        formas.Rows.Add(2, efectivo + 1, emp.Moneda, "1", "1", "10.000")
+        formas.Rows.Add(3, efectivo + 2, emp.Moneda, "1", "1", "22.000")
+        formas.Rows.Add(4, efectivo + 3, emp.Moneda, "1", "1", "8.000")
+        cheques = Tabla("linea", "CODBANCO", "CODESTADO", "VENCIMIENTO", "NUMERO", "LIBRADOR")
+        cheques.Rows.Add(2, banco, 1, "20/12/2026", "000123", "ACME S.A.")
+        tarjetas = Tabla("linea", "CODTARJETA", "NUMERO", "cuotas", "vencimiento")
+        tarjetas.Rows.Add(3, tarjeta, "4111", "3", "1/12/2026")
+        notas = Tabla("linea", "NUMERO")
+        notas.Rows.Add(4, "555")
+        Return emisora
+    End Function
+
+    <Fact>
+    Public Sub InsertarMayorista_Contado_GuardaFormasChequeTarjetaYNotaCredito()
+        Dim formas, cheques, tarjetas, notas As DataTable
+        Dim emisora As Long = CobroCompleto(formas, cheques, tarjetas, notas)
+        ' A ticket range for this document type: the stamp comes from the screen, not from DETPC.
+        Ejecutar("INSERT INTO VENTASCONFIG (CODCONFIG, CODEMPRESA, RANGOTICKET) VALUES (@p0, @p0, @p1)", emp.Codigo, comprobante)
+
+        Dim cod As Long = Mayorista("0", New DataTable, formas, cheques, tarjetas, notas, New DataTable, "87654321")
+        Assert.NotEqual(0L, cod)
+        Assert.Equal("87654321", Ejecutar("SELECT NROTIMBRADO FROM VENTAS WHERE CODVENTA = @p0", cod))
+        Dim ingreso As Long = CLng(Ejecutar("SELECT CODINGRESO FROM CAJAFACTURASCOBRADAS WHERE CODVENTA = @p0", cod))
+
+        Dim f As DataTable = venta.DsRecorrerFormasCobro(ingreso)
+        Assert.Equal(4, f.Rows.Count)
+        Assert.Equal("CHE", f.Rows(1)("NUMFORCOBRO"))
+        Assert.Equal(10000D, CDec(f.Rows(1)("IMPORTEFORMACOBRO")))
+        Dim ch As DataTable = venta.DsRecorrerCheque(ingreso)
+        Assert.Equal(1, ch.Rows.Count)
+        Assert.Equal("BANCO UNO", ch.Rows(0)("DESBANCO"))
+        Assert.Equal("000123", ch.Rows(0)("NUMCHEQUE"))
+        Assert.Equal("ACME S.A.", ch.Rows(0)("LIBRADOR"))
+        Assert.Equal("20/12/2026", ch.Rows(0)("VENCIMIENTO"))
+        Assert.Equal(10000D, CDec(Ejecutar("SELECT IMPORTE FROM CAJACHEQUESRECIBIDOS WHERE CODINGRESO = @p0", ingreso)))
+        Dim t As DataTable = venta.DsRecorrerTarjeta(ingreso)
+        Assert.Equal(1, t.Rows.Count)
+        Assert.Equal("VISA", t.Rows(0)("DESTARJETA"))
+        Assert.Equal("4111", t.Rows(0)("NUMTARJETA"))
+        Dim nc As DataTable = venta.DsRecorrerNotaCredito(ingreso)
+        Assert.Equal(1, nc.Rows.Count)
+        Assert.Equal("555", nc.Rows(0)("NUMNOTACREDITO"))
+        Assert.Equal("NC", Ejecutar("SELECT TC.NUMTIPOCOMPRO FROM CAJANOTACREDITO N INNER JOIN TIPOCOMPROBANTE TC ON TC.CODCOMPROBANTE = N.CODCOMPROBANTE WHERE N.CODINGRESO = @p0", ingreso))
+
+        ' The card company's invoice for the card payment, in 3 monthly instalments.
+        Dim pertenece As DataTable = venta.DsVentasPertenece(cod)
+        Assert.Equal(1, pertenece.Rows.Count)
+        Dim codTarjeta As Long = CLng(pertenece.Rows(0)("CODVENTA"))
+        Dim vt As DataRow = Fila("SELECT V.*, TC.NUMTIPOCOMPRO FROM VENTAS V INNER JOIN TIPOCOMPROBANTE TC ON TC.CODCOMPROBANTE = V.CODCOMPROBANTE WHERE V.CODVENTA = @p0", codTarjeta)
+        Assert.Equal(CDec(emisora), CDec(vt("CODCLIENTE")))
+        Assert.Equal("TAR", vt("NUMTIPOCOMPRO"))
+        Assert.Equal(5, CInt(vt("ESTADO")))
+        Assert.Equal("F-771", vt("NUMVENTA"))
+        Assert.Equal(20000D, CDec(vt("TOTALGRAVADA")))
+        Assert.Equal(2000D, CDec(vt("TOTALIVA")))
+        Dim c As DataTable = venta.DsRecorrerCuotas(codTarjeta)
+        Assert.Equal(3, c.Rows.Count)
+        Dim cuota1 As DataRow = c.Select("CUOTA = 1")(0), cuota3 As DataRow = c.Select("CUOTA = 3")(0)
+        Assert.Equal(7334D, CDec(cuota1("IMPORTE")))
+        Assert.Equal(7333D, CDec(cuota3("IMPORTE")))
+        Assert.Equal(New Date(2026, 12, 1), CDate(cuota1("VENCIMIENTO")))
+        Assert.Equal(New Date(2027, 2, 1), CDate(cuota3("VENCIMIENTO")))
+
+        Dim d As DataTable = venta.DsRecorrerDescripcion(cod)
+        Assert.Equal(1, d.Rows.Count)
+        Assert.Equal(45500D, CDec(d.Rows(0)("IMPORTECOBRO")))
+        Assert.Equal("10/11/2026", d.Rows(0)("FECHAVENTA"))
+        Assert.Equal("PEREZ, JUAN", d.Rows(0)("NOMBRECLIENTE"))
+        Assert.Equal("GOMEZ", d.Rows(0)("DESVENDEDOR"))
+    End Sub
 End Class
