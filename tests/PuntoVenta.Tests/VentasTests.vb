@@ -147,9 +147,10 @@ Public Class VentasTests
         Return d
     End Function
 
+    ' Sold at 15:30, as a date picker passes it with the time of day.
     Private Function Mayorista(ByVal modalidad As String, ByVal cuotas As DataTable, ByVal formas As DataTable, ByVal cheques As DataTable, _
             ByVal tarjetas As DataTable, ByVal notas As DataTable, ByVal presupuestos As DataTable, ByVal timbrado As String) As Long
-        Return venta.Insertar_Mayorista(emp.Moneda, emp.Usuario, emp.Codigo, CInt(emp.Sucursal), "001", cliente, CInt(comprobante), "F-77", "", fecha, _
+        Return venta.Insertar_Mayorista(emp.Moneda, emp.Usuario, emp.Codigo, CInt(emp.Sucursal), "001", cliente, CInt(comprobante), "F-77", "", fecha.AddHours(15.5), _
             "1", "1", "8000", "37500", "3409", "0", "0", CInt(vendedor), 0, "1", LineasMayorista(), cuotas, modalidad, "RUTA 2", Ip, 7, "0", _
             formas, cheques, tarjetas, notas, presupuestos, 3, "0", "0", 9, "001", "002", timbrado, 4, 5, 6, "15.000")
     End Function
@@ -173,6 +174,7 @@ Public Class VentasTests
         Dim v As DataRow = Fila("SELECT * FROM VENTAS WHERE CODVENTA = @p0", cod)
         Assert.Equal("0010020000042", v("NUMVENTA"))
         Assert.Equal("12345678", v("NROTIMBRADO"))
+        Assert.Equal(New Date(2026, 11, 10, 15, 30, 0), CDate(v("FECHAVENTA")))
         Assert.Equal(15000D, CDec(v("IMPORTEFLETE")))
         Assert.Equal(4D, CDec(v("CODVEHICULO")))
         Assert.Equal(37500D, CDec(v("TOTALGRAVADA")))
@@ -295,5 +297,129 @@ Public Class VentasTests
         Assert.Equal("10/11/2026", d.Rows(0)("FECHAVENTA"))
         Assert.Equal("PEREZ, JUAN", d.Rows(0)("NOMBRECLIENTE"))
         Assert.Equal("GOMEZ", d.Rows(0)("DESVENDEDOR"))
+    End Sub
+    <Fact>
+    Public Sub Eliminar_BorraVentaCobroYTarjeta_YDevuelveElStock()
+        Dim formas, cheques, tarjetas, notas As DataTable
+        CobroCompleto(formas, cheques, tarjetas, notas)
+        Dim cod As Long = Mayorista("0", New DataTable, formas, cheques, tarjetas, notas, New DataTable, "")
+        Dim ingreso As Long = CLng(Ejecutar("SELECT CODINGRESO FROM CAJAFACTURASCOBRADAS WHERE CODVENTA = @p0", cod))
+        Dim codTarjeta As Long = CLng(venta.DsVentasPertenece(cod).Rows(0)("CODVENTA"))
+        Dim lineas As DataTable = venta.DsRecorrerDetalle(cod).Copy()
+
+        Assert.True(venta.Eliminar(cod, emp.Sucursal, lineas, venta.DsRecorrerCuotas(cod), emp.Codigo, emp.Moneda, "1", "1", _
+            "0010020000042", comprobante, emp.Usuario, "10/11/2026", "45.500", cliente))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM VENTAS WHERE CODVENTA IN (@p0, @p1)", cod, codTarjeta)))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM VENTASDETALLE WHERE CODVENTA = @p0", cod)))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM FACTURACOBRAR WHERE CODVENTA = @p0", codTarjeta)))
+        For Each t As String In {"CAJAINGRESOS", "CAJAFACTURASCOBRADAS", "CAJAFORMACOBRO", "CAJACHEQUESRECIBIDOS", "CAJATARJETAS", "CAJANOTACREDITO"}
+            Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM " & t & " WHERE CODINGRESO = @p0", ingreso)))
+        Next
+        Assert.Equal(10D, venta.ProductoSucursal(prodA, emp.Sucursal))
+        Assert.Equal(0D, venta.ProductoSucursal(prodB, emp.Sucursal))
+        Dim au As DataRow = Fila("SELECT * FROM AUDITORIAMOVIMIENTO WHERE CODEMPRESA = @p0 AND ELIMINAR = 1", emp.Codigo)
+        Assert.Equal("CLIENTE : PEREZ JUAN", au("OBSERVACION"))
+        Assert.Equal("45.500", au("IMPORTE"))
+    End Sub
+
+    <Fact>
+    Public Sub Eliminar_VentaACredito_BorraSusCuotasYPresupuestos()
+        Dim cuotas As DataTable = Tabla("CUOTA", "Importe", "VENCIMIENTO")
+        cuotas.Rows.Add("1", "45.500", "10/12/2026")
+        Dim presupuestos As DataTable = Tabla("CODPRESUPUESTOVENTA")
+        presupuestos.Rows.Add(Nuevo("PRESUPUESTOVENTAS", "CODPRESUPUESTO"))
+        Dim cod As Long = Mayorista("1", cuotas, New DataTable, New DataTable, New DataTable, New DataTable, presupuestos, "")
+        Assert.True(venta.Eliminar(cod, emp.Sucursal, venta.DsRecorrerDetalle(cod).Copy(), venta.DsRecorrerCuotas(cod), emp.Codigo, emp.Moneda, "1", "1", _
+            "0010020000042", comprobante, emp.Usuario, "10/11/2026", "45.500", cliente))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM FACTURACOBRAR WHERE CODVENTA = @p0", cod)))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM VENTASPRESUPUESTO WHERE CODVENTA = @p0", cod)))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM VENTAS WHERE CODVENTA = @p0", cod)))
+    End Sub
+
+    <Fact>
+    Public Sub CambiarDatos_FechaOVendedor_YOtroTipoNoCambiaNada()
+        Dim cod As Long = VentaContado()
+        Dim otro As Long = Nuevo("VENDEDOR", "CODVENDEDOR")
+        Ejecutar("INSERT INTO VENDEDOR (CODVENDEDOR, NUMVENDEDOR, DESVENDEDOR) VALUES (@p0, 'V2', 'LOPEZ')", otro)
+        Assert.True(venta.CambiarDatos(cod, emp.Sucursal, comprobante, emp.Codigo, "0010020000042", emp.Moneda, "1", "1", "10/11/2026", _
+            "PEREZ JUAN", "31.000", emp.Usuario, vendedor, "15/11/2026", 0, 0))
+        Assert.Equal(New Date(2026, 11, 15), CDate(Ejecutar("SELECT FECHAVENTA FROM VENTAS WHERE CODVENTA = @p0", cod)))
+        Assert.True(venta.CambiarDatos(cod, emp.Sucursal, comprobante, emp.Codigo, "0010020000042", emp.Moneda, "1", "1", "15/11/2026", _
+            "PEREZ JUAN", "31.000", emp.Usuario, vendedor, "", otro, 1))
+        Assert.Equal("LOPEZ", venta.DsRecorrerDescripcion(cod).Rows(0)("DESVENDEDOR"))
+        Assert.Equal(2, CInt(Ejecutar("SELECT COUNT(*) FROM AUDITORIAMOVIMIENTO WHERE CODEMPRESA = @p0 AND COMPROBANTE LIKE '%CAMBIO DE DATOS%'", emp.Codigo)))
+        Assert.False(venta.CambiarDatos(cod, emp.Sucursal, comprobante, emp.Codigo, "0010020000042", emp.Moneda, "1", "1", "15/11/2026", _
+            "PEREZ JUAN", "31.000", emp.Usuario, vendedor, "1/1/2027", vendedor, 2))
+        Assert.Equal(New Date(2026, 11, 15), CDate(Ejecutar("SELECT FECHAVENTA FROM VENTAS WHERE CODVENTA = @p0", cod)))
+        Assert.Equal(2, CInt(Ejecutar("SELECT COUNT(*) FROM AUDITORIAMOVIMIENTO WHERE CODEMPRESA = @p0 AND COMPROBANTE LIKE '%CAMBIO DE DATOS%'", emp.Codigo)))
+    End Sub
+
+    <Fact>
+    Public Sub Modificar_CambiaElCliente()
+        Dim cod As Long = VentaContado()
+        Dim otro As Long = NuevoCliente("BENITEZ")
+        Assert.Equal(cod, venta.Modificar(emp.Moneda, emp.Usuario, emp.Codigo, CInt(emp.Sucursal), "001", otro, CInt(comprobante), "0010020000042", "", fecha, _
+            "1", "1", "31000", "0", "0", "0", "0", CInt(vendedor), 0, "3", New DataTable, New DataTable, "0", "", Ip, 7, "0", _
+            New DataTable, New DataTable, New DataTable, New DataTable, New DataTable, 3, "0", "0", cod))
+        Assert.Equal("BENITEZ, JUAN", venta.DsRecorrerDescripcion(cod).Rows(0)("NOMBRECLIENTE"))
+        Dim au As DataRow = Fila("SELECT * FROM AUDITORIATABLA WHERE CODEMPRESA = @p0 AND MODIFICAR = 1", emp.Codigo)
+        Assert.Equal("CODVENTA :" & cod & " ,NROVENTA :0010020000042", au("CODIGO"))
+        Assert.Contains("CLIENTE : BENITEZ JUAN", CStr(au("DESCRIPCION")))
+    End Sub
+
+    <Fact>
+    Public Sub Recorrer_ListaVentasEnvasesYFacturasPendientes()
+        Dim a As Long = VentaContado()
+        Dim b As Long = VentaContado()
+        Dim c As Long = VentaContado()
+        Ejecutar("INSERT INTO VENTASEXPEDICION (CODVENTA, CODEXPEDICION) VALUES (@p0, 1)", b)
+        Ejecutar("UPDATE VENTAS SET ESTADO = 5 WHERE CODVENTA = @p0", c)
+        Dim codigos As DataTable = venta.DsRecorrerCodigo(emp.Codigo)
+        Assert.Equal(1, codigos.Rows.Count)
+        Assert.Equal(CDec(a), CDec(codigos.Rows(0)("CODVENTA")))
+        Assert.Equal(0, venta.DsRecorrerDescripcion(c).Rows.Count)
+
+        Dim envase As Long = Nuevo("ENVASE", "CODENVASE")
+        Ejecutar("INSERT INTO ENVASE (CODENVASE, NUMENVASE, DESENVASE) VALUES (@p0, 'E1', 'CAJON')", envase)
+        Ejecutar("INSERT INTO VENTASENVASE (CODVENTA, LINEANUMERO, CODPRODUCTO, CODENVASE, CANTIDAD, PESO, CONTROLARPESO, CONTROLARSTOCK) VALUES (@p0, 0, @p1, @p2, 4, 2.5, 1, 0)", a, prodA, envase)
+        Dim env As DataTable = venta.DsRecorrerEnvase(a)
+        Assert.Equal(1, env.Rows.Count)
+        Assert.Equal("CAJON", env.Rows(0)("DESENVASE"))
+        Assert.Equal(10D, CDec(env.Rows(0)("SUBTOTAL")))
+
+        Dim dr As SqlClient.SqlDataReader = venta.ObtenerFacturas("AND V.CODVENTA <> " & b & " ORDER BY V.CODVENTA", CStr(emp.Codigo), CInt(comprobante))
+        Dim numeros As New List(Of String)
+        While dr.Read()
+            numeros.Add(CStr(dr("NUMVENTA")))
+        End While
+        dr.Close()
+        Assert.Equal({"0010020000042"}, numeros)
+    End Sub
+
+    <Fact>
+    Public Sub Productos_DatosPreciosYPrioridad()
+        Dim p As DataTable = venta.ProductoDatos(prodA)
+        Assert.Equal("PRODUCTO A", p.Rows(0)("DESPRODUCTO"))
+        Assert.Equal(5D, CDec(p.Rows(0)("PORCENTAJEDESCUENTO")))
+        Assert.Equal(10D, CDec(p.Rows(0)("PORCENTAJEIVA")))
+        Assert.Equal(8000D, CDec(p.Rows(0)("COSTOPP")))
+
+        Dim tipo As Long = Nuevo("TIPOCLIENTE", "CODTIPOCLIENTE")
+        Ejecutar("INSERT INTO TIPOCLIENTE (CODTIPOCLIENTE, CODEMPRESA, NUMTIPOCLIENTE, DESTIPOCLIENTE, ORDEN) VALUES (@p0, @p1, 'MIN ', 'MINORISTA ', 1)", tipo, emp.Codigo)
+        Ejecutar("INSERT INTO TIPOCLIENTE (CODTIPOCLIENTE, CODEMPRESA, NUMTIPOCLIENTE, DESTIPOCLIENTE, ORDEN) VALUES (@p0, @p1, 'MAY', 'MAYORISTA', 2)", tipo + 1, emp.Codigo)
+        Dim pr As DataTable = venta.OrdenPrioridad("CODTIPOCLIENTE", "NUMTIPOCLIENTE", "DESTIPOCLIENTE", "TIPOCLIENTE", emp.Codigo)
+        Assert.Equal(1, pr.Rows.Count)
+        Assert.Equal("MINORISTA", pr.Rows(0)("DESTIPOCLIENTE"))
+
+        Ejecutar("INSERT INTO PRECIO (CODPRODUCTO, CODEMPRESA, CODSUCURSAL, CODTIPOCLIENTE, CODPRIORIDAD, CODMONEDA, PRECIOVENTA) VALUES (@p0, @p1, @p2, @p3, 1, @p4, 12500.40)", _
+            prodA, emp.Codigo, emp.Sucursal, tipo, emp.Moneda)
+        Ejecutar("INSERT INTO PRECIO (CODPRODUCTO, CODEMPRESA, CODSUCURSAL, CODTIPOCLIENTE, CODPRIORIDAD, CODMONEDA, PRECIOVENTA) VALUES (@p0, @p1, @p2, @p3, 1, @p4, 11000)", _
+            prodA, emp.Codigo, emp.Sucursal + 1000, tipo, emp.Moneda)
+        Dim precios As DataTable = venta.ProductoPrecio(prodA, emp.Codigo, emp.Sucursal)
+        Assert.Equal(1, precios.Rows.Count)
+        Assert.Equal(12500D, CDec(precios.Rows(0)("PRECIOVENTA")))
+        Assert.Equal(2, venta.ProductoPrecio(prodA, emp.Codigo, 0).Rows.Count)
+        Assert.Equal(10D, venta.ProductoSucursal(prodA, emp.Sucursal))
+        Assert.Equal(0D, venta.ProductoSucursal(prodB, emp.Sucursal))
     End Sub
 End Class
