@@ -64,6 +64,7 @@ Public Class VentasTests
     End Function
 
     ' A counter sale as the POS screen records it: 2 x A at 12.500 and 1,5 x B at 4.000, cash 31.000.
+    ' Header totals and exchange rates go into the SQL text as given, so they come without separators.
     Private Function VentaContado() As Long
         Dim detalles As DataTable = Tabla("CODIGO", "Cantidad_AFacturar", "Precio", "Cantidad")
         detalles.Rows.Add("779" & prodA, "2", "12.500", "2")
@@ -138,6 +139,17 @@ Public Class VentasTests
         Assert.Equal(41D, CDec(Ejecutar("SELECT ULTIMO FROM DETPC WHERE CODEMPRESA = @p0", emp.Codigo)))
         Assert.Equal(10D, venta.ProductoSucursal(prodA, emp.Sucursal))
     End Sub
+    <Fact>
+    Public Sub Insertar_ConCodigoDeBarrasDesconocido_DeshaceLaVenta()
+        Ejecutar("UPDATE PRODUCTOS SET CODIGOBARRA = 'OTRO' WHERE CODPRODUCTO = @p0", prodB)
+        Dim antes As Integer = Mensajes
+        Assert.Equal(0L, VentaContado())
+        Assert.True(Mensajes > antes)
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM VENTAS WHERE CODEMPRESA = @p0", emp.Codigo)))
+        Assert.Equal(41D, CDec(Ejecutar("SELECT ULTIMO FROM DETPC WHERE CODEMPRESA = @p0", emp.Codigo)))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJAINGRESOS WHERE CODEMPRESA = @p0", emp.Codigo)))
+    End Sub
+
     ' Wholesale lines as the sales screen fills them: 3 x A at 12.500 (taxed), 2 x B at 4.000 (exempt).
     Private Function LineasMayorista() As DataTable
         Dim d As DataTable = Tabla("Cantidad", "PrecioVentaBruto", "PrecioVentaNeto", "PrecioVentaLista", "CostoPromedio", "UltimoCosto", _
