@@ -1,0 +1,65 @@
+' What the cash movement tests (CobroFacturas, Egresos, Ingresos, CobranzaCobrador) share: a register
+' made by SentCaja, and plain rows for the master tables that no class of the project writes.
+Friend Module MovimientosDatos
+    Friend Function NuevaCaja(ByVal emp As Empresa, ByVal numero As String) As Long
+        Assert.True(New SentCaja.Caja().Insertar(numero, emp.Sucursal, "", emp.Cobrador, emp.Usuario, emp.Codigo))
+        Return CLng(Ejecutar("SELECT NUMCAJA FROM CAJA WHERE CODEMPRESA = @p0 AND NUMEROCAJA = @p1", emp.Codigo, numero))
+    End Function
+
+    Friend Function NuevaFormaCobro(ByVal emp As Empresa, ByVal descripcion As String) As Long
+        Dim cod As Long = Nuevo("TIPOFORMACOBRO", "CODFORCOBRO")
+        Ejecutar("INSERT INTO TIPOFORMACOBRO (CODFORCOBRO, CODEMPRESA, NUMFORCOBRO, DESFORCOBRO) VALUES (@p0, @p1, @p2, @p3)", cod, emp.Codigo, "F" & cod, descripcion)
+        Return cod
+    End Function
+
+    Friend Function NuevoTipoEgreso(ByVal emp As Empresa, ByVal descripcion As String) As Long
+        Dim cod As Long = Nuevo("TIPOEGRESO", "CODTIPOEGRESO")
+        Ejecutar("INSERT INTO TIPOEGRESO (CODTIPOEGRESO, CODEMPRESA, NUMTIPOEGRESO, DESTIPOEGRESO, PRIORIDAD) VALUES (@p0, @p1, @p2, @p3, 1)", cod, emp.Codigo, "T" & cod, descripcion)
+        Return cod
+    End Function
+
+    ' A document type of the company, made by SentTipoComprobante; ncredito marks it as the credit-note type.
+    Friend Function NuevoComprobante(ByVal emp As Empresa, ByVal numero As String, ByVal ncredito As String) As Long
+        Assert.True(New SentTipoComprobante.TipoComprobante().Insertar(numero, "TIPO " & numero, "0", "0", "1", "0", "0", "0", "0", _
+            ncredito, "0", "0", "", emp.Usuario, emp.Codigo, "0", 0))
+        Return CLng(Ejecutar("SELECT CODCOMPROBANTE FROM TIPOCOMPROBANTE WHERE CODEMPRESA = @p0 AND NUMTIPOCOMPRO = @p1", emp.Codigo, numero))
+    End Function
+
+    ' A collector's collection waiting in CAJAFACTURASCREDITO to be taken into cash (as 002 Cobranzas leaves it).
+    Friend Function NuevaCobranza(ByVal emp As Empresa, ByVal cobrador As Long, ByVal forma As Long, ByVal comprobante As Long, _
+            ByVal recibo As String, ByVal importe As Decimal, ByVal fechaProceso As String) As Long
+        Dim cod As Long = Nuevo("COBRANZAS", "CODCOBRANZA")
+        Ejecutar("INSERT INTO COBRANZAS (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMCOMPROBANTE, " & _
+            "FECHACOBRO, FECHAPROCESO, CODCOBRADOR, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTECOBRO) " & _
+            "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p7, @p8, @p1, 1, 1, @p9)", _
+            cod, emp.Moneda, forma, emp.Codigo, emp.Sucursal, comprobante, recibo, fechaProceso, cobrador, importe)
+        Ejecutar("INSERT INTO CAJAFACTURASCREDITO (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO) VALUES (@p0, @p1, @p2)", cod, emp.Moneda, forma)
+        Return cod
+    End Function
+
+    ' Two rates of the company's currency; RecorrerCotizacion must give only the later one.
+    Friend Sub Cotizaciones(ByVal emp As Empresa)
+        Ejecutar("INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORCOBRO, FACTORVENTA) VALUES (@p0, @p1, '1/11/2026', 7000, 7100)", emp.Codigo, emp.Moneda)
+        Ejecutar("INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORCOBRO, FACTORVENTA) VALUES (@p0, @p1, '9/11/2026', 7200, 7300)", emp.Codigo, emp.Moneda)
+    End Sub
+
+    ' Reads what RecorrerCotizacion returned, closing the reader: "DESMONEDA FACTORCOBRO FACTORVENTA FECHA" per row.
+    Friend Function LeerCotizacion(ByVal dr As SqlClient.SqlDataReader) As List(Of String)
+        Dim filas As New List(Of String)
+        Using dr
+            Do While dr.Read()
+                filas.Add(dr("DESMONEDA") & " " & CDec(dr("FACTORCOBRO")).ToString("0.##") & " " & CDec(dr("FACTORVENTA")).ToString("0.##") & " " & dr("FECHA"))
+            Loop
+        End Using
+        Return filas
+    End Function
+
+    ' Rows of an open reader as a table, the reader closed.
+    Friend Function Tabla(ByVal dr As SqlClient.SqlDataReader) As DataTable
+        Dim dt As New DataTable
+        Using dr
+            dt.Load(dr)
+        End Using
+        Return dt
+    End Function
+End Module
