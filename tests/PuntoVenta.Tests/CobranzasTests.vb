@@ -262,6 +262,7 @@ Public Class CobranzasTests
         Dim venta As Long = NuevaVenta(100000D, 100000D)
         Dim cod As Long = CobrarRecibo("0000040", "150.000", Formas("150.000"), Cuotas(New Object() {venta, 0, 1, 100000D, 100000D}, New Object() {venta, 0, 2, 100000D, 50000D}),
                                        Billetes(New Object() {0, Billete("CIEN MIL"), 1, "100.000"}, New Object() {0, Billete("CINCUENTA MIL"), 1, "50.000"}))
+        Assert.Equal(0D, SaldoCuota(venta, 1))
         Assert.Equal(50000D, SaldoCuota(venta, 2))
         Dim movi As Long = Nuevo("MOVISUELDO", "CODMOVI")
         Ejecutar("INSERT INTO MOVISUELDO (CODMOVI, NUMMOVI) VALUES (@p0, @p1)", movi, "M" & movi)
