@@ -60,6 +60,8 @@ public sealed class Parser
     {
         SkipSemis();
         var x = Next();
+        // "(SELECT ...)" as a statement: SQL Server runs the query inside the parentheses.
+        if (x.Kind == K.Group && x.Items!.Count > 0 && x.Items[0].Is("SELECT") && Parse(x.Items) is [var inner]) return inner;
         if (x.Kind != K.Word) throw new TSqlError(102, $"Incorrect syntax near '{x.Text}'.");
         switch (x.U)
         {
