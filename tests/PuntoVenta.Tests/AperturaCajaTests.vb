@@ -1,5 +1,5 @@
 ' What the register opening and closing tests share: a register, shift and payment forms of the
-' test's company, the balance table the screens hand over, and an opening made through 010.
+' test's company, the balance and meter tables the screens hand over, and an opening made through 010.
 Friend Module CajasDePrueba
     Friend Function NuevaCaja(ByVal emp As Empresa, ByVal numero As String) As Long
         Assert.True(New SentCaja.Caja().Insertar(numero, emp.Sucursal, "", emp.Cobrador, emp.Usuario, emp.Codigo))
@@ -26,6 +26,18 @@ Friend Module CajasDePrueba
         Next
         For i As Integer = 0 To formaImporte.Length - 1 Step 2
             t.Rows.Add(formaImporte(i), emp.Moneda, "1", "1", formaImporte(i + 1))
+        Next
+        Return t
+    End Function
+
+    ' The readings table of 009: meter, litres and purge as typed ("1.234,5").
+    Friend Function Lecturas(ByVal emp As Empresa, ByVal ParamArray medidorCantidadPurga() As Object) As DataTable
+        Dim t As New DataTable
+        For Each col As String In {"CODMEDIDOR", "CODMONEDA", "COTIZACION1", "COTIZACION2", "CANTIDAD", "PURGA"}
+            t.Columns.Add(col)
+        Next
+        For i As Integer = 0 To medidorCantidadPurga.Length - 1 Step 3
+            t.Rows.Add(medidorCantidadPurga(i), emp.Moneda, "1", "1", medidorCantidadPurga(i + 1), medidorCantidadPurga(i + 2))
         Next
         Return t
     End Function

@@ -16,18 +16,6 @@ Public Class CierreMedidorTests
         Return cod
     End Function
 
-    ' The readings table of 009: meter, litres and purge as typed ("1.234,5").
-    Private Function Lecturas(ByVal ParamArray medidorCantidadPurga() As Object) As DataTable
-        Dim t As New DataTable
-        For Each col As String In {"CODMEDIDOR", "CODMONEDA", "COTIZACION1", "COTIZACION2", "CANTIDAD", "PURGA"}
-            t.Columns.Add(col)
-        Next
-        For i As Integer = 0 To medidorCantidadPurga.Length - 1 Step 3
-            t.Rows.Add(medidorCantidadPurga(i), emp.Moneda, "1", "1", medidorCantidadPurga(i + 1), medidorCantidadPurga(i + 2))
-        Next
-        Return t
-    End Function
-
     Private Function Cerrar(ByVal fecha As String, ByVal lecturas As DataTable) As Long
         Assert.True(cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, fecha, lecturas, emp.Sucursal, turno))
         Return CLng(Ejecutar("SELECT NUMCIERRE FROM CAJACIERREMEDIDOR WHERE NUMCAJA = @p0 AND FECCIERRE = CAST(@p1 AS DATETIME)", caja, fecha))
@@ -39,7 +27,7 @@ Public Class CierreMedidorTests
 
     <Fact>
     Public Sub RealizarCierre_GuardaCabeceraYUnaLecturaPorMedidor()
-        Dim num As Long = Cerrar("12/11/2026", Lecturas(picoA, "12.345,678", "0,5", picoB, "1.000", "0"))
+        Dim num As Long = Cerrar("12/11/2026", Lecturas(emp, picoA, "12.345,678", "0,5", picoB, "1.000", "0"))
         Assert.True(IsDBNull(Ejecutar("SELECT FECAPERTURA FROM CAJACIERREMEDIDOR WHERE NUMCIERRE = @p0 AND CODTURNO = @p1 AND CODEMPRESA = @p2", num, turno, emp.Codigo)))
         Assert.Equal(12345.678D, Lectura(num, picoA, "SALDOCIERRE"))
         Assert.Equal(0.5D, Lectura(num, picoA, "CANTIDADPURGA"))
@@ -51,9 +39,9 @@ Public Class CierreMedidorTests
 
     <Fact>
     Public Sub RealizarModificacionCierre_TomaLaLecturaInicialDelCierreAnterior()
-        Cerrar("13/11/2026", Lecturas(picoA, "1.000", "0"))
-        Dim num As Long = Cerrar("14/11/2026", Lecturas(picoA, "1.500", "0", picoB, "300", "0"))
-        Assert.True(cierre.RealizarModificacionCierre(caja, "14/11/2026", emp.Sucursal, emp.Usuario, emp.Codigo, turno, num, Lecturas(picoA, "1.600,5", "2")))
+        Cerrar("13/11/2026", Lecturas(emp, picoA, "1.000", "0"))
+        Dim num As Long = Cerrar("14/11/2026", Lecturas(emp, picoA, "1.500", "0", picoB, "300", "0"))
+        Assert.True(cierre.RealizarModificacionCierre(caja, "14/11/2026", emp.Sucursal, emp.Usuario, emp.Codigo, turno, num, Lecturas(emp, picoA, "1.600,5", "2")))
         Assert.Equal(1000D, Lectura(num, picoA, "SALDOINICIAL"))
         Assert.Equal(1600.5D, Lectura(num, picoA, "SALDOCIERRE"))
         Assert.Equal(2D, Lectura(num, picoA, "CANTIDADPURGA"))
@@ -64,7 +52,7 @@ Public Class CierreMedidorTests
     <Fact>
     Public Sub VerificarCierre_ComparaConElUltimoCierre_YVerificarCierreFechaConEseDia()
         Assert.False(cierre.VerificarCierre(caja, emp.Codigo, "15/11/2026", "<=", turno))
-        Cerrar("15/11/2026", Lecturas(picoA, "10", "0"))
+        Cerrar("15/11/2026", Lecturas(emp, picoA, "10", "0"))
         Assert.True(cierre.VerificarCierre(caja, emp.Codigo, "15/11/2026", "<=", turno))
         Assert.False(cierre.VerificarCierre(caja, emp.Codigo, "16/11/2026", "<=", turno))
         Assert.True(cierre.VerificarCierreFecha(caja, emp.Codigo, "15/11/2026", "", turno))
@@ -73,7 +61,7 @@ Public Class CierreMedidorTests
 
     <Fact>
     Public Sub DsRecorrerFormasCobroCierre_DevuelveLasLecturasDeEseDia()
-        Dim num As Long = Cerrar("17/11/2026", Lecturas(picoA, "2.500,25", "1,5"))
+        Dim num As Long = Cerrar("17/11/2026", Lecturas(emp, picoA, "2.500,25", "1,5"))
         Dim filas = Leer(cierre.DsRecorrerFormasCobroCierre(caja, emp.Codigo, "17/11/2026", turno))
         Assert.Equal(1, filas.Count)
         Assert.Equal("PICO A", filas(0)("MEDIDOR"))
@@ -85,8 +73,8 @@ Public Class CierreMedidorTests
 
     <Fact>
     Public Sub EliminarCierre_BorraSoloElCierreDeEseDia()
-        Dim queda As Long = Cerrar("18/11/2026", Lecturas(picoA, "10", "0"))
-        Dim num As Long = Cerrar("19/11/2026", Lecturas(picoA, "20", "0", picoB, "5", "0"))
+        Dim queda As Long = Cerrar("18/11/2026", Lecturas(emp, picoA, "10", "0"))
+        Dim num As Long = Cerrar("19/11/2026", Lecturas(emp, picoA, "20", "0", picoB, "5", "0"))
         Assert.True(cierre.EliminarCierre(caja, "19/11/2026", emp.Sucursal, emp.Usuario, emp.Codigo, turno, num))
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJACIERREMEDIDOR WHERE NUMCIERRE = @p0", num)))
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJASALDOMEDIDOR WHERE NUMCIERRE = @p0", num)))
