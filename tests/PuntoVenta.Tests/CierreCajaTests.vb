@@ -55,6 +55,19 @@ Public Class CierreCajaTests
     End Sub
 
     <Fact>
+    Public Sub RealizarCierre_ConImporteQueNoEsNumero_NoCierraNiMarcaMovimientos()
+        Dim caja As Long = NuevaCaja(emp, "C5")
+        Dim apertura As Long = Abrir(emp, caja, turno, "19/11/2026", Saldos(emp, efectivo, "1"))
+        Dim gasto As Long = Egreso(caja, apertura)
+        Dim mensajes As Integer = Datos.Mensajes
+        Assert.False(cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "20/11/2026", Saldos(emp, efectivo, "mucho"), emp.Sucursal, turno, apertura))
+        Assert.True(Datos.Mensajes > mensajes)
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJACIERRE WHERE NUMCAJA = @p0", caja)))
+        Assert.True(IsDBNull(Ejecutar("SELECT NUMCIERRE FROM CAJAEGRESOS WHERE CODEGRESO = @p0", gasto)))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Cierre de Caja' AND CODEMPRESA = @p0", emp.Codigo)))
+    End Sub
+
+    <Fact>
     Public Sub VerificarCierre_YVerificarCierreFecha_SinCierreYConCierre()
         Dim caja As Long = NuevaCaja(emp, "C2")
         Assert.False(cierre.VerificarCierre(caja, emp.Codigo, "21/11/2026", "<=", turno))
