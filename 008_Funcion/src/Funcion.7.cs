@@ -472,7 +472,7 @@ namespace Funcion
                 cmd.CommandText = sql;
                 dr = cmd.ExecuteReader();
                 dr.Read();
-                if (dr.HasRows)
+                if (!dr.IsDBNull(0))
                     return Conversions.ToLong(dr["numapertura"]);
                 else
                 {
