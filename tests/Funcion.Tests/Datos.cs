@@ -20,11 +20,13 @@ namespace Funcion.Tests
         {
             var hilo = new Thread(() =>
             {
+                var vistos = new System.Collections.Generic.HashSet<Form>();
                 while (true)
                 {
                     Thread.Sleep(200);
                     foreach (Form f in Application.OpenForms.Cast<Form>().ToList())
                     {
+                        if (!vistos.Add(f)) continue;     // answered already, still closing
                         Interlocked.Increment(ref Mensajes);
                         DialogResult r = Respuesta;
                         f.BeginInvoke(new Action(() => { if (r == DialogResult.Cancel) f.Close(); else f.DialogResult = r; }));

@@ -94,9 +94,10 @@ namespace Funcion.Tests
             Assert.Equal(new[] { e, e }, Columna(dt, "CAMPO2"));
             dt = fn.CargarBuscadorGrilla("TIPOCLIENTE", "CODTIPOCLIENTE", "NUMTIPOCLIENTE", "DESTIPOCLIENTE", e, 0);
             Assert.Equal(new[] { "10", "9" }, Columna(dt, "NUMCODIGO"));
-            dt = fn.CargarBuscadorGrilla("TIPOCLIENTE", "MAX(CODTIPOCLIENTE)", "NUMTIPOCLIENTE", "DESTIPOCLIENTE", e, 2, "CODEMPRESA =",
-                "NUMTIPOCLIENTE, DESTIPOCLIENTE", "COUNT(*) = 1", "", "COUNT(*)");
-            Assert.Equal(new[] { t[0].ToString(), t[1].ToString() }, Columna(dt, "CODIGO"));
+            // the grid's table keeps its columns from call to call: another shape needs another Funcion
+            dt = new Funcion().CargarBuscadorGrilla("TIPOCLIENTE", "MAX(CODTIPOCLIENTE)", "NUMTIPOCLIENTE", "DESTIPOCLIENTE", e, 3, "CODEMPRESA =",
+                "NUMTIPOCLIENTE, DESTIPOCLIENTE", "COUNT(*) = 1", "", "COUNT(*)", "MIN(DESTIPOCLIENTE)");
+            Assert.Equal(new[] { t[1].ToString(), t[0].ToString() }, Columna(dt, "CODIGO"));
             Assert.Equal(new[] { "1", "1" }, Columna(dt, "CAMPO1"));
         }
 
