@@ -78,6 +78,7 @@ namespace Funcion.Tests
             long cod = Datos.Nuevo("TIPOCLIENTE", "CODTIPOCLIENTE");
             File.WriteAllText(script, "INSERT INTO TIPOCLIENTE (CODTIPOCLIENTE, NUMTIPOCLIENTE, CODEMPRESA) VALUES (" + cod + ", 'S1', " + emp.Codigo + ")\r\n" +
                 "UPDATE TIPOCLIENTE SET DESTIPOCLIENTE = 'DEL SCRIPT' WHERE CODTIPOCLIENTE = " + cod + "\r\n");
+            bool quedo = true;
             try
             {
                 Datos.Respuesta = DialogResult.No;
@@ -87,8 +88,13 @@ namespace Funcion.Tests
                 Datos.Respuesta = DialogResult.Yes;
                 Assert.True(fn.EjecutarScript());
             }
-            finally { Datos.Respuesta = DialogResult.Cancel; }
-            Assert.False(File.Exists(script));
+            finally
+            {
+                Datos.Respuesta = DialogResult.Cancel;
+                quedo = File.Exists(script);
+                File.Delete(script);
+            }
+            Assert.False(quedo);
             Assert.Equal("DEL SCRIPT", Datos.Ejecutar("SELECT DESTIPOCLIENTE FROM TIPOCLIENTE WHERE CODTIPOCLIENTE = @p0 AND CODEMPRESA = @p1", cod, emp.Codigo));
             Assert.False(fn.EjecutarScript());      // no script: nothing to do
         }
