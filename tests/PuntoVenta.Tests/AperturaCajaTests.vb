@@ -1,20 +1,9 @@
 ' What the register opening and closing tests share: a register, shift and payment forms of the
 ' test's company, the balance and meter tables the screens hand over, and an opening made through 010.
 Friend Module CajasDePrueba
-    Friend Function NuevaCaja(ByVal emp As Empresa, ByVal numero As String) As Long
-        Assert.True(New SentCaja.Caja().Insertar(numero, emp.Sucursal, "", emp.Cobrador, emp.Usuario, emp.Codigo))
-        Return CLng(Ejecutar("SELECT NUMCAJA FROM CAJA WHERE CODEMPRESA = @p0 AND NUMEROCAJA = @p1", emp.Codigo, numero))
-    End Function
-
     Friend Function NuevoTurno(ByVal emp As Empresa, ByVal nombre As String) As Long
         Dim cod As Long = Nuevo("TURNO", "CODTURNO")
         Ejecutar("INSERT INTO TURNO (CODTURNO, CODEMPRESA, NUMTURNO, DESTURNO) VALUES (@p0, @p1, @p2, @p2)", cod, emp.Codigo, nombre)
-        Return cod
-    End Function
-
-    Friend Function NuevaFormaCobro(ByVal emp As Empresa, ByVal numero As String, ByVal nombre As String) As Long
-        Dim cod As Long = Nuevo("TIPOFORMACOBRO", "CODFORCOBRO")
-        Ejecutar("INSERT INTO TIPOFORMACOBRO (CODFORCOBRO, CODEMPRESA, NUMFORCOBRO, DESFORCOBRO) VALUES (@p0, @p1, @p2, @p3)", cod, emp.Codigo, numero, nombre)
         Return cod
     End Function
 

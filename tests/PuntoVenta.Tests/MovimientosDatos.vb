@@ -7,8 +7,13 @@ Friend Module MovimientosDatos
     End Function
 
     Friend Function NuevaFormaCobro(ByVal emp As Empresa, ByVal descripcion As String) As Long
+        Return NuevaFormaCobro(emp, Nothing, descripcion)
+    End Function
+
+    ' numero Nothing: "F" and the code.
+    Friend Function NuevaFormaCobro(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String) As Long
         Dim cod As Long = Nuevo("TIPOFORMACOBRO", "CODFORCOBRO")
-        Ejecutar("INSERT INTO TIPOFORMACOBRO (CODFORCOBRO, CODEMPRESA, NUMFORCOBRO, DESFORCOBRO) VALUES (@p0, @p1, @p2, @p3)", cod, emp.Codigo, "F" & cod, descripcion)
+        Ejecutar("INSERT INTO TIPOFORMACOBRO (CODFORCOBRO, CODEMPRESA, NUMFORCOBRO, DESFORCOBRO) VALUES (@p0, @p1, @p2, @p3)", cod, emp.Codigo, If(numero, "F" & cod), descripcion)
         Return cod
     End Function
 
