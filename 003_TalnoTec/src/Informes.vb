@@ -44,6 +44,7 @@ Partial Public Class Informes
 
     End Sub
     Function InfCaja() As DataSet
+        ds.Clear()
         ds.ReadXml(direccion)
         sql = ""
         sql = "SELECT RTRIM(C.NUMEROCAJA) AS NUMEROCAJA, RTRIM(S.NUMSUCURSAL) AS NUMSUCURSAL, " _
@@ -86,6 +87,7 @@ Partial Public Class Informes
         Return ds
     End Function
     Function InfTipoEgreso() As DataSet
+        ds.Clear()
         ds.ReadXml(direccion)
         sql = ""
         sql = "SELECT RTRIM(T.NUMTIPOEGRESO) AS NUMTIPOEGRESO, RTRIM(T.DESTIPOEGRESO) AS DESTIPOEGRESO, " _
