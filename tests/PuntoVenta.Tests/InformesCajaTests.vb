@@ -13,6 +13,11 @@ Friend Module InformesDatos
             Function(f) String.Join(" ", columnas.Select(Function(c) If(IsDBNull(f(c)), "", CStr(f(c)))))).ToArray()
     End Function
 
+    ' The given numeric column of each Detalle row (a null one as 0).
+    Friend Function Numeros(ByVal ds As DataSet, ByVal columna As String) As Decimal()
+        Return ds.Tables("Detalle").Rows.Cast(Of DataRow).Select(Function(f) If(IsDBNull(f(columna)), 0D, CDec(f(columna)))).ToArray()
+    End Function
+
     ' Inserts a row whose first value (@p0) is the table's next code, and returns that code.
     Friend Function NuevoCodigo(ByVal tabla As String, ByVal campo As String, ByVal sql As String, ByVal ParamArray valores() As Object) As Long
         Dim codigo As Long = Nuevo(tabla, campo)
@@ -45,3 +50,189 @@ Friend Module InformesDatos
                            emp.Codigo, numero, descripcion)
     End Function
 End Module
+
+' One company's registers for a day, with the master rows they need; openings, income, expenses,
+' payments of cash invoices and closings go through the project's own classes.
+Friend Class DiaCaja
+    Friend Const Dia As String = "10/11/2026"
+    Friend Const OtroDia As String = "20/11/2026"
+    Friend Const EnRango As String = " BETWEEN CONVERT(DATETIME, '01/11/2026', 103) AND CONVERT(DATETIME, '15/11/2026', 103) "
+    Friend ReadOnly emp As New Empresa
+    Friend Turno, Dolar, Efe, Che, Tar, Concepto, Gasto, Cliente, Factura, Banco, Estado, Visa As Long
+
+    Sub New()
+        Ejecutar("UPDATE MONEDA SET NUMMONEDA = 'GS', DECIMALES = 0 WHERE CODMONEDA = @p0", emp.Moneda)
+        Ejecutar("UPDATE COBRADOR SET USUARIO = @p0 WHERE CODCOBRADOR = @p1", emp.Usuario, emp.Cobrador)
+        Dolar = NuevaMoneda(emp, "US", "DOLARES", "US$", 1, 0)
+        Turno = NuevoTurno(emp, "1", "MAÑANA")
+        Efe = NuevaFormaCobro(emp, "EFE", "EFECTIVO")
+        Che = NuevaFormaCobro(emp, "CHE", "CHEQUE")
+        Tar = NuevaFormaCobro(emp, "TAR", "TARJETA")
+        Concepto = NuevoTipoEgreso(emp, "I1", "ALQUILER COBRADO", 1, 0)
+        Gasto = NuevoTipoEgreso(emp, "E1", "LIMPIEZA", 0, 0)
+        Cliente = NuevoCodigo("CLIENTES", "CODCLIENTE", "INSERT INTO CLIENTES (CODCLIENTE, CODEMPRESA, NUMCLIENTE, APELLIDO, NOMBRE) VALUES (@p0, @p1, 'CL1', 'PEREZ', 'ANA')", emp.Codigo)
+        Banco = NuevoCodigo("BANCO", "CODBANCO", "INSERT INTO BANCO (CODBANCO, NUMBANCO, DESBANCO) VALUES (@p0, 'B1', 'BANCO UNO')")
+        Estado = NuevoCodigo("ESTADOCHEQUE", "CODESTADO", "INSERT INTO ESTADOCHEQUE (CODESTADO, CODEMPRESA, NUMESTADO, DESESTADO) VALUES (@p0, @p1, '1', 'EN CARTERA')", emp.Codigo)
+        Assert.True(New SentTipoComprobante.TipoComprobante().Insertar("FC", "FACTURA", "0", "1", "1", "0", "0", "0", "0", "0", "0", "0", "", emp.Usuario, emp.Codigo, "0", 0))
+        Factura = CLng(Ejecutar("SELECT CODCOMPROBANTE FROM TIPOCOMPROBANTE WHERE CODEMPRESA = @p0 AND NUMTIPOCOMPRO = 'FC'", emp.Codigo))
+        Visa = New SentTipoTarjeta.TipoTarjeta().Insertar(0, CInt(emp.Usuario), CStr(emp.Codigo), "VI", "VISA", "0", "0", "0", "0", "0")
+    End Sub
+
+    Function Informe() As TalnoTec.Informes
+        Return NuevoInforme(emp)
+    End Function
+
+    Function NuevaCaja(ByVal numero As String) As Long
+        Assert.True(New SentCaja.Caja().Insertar(numero, emp.Sucursal, "", emp.Cobrador, emp.Usuario, emp.Codigo))
+        Return CLng(Ejecutar("SELECT NUMCAJA FROM CAJA WHERE CODEMPRESA = @p0 AND NUMEROCAJA = @p1", emp.Codigo, numero))
+    End Function
+
+    ' The balance table of an opening or a closing: cash in guaraníes.
+    Function Saldo(ByVal importe As String) As DataTable
+        Dim t As New DataTable
+        For Each c As String In {"CodForCobro", "CodMoneda", "Cotizacion1", "Cotizacion2", "Importe"}
+            t.Columns.Add(c)
+        Next
+        t.Rows.Add(Efe, emp.Moneda, "1", "1", importe)
+        Return t
+    End Function
+
+    ' Openings are numbered by DETPC for the one document type 'APT' of the database; returns NUMAPERTURA.
+    Function Abrir(ByVal numCaja As Long, ByVal fecha As String) As Long
+        Ejecutar("IF NOT EXISTS (SELECT 1 FROM TIPOCOMPROBANTE WHERE NUMTIPOCOMPRO = 'APT') " &
+                 "INSERT INTO TIPOCOMPROBANTE (CODCOMPROBANTE, NUMTIPOCOMPRO, DESCOMPROBANTE) SELECT ISNULL(MAX(CODCOMPROBANTE), 0) + 1, 'APT', 'APERTURA DE CAJA' FROM TIPOCOMPROBANTE")
+        Ejecutar("IF NOT EXISTS (SELECT 1 FROM DETPC WHERE CODEMPRESA = @p0 AND IP = '001') " &
+                 "INSERT INTO DETPC (CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, IP, ULTIMO) SELECT @p0, @p1, CODCOMPROBANTE, '001', " &
+                 "(SELECT ISNULL(MAX(NUMAPERTURA), 0) FROM CAJAAPERTURA) FROM TIPOCOMPROBANTE WHERE NUMTIPOCOMPRO = 'APT'", emp.Codigo, emp.Sucursal)
+        Assert.True(New sentAperturaCaja.AperturaCaja().RealizarApertura(numCaja, emp.Cobrador, emp.Usuario, emp.Codigo, fecha, Saldo("50.000"), emp.Sucursal, Turno))
+        Return CLng(Ejecutar("SELECT MAX(NUMAPERTURA) FROM CAJAAPERTURA WHERE NUMCAJA = @p0", numCaja))
+    End Function
+
+    ' Returns NUMCIERRE.
+    Function Cerrar(ByVal numCaja As Long, ByVal fecha As String, ByVal apertura As Long, ByVal importe As String) As Long
+        Assert.True(New SentCierreCaja.CierreCaja().RealizarCierre(numCaja, emp.Cobrador, emp.Usuario, emp.Codigo, fecha, Saldo(importe), emp.Sucursal, Turno, apertura))
+        Return CLng(Ejecutar("SELECT MAX(NUMCIERRE) FROM CAJACIERRE WHERE NUMCAJA = @p0", numCaja))
+    End Function
+
+    Sub Ingresar(ByVal numCaja As Long, ByVal fecha As String, ByVal importe As String, Optional ByVal moneda As Long = 0, Optional ByVal cotizacion As String = "1")
+        Assert.True(New SentIngresos.Ingresos().Insertar(Concepto, fecha, If(moneda = 0, emp.Moneda, moneda), cotizacion, cotizacion, importe, numCaja, emp.Sucursal, "ALQUILER", emp.Usuario, emp.Codigo, Efe, Turno))
+    End Sub
+
+    Sub Egresar(ByVal numCaja As Long, ByVal fecha As String, ByVal importe As String)
+        Assert.True(New SentEgresos.Egresos().Insertar(Gasto, 0, 0, numCaja, importe, emp.Moneda, "1", "1", fecha, "ESCOBAS", emp.Usuario, emp.Codigo, Efe, Turno))
+    End Sub
+
+    ' A sale, as a plain row (the sales job has its own tests): modalidad 0 cash, 1 credit; estado 1 cancelled.
+    Function Vender(ByVal numCaja As Long, ByVal fecha As String, ByVal total As Decimal, Optional ByVal modalidad As Integer = 0, Optional ByVal estado As Integer = 0,
+                    Optional ByVal moneda As Long = 0, Optional ByVal cotizacion As Decimal = 1, Optional ByVal descuento As Decimal = 0) As Long
+        Dim codigo As Long = Nuevo("VENTAS", "CODVENTA")
+        Ejecutar("INSERT INTO VENTAS (CODVENTA, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMVENTA, FECHAVENTA, CODCLIENTE, CODUSUARIO, CODMONEDA, COTIZACION1, COTIZACION2, " &
+                 "MODALIDADPAGO, ESTADO, TOTALEXENTA, TOTALGRAVADA, TOTALIVA, TOTALDESCUENTO, NUMCAJA, CODTURNO, NUMAPERTURA) VALUES (@p0, @p1, @p2, @p3, @p4, CONVERT(DATETIME, @p5, 103), " &
+                 "@p6, @p7, @p8, @p9, @p9, @p10, @p11, 0, @p12, 0, @p13, @p14, @p15, (SELECT MAX(NUMAPERTURA) FROM CAJAAPERTURA WHERE NUMCAJA = @p14))",
+                 codigo, emp.Codigo, emp.Sucursal, Factura, "001-001-" & codigo, fecha, Cliente, emp.Usuario, If(moneda = 0, emp.Moneda, moneda), cotizacion,
+                 modalidad, estado, total + descuento, descuento, numCaja, Turno)
+        Return codigo
+    End Function
+
+    ' Takes payment of a sale at the register (CobroFacturas), in guaraníes with the given change. Each forma is
+    ' {CodForCobro, CodMoneda, Cotizacion, Importe} and, for a cheque, {.., Numero, Vencimiento}. Returns CODINGRESO.
+    Function Cobrar(ByVal numCaja As Long, ByVal fecha As String, ByVal venta As Long, ByVal vuelto As String, ByVal ParamArray formas()() As Object) As Long
+        Dim facturas As New DataTable, forma As New DataTable, cheque As New DataTable, tarjeta As New DataTable, nota As New DataTable
+        facturas.Columns.Add("CodVenta")
+        facturas.Rows.Add(venta)
+        forma.Columns.Add("Linea", GetType(Integer))
+        For Each c As String In {"CodForCobro", "CodMoneda", "Cotizacion1", "Cotizacion2", "ImporteFormaCobro"}
+            forma.Columns.Add(c)
+        Next
+        forma.PrimaryKey = {forma.Columns("Linea")}
+        For Each c As String In {"Linea", "CodBanco", "CodEstado", "Numero", "Vencimiento", "Librador"}
+            cheque.Columns.Add(c)
+        Next
+        For Each c As String In {"Linea", "CodTarjeta", "Numero"}
+            tarjeta.Columns.Add(c)
+        Next
+        nota.Columns.Add("Linea")
+        nota.Columns.Add("Numero")
+        For i As Integer = 0 To formas.Length - 1
+            Dim f As Object() = formas(i)
+            forma.Rows.Add(i + 1, f(0), f(1), f(2), f(2), f(3))
+            If CLng(f(0)) = Che Then cheque.Rows.Add(i + 1, Banco, Estado, f(4), f(5), "JUAN LIBRADOR")
+            If CLng(f(0)) = Tar Then tarjeta.Rows.Add(i + 1, Visa, "4111")
+        Next
+        Assert.True(New SentCobroFacturas.CobroFacturas().Insertar(fecha, emp.Moneda, "1", "1", vuelto, facturas, forma, cheque, tarjeta, nota, numCaja, emp.Sucursal, emp.Usuario, emp.Codigo, Turno))
+        Return CLng(Ejecutar("SELECT MAX(CODINGRESO) FROM CAJAINGRESOS WHERE NUMCAJA = @p0", numCaja))
+    End Function
+
+    Function Gs(ByVal forma As Long, ByVal importe As String) As Object()
+        Return {forma, emp.Moneda, "1", importe}
+    End Function
+End Class
+
+' Cash-register reports (003 Informes) on a day of registers 1 and 2, with register 3 and another day outside
+' the range the caller's conditions ask for.
+Public Class InformesCajaTests
+    Private ReadOnly d As New DiaCaja
+    Private ReadOnly inf As TalnoTec.Informes = d.Informe()
+    Private Const Dia As String = DiaCaja.Dia, OtroDia As String = DiaCaja.OtroDia, EnRango As String = DiaCaja.EnRango
+
+    <Fact>
+    Public Sub InfCajaChequesRecibidos_ChequesQueVencenEnElRango()
+        Dim c1 As Long = d.NuevaCaja("1")
+        d.Cobrar(c1, Dia, d.Vender(c1, Dia, 300000), "0", {d.Che, d.emp.Moneda, "1", "300.000", "111", "12/11/2026"})
+        d.Cobrar(c1, Dia, d.Vender(c1, Dia, 700000), "0", {d.Che, d.Dolar, "7.000", "100", "222", "14/11/2026"})
+        d.Cobrar(c1, Dia, d.Vender(c1, Dia, 50000), "0", {d.Che, d.emp.Moneda, "1", "50.000", "333", "15/12/2026"})
+
+        Dim ds As DataSet = inf.InfCajaChequesRecibidos("", "", "", "", "", "", "", "", "01/11/2026", "15/11/2026", "", "", "", "", "", "", "", "", "", "", "", "",
+            d.emp.Moneda, "GS", "GUARANIES", 1D, 0, " AND CR.FECHAVCTO" & EnRango, "", "vencimiento", "", "CR.FECHAVCTO", "", "", "MAÑANA", "MAÑANA")
+        Assert.Equal({"111 12/11/2026 10/11/2026 GS", "222 14/11/2026 10/11/2026 US"}, Campos(ds, "Campo8", "Campo5", "Campo12", "Campo11"))
+        Assert.Equal({300000D, 100D}, Numeros(ds, "Numero1"))
+        Assert.Equal({300000D, 700000D}, Numeros(ds, "Numero2"))
+        Assert.Equal("CENTRAL " & d.emp.Sucursal & " EN CARTERA Fecha Vencimiento  Emision B1 BANCO UNO CL1 PEREZ , ANA JUAN LIBRADOR 1 MAÑANA",
+                     Campos(ds, "Campo2", "Campo4", "Campo14", "Campo15", "Campo6", "Campo7", "Campo9", "Campo10", "Campo13", "Campo16", "Campo17")(0))
+        Dim cab As DataRow = ds.Tables("Cabecera").Rows(0)
+        Assert.Equal({"EMPRESA " & d.emp.Codigo, "GS GUARANIES", "VENCIMIENTO", "01/11/2026", "15/11/2026"}, {cab("Campo1"), cab("Campo2"), cab("Campo3"), cab("Campo12"), cab("Campo13")})
+    End Sub
+
+    <Fact>
+    Public Sub InfControlCargaMovimientosCaja_FacturasYFormasDeCadaIngreso()
+        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        d.Cobrar(c1, Dia, d.Vender(c1, Dia, 150000), "50000", d.Gs(d.Efe, "200.000"))
+        d.Cobrar(c2, Dia, d.Vender(c2, Dia, 100, moneda:=d.Dolar, cotizacion:=7000), "0", d.Gs(d.Efe, "700.000"))
+        d.Cobrar(c3, Dia, d.Vender(c3, Dia, 1000), "0", d.Gs(d.Efe, "1.000"))
+        d.Cobrar(c1, OtroDia, d.Vender(c1, OtroDia, 2000), "0", d.Gs(d.Efe, "2.000"))
+
+        Dim ds As DataSet = inf.infControlCargaMovimientosCaja("1", "2", "01/11/2026", "15/11/2026", d.emp.Moneda, "GUARANIES", "1", 0, 0,
+            " AND C.NUMEROCAJA BETWEEN '1' AND '2' AND CI.FECINGRESO" & EnRango, 0, 0, "MAÑANA", "MAÑANA", "")
+        Dim caja1 As String = "1 - COBRADOR " & d.emp.Cobrador, caja2 As String = "2 - COBRADOR " & d.emp.Cobrador
+        Assert.Equal({caja1 & " FC GS", caja1 & " EFE GS", caja2 & " FC US", caja2 & " EFE GS"}, Campos(ds, "Campo2", "Campo5", "Campo7"))
+        Assert.Equal({"10/11/2026 GS GUARANIES 1 MAÑANA"}, Campos(ds, "Campo1", "Campo3", "Campo4", "Campo8", "Campo9").Distinct())
+        Assert.Equal({1D, 2D, 1D, 2D}, Numeros(ds, "Numero10"))
+        Assert.Equal({150000D, 200000D, 100D, 700000D}, Numeros(ds, "Numero2"))
+        Assert.Equal({150000D, 200000D, 700000D, 700000D}, Numeros(ds, "Numero3"))
+        Assert.Equal({150000D, 200000D, 700000D, 700000D}, Numeros(ds, "Numero4"))
+        Assert.Equal({-50000D, -50000D, 0D, 0D}, Numeros(ds, "Numero7"))
+        Assert.Equal("ANAPEREZ", ds.Tables("Detalle").Rows(0)("Campo10"))    ' RTRIM drops the space the SQL adds after NOMBRE
+        Dim cab As DataRow = ds.Tables("Cabecera").Rows(0)
+        Assert.Equal({"01/11/2026", "15/11/2026", "1", "2", "GUARANIES"}, {cab("Campo2"), cab("Campo3"), cab("Campo4"), cab("Campo5"), cab("Campo6")})
+    End Sub
+
+    <Fact>
+    Public Sub InfControlCargaMovimientosIngresoEgreso_IngresosYEgresosVarios()
+        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        d.Ingresar(c1, Dia, "80000")
+        d.Ingresar(c1, Dia, "10", d.Dolar, "7000")
+        d.Egresar(c2, Dia, "30000")
+        d.Ingresar(c3, Dia, "5000")
+        d.Egresar(c1, OtroDia, "4000")
+
+        Dim ds As DataSet = inf.infControlCargaMovimientosIngresoEgreso("1", "2", "01/11/2026", "15/11/2026", d.emp.Moneda, "GUARANIES", "1", 0,
+            " AND C.NUMEROCAJA BETWEEN '1' AND '2' AND CI.FECINGRESO" & EnRango, " AND C.NUMEROCAJA BETWEEN '1' AND '2' AND CE.FECHAMOVIMIENTO" & EnRango, "", "", "MAÑANA", "MAÑANA")
+        Assert.Equal({"1", "1", "2"}, Campos(ds, "Campo2").Select(Function(c) c.Substring(0, 1)))
+        Assert.Equal({"I1 ALQUILER COBRADO GS ALQUILER", "I1 ALQUILER COBRADO US ALQUILER", "E1 LIMPIEZA GS ESCOBAS"}, Campos(ds, "Campo3", "Campo4", "Campo5", "Campo6"))
+        Assert.Equal({"10/11/2026 EFE EFECTIVO 1 MAÑANA"}, Campos(ds, "Campo1", "Campo7", "Campo8", "Campo9", "Campo10").Distinct())
+        Assert.Equal({80000D, 10D, 30000D}, Numeros(ds, "Numero3"))
+        Assert.Equal({80000D, 70000D, 30000D}, Numeros(ds, "Numero4"))
+        Assert.Equal({1D, 1D, 2D}, Numeros(ds, "Numero5"))
+        Assert.Equal({1D, 7000D, 1D}, Numeros(ds, "Numero2"))
+    End Sub
+End Class
