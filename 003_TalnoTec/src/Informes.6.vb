@@ -283,7 +283,7 @@ Partial Public Class Informes
                 row.Item("Numero1") = dr.Item("IMPORTE")
 
                 If codMoneda = dr.Item("CODMONEDA") Then
-                    row.Item("Numero2") = dr.Item("IMPORTEINFORME")
+                    row.Item("Numero2") = dr.Item("IMPORTE")
                 Else
                     row.Item("Numero2") = Math.Round((dr.Item("IMPORTEINFORME") / cotizacion), canDecimales)
                 End If
@@ -402,7 +402,7 @@ Partial Public Class Informes
                 row.Item("Numero1") = dr.Item("IMPORTE")
 
                 If codMoneda = dr.Item("CODMONEDA") Then
-                    row.Item("Numero2") = dr.Item("IMPORTEINFORME")
+                    row.Item("Numero2") = dr.Item("IMPORTE")
                 Else
                     row.Item("Numero2") = Math.Round((dr.Item("IMPORTEINFORME") / cotizacion), canDecimales)
                 End If

@@ -64,16 +64,20 @@ Public Class Egresos
         Try
             sql = ""
             sql = "INSERT INTO CAJAEGRESOS(CODEGRESO, CODTIPOEGRESO, NUMEROCUOTA, CODCOMPRA, NUMCAJA, IMPORTE, " & _
-                  "CODMONEDA, COTIZACION1, COTIZACION2, FECHAMOVIMIENTO, OBSERVACION, CODUSUARIO, CODEMPRESA, FECGRA, CODFORCOBRO, CODTURNO) " & _
+                  "CODMONEDA, COTIZACION1, COTIZACION2, FECHAMOVIMIENTO, OBSERVACION, CODUSUARIO, CODEMPRESA, FECGRA, CODFORCOBRO, CODTURNO, NUMAPERTURA) " & _
                   "VALUES(" & codEgreso & ", " & codTipoEgreso & ", " & NroCuota & ", " & CompraCosignada & ", " & numCaja & ", @IMPORTE, " & _
                   codMoneda & ", @COTIZACION1, @COTIZACION2, @FECHAMOVIMIENTO, " & _
-                  "@OBSERVACION, " & codUsuario & ", " & codEmpresa & ", GETDATE(), " & codForCobro & ", " & codTurno & ")"
+                  "@OBSERVACION, " & codUsuario & ", " & codEmpresa & ", GETDATE(), " & codForCobro & ", " & codTurno & ", " & _
+                  "(SELECT NUMAPERTURA FROM CAJAAPERTURA WHERE CODTURNO = @CODTURNO AND NUMCAJA = @NUMCAJA AND FECAPERTURA = @FECHAMOVIMIENTO))"
             comm.CommandText = sql
             comm.Parameters.AddWithValue("@IMPORTE", importe)
             comm.Parameters.AddWithValue("@COTIZACION1", cotizacion1)
             comm.Parameters.AddWithValue("@COTIZACION2", cotizacion2)
             comm.Parameters.AddWithValue("@FECHAMOVIMIENTO", fechaMovimiento)
             comm.Parameters.AddWithValue("@OBSERVACION", observacion)
+            ' The register's opening of that shift and day, which CierreCaja closes by.
+            comm.Parameters.AddWithValue("@CODTURNO", codTurno)
+            comm.Parameters.AddWithValue("@NUMCAJA", numCaja)
             comm.ExecuteNonQuery()
             ' The parameters are cleared before comm is handed to the audit call. comm still
             ' carries the connection and transaction, so the audit write can run inside the same

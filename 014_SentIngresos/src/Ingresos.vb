@@ -57,10 +57,11 @@ Public Class Ingresos
             ' FECGRA takes the server clock rather than the caller's date.
             sql = "INSERT INTO CAJAINGRESOS(CODINGRESO, TIPOINGRESO, CODTIPOEGRESO, CODUSUARIO, CODEMPRESA, NUMCAJA, CODMONEDA, " & _
                   "COTIZACION1, COTIZACION2, IMPORTE, FECINGRESO, FECGRA, OBSERVACION, CODFORCOBRO, " & _
-                  "CODTURNO) VALUES(" & codIngreso & ", 1, " & tipoEgreso & ", " & _
+                  "CODTURNO, NUMAPERTURA) VALUES(" & codIngreso & ", 1, " & tipoEgreso & ", " & _
                   codUsuario & ", " & codEmpresa & ", " & numCaja & ", " & codMoneda & ", @COTIZACION1, " & _
                   "@COTIZACION2, @IMPORTE, @FECINGRESO, GETDATE(), " & _
-                  "@OBSERVACION, " & codForCobro & ", " & codTurno & ")"
+                  "@OBSERVACION, " & codForCobro & ", " & codTurno & ", " & _
+                  "(SELECT NUMAPERTURA FROM CAJAAPERTURA WHERE CODTURNO = @CODTURNO AND NUMCAJA = @NUMCAJA AND FECAPERTURA = @FECINGRESO))"
 
             command.CommandText = sql
             ' Nothing strings are sent as empty strings. All five values go as text, so SQL
@@ -70,6 +71,9 @@ Public Class Ingresos
             command.Parameters.AddWithValue("@IMPORTE", If(importe, ""))
             command.Parameters.AddWithValue("@FECINGRESO", If(fechaIngreso, ""))
             command.Parameters.AddWithValue("@OBSERVACION", If(observacion, ""))
+            ' The register's opening of that shift and day, which CierreCaja closes by.
+            command.Parameters.AddWithValue("@CODTURNO", codTurno)
+            command.Parameters.AddWithValue("@NUMCAJA", numCaja)
             command.ExecuteNonQuery()
             ' The same command is handed to the audit call inside the transaction, so the
             ' insert's parameters are cleared first.

@@ -235,4 +235,78 @@ Public Class InformesCajaTests
         Assert.Equal({1D, 1D, 2D}, Numeros(ds, "Numero5"))
         Assert.Equal({1D, 7000D, 1D}, Numeros(ds, "Numero2"))
     End Sub
+
+    ' Register 1 opened, moved and closed on the day: its real balance and each movement of the closing.
+    Private Function DiaCerrado(ByVal numCaja As Long, ByVal fecha As String) As Long
+        Dim apertura As Long = d.Abrir(numCaja, fecha)
+        d.Ingresar(numCaja, fecha, "80000")
+        d.Egresar(numCaja, fecha, "30000")
+        d.Cobrar(numCaja, fecha, d.Vender(numCaja, fecha, 150000), "50000", d.Gs(d.Efe, "200.000"))
+        Return d.Cerrar(numCaja, fecha, apertura, "250.000")
+    End Function
+
+    <Fact>
+    Public Sub InfSaldoCaja_SaldoRealYMovimientosDeCadaCierre()
+        Dim c1 As Long = d.NuevaCaja("1"), c3 As Long = d.NuevaCaja("3")
+        Dim cierre As Long = DiaCerrado(c1, Dia)
+        DiaCerrado(c3, Dia)
+        d.Ingresar(c1, Dia, "9000")      ' after the closing: open
+
+        Dim ds As DataSet = inf.infSaldoCaja("1", "2", "01/11/2026", "15/11/2026", "", "", False, d.emp.Moneda, "GUARANIES", "1", 0,
+            " AND C.NUMEROCAJA BETWEEN '1' AND '2' AND CC.FECCIERRE" & EnRango, "", "", "MAÑANA", "MAÑANA", "")
+        Dim filas As DataRowCollection = ds.Tables("Detalle").Rows
+        Assert.Equal("SALDO REAL", filas(0)("Campo3"))
+        Assert.Equal({"SALDO REAL 250000 0", "ALQUILER COBRADO 80000 0", "EFECTIVO POR FACTURAS CONTADO  200000 0", "LIMPIEZA 0 30000", "VUELTO -50000 0"},
+                     filas.Cast(Of DataRow).Select(Function(f) f("Campo3") & " " & CDec(f("Numero2")).ToString("0") & " " & If(IsDBNull(f("Numero4")), 0D, CDec(f("Numero4"))).ToString("0")).OrderBy(Function(x) x.Replace("SALDO", " ")))
+        Assert.Equal({CStr(cierre) & " 1 - COBRADOR " & d.emp.Cobrador & " GUARANIES EFECTIVO 1 MAÑANA"}, Campos(ds, "Campo1", "Campo2", "Campo4", "Campo5", "Campo6", "Campo7").Distinct())
+        Assert.StartsWith("10/11/2026 ", CStr(filas(0)("Campo8")))
+        Assert.StartsWith("10/11/2026 ", CStr(filas(0)("Campo9")))
+        Assert.Equal({0D, 1D}, Numeros(ds, "Numero5").Distinct().OrderBy(Function(n) n))
+        Assert.Equal("01/11/2026", ds.Tables("Cabecera").Rows(0)("Campo2"))
+    End Sub
+
+    <Fact>
+    Public Sub InfResumenCobroContado_FormasYVueltoEnLaMonedaDelInforme()
+        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        d.Cobrar(c1, Dia, d.Vender(c1, Dia, 140000), "10000", d.Gs(d.Efe, "100.000"), d.Gs(d.Tar, "50.000"))
+        d.Cobrar(c2, Dia, d.Vender(c2, Dia, 140000), "0", {d.Efe, d.Dolar, "7.000", "20"})
+        d.Cobrar(c3, Dia, d.Vender(c3, Dia, 1000), "0", d.Gs(d.Efe, "1.000"))
+        d.Cobrar(c1, OtroDia, d.Vender(c1, OtroDia, 2000), "0", d.Gs(d.Efe, "2.000"))
+
+        ' In dollars at 7.000: amounts in guaraníes are converted, amounts in dollars stay as they are.
+        Dim ds As DataSet = inf.infResumenCobroContado("1", "2", "01/11/2026", "15/11/2026", d.Dolar, "DOLARES", "7000", 2,
+            " AND C.NUMEROCAJA BETWEEN '1' AND '2' AND CI.FECINGRESO" & EnRango, 1, "", "", "MAÑANA", "MAÑANA", "")
+        Dim caja1 As String = "1 - COBRADOR " & d.emp.Cobrador, caja2 As String = "2 - COBRADOR " & d.emp.Cobrador
+        Assert.Equal({caja1 & " EFE EFECTIVO GS GUARANIES  -10000 -1.43", caja1 & " EFE EFECTIVO GS GUARANIES  100000 14.29",
+                      caja1 & " TAR TARJETA VI VISA TAR 50000 7.14", caja2 & " EFE EFECTIVO US DOLARES  20 20.00"},
+                     ds.Tables("Detalle").Rows.Cast(Of DataRow).Select(Function(f) String.Join(" ", {2, 3, 4, 5, 6, 7}.Select(Function(n) CStr(f("Campo" & n)))) & " " &
+                         CDec(f("Numero1")).ToString("0", Globalization.CultureInfo.InvariantCulture) & " " & CDec(f("Numero2")).ToString("0.00", Globalization.CultureInfo.InvariantCulture)).OrderBy(Function(x) x, StringComparer.Ordinal))
+        Assert.Equal({"10/11/2026  1 MAÑANA"}, Campos(ds, "Campo1", "Campo10", "Campo11", "Campo12").Distinct())
+        Dim cab As DataRow = ds.Tables("Cabecera").Rows(0)
+        Assert.Equal({"DOLARES", "1", "2"}, {cab("Campo6"), cab("Campo4"), cab("Campo5")})
+        Assert.Equal(7000D, cab("Numero2"))
+    End Sub
+
+    <Fact>
+    Public Sub InfComposicionMoneda_TotalesPorCajaMonedaYOrigen()
+        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        d.Cobrar(c1, Dia, d.Vender(c1, Dia, 140000), "10000", d.Gs(d.Efe, "150.000"))
+        d.Ingresar(c1, Dia, "80000")
+        d.Ingresar(c1, Dia, "20000")
+        d.Ingresar(c1, Dia, "10", d.Dolar, "7000")
+        d.Egresar(c1, Dia, "30000")
+        d.Ingresar(c2, Dia, "5000")
+        d.Ingresar(c3, Dia, "6000")
+        d.Egresar(c1, OtroDia, "4000")
+
+        Dim ds As DataSet = inf.infComposicionMoneda("1", "2", "01/11/2026", "15/11/2026", d.Dolar, "DOLARES", "7000", 2,
+            " AND C.NUMEROCAJA BETWEEN '1' AND '2' AND CI.FECINGRESO" & EnRango, " AND C.NUMEROCAJA BETWEEN '1' AND '2' AND CE.FECHAMOVIMIENTO" & EnRango)
+        Dim caja1 As String = "1 - COBRADOR " & d.emp.Cobrador, caja2 As String = "2 - COBRADOR " & d.emp.Cobrador
+        Assert.Equal({caja1 & " 1 COBRO DE FACTURAS CONTADO GS", caja1 & " 2 INGRESOS GS", caja1 & " 3 EGRESOS GS", caja1 & " 4 VUELTO GS", caja1 & " 2 INGRESOS US", caja2 & " 2 INGRESOS GS"},
+                     Campos(ds, "Campo2", "Campo3", "Campo4", "Campo5"))
+        Assert.Equal({150000D, 100000D, -30000D, -10000D, 10D, 5000D}, Numeros(ds, "Numero1"))
+        Assert.Equal({21.43D, 14.29D, -4.29D, -1.43D, 10D, 0.71D}, Numeros(ds, "Numero2"))
+        Assert.Equal({"10/11/2026"}, Campos(ds, "Campo1").Distinct())
+        Assert.Equal("DOLARES", ds.Tables("Cabecera").Rows(0)("Campo6"))
+    End Sub
 End Class
