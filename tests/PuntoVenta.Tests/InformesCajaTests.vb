@@ -309,4 +309,129 @@ Public Class InformesCajaTests
         Assert.Equal({"10/11/2026"}, Campos(ds, "Campo1").Distinct())
         Assert.Equal("DOLARES", ds.Tables("Cabecera").Rows(0)("Campo6"))
     End Sub
+
+    ' Register 1's day: cash invoice paid in cash (with change) and by card, a credit sale, a cancelled sale,
+    ' an income and an expense; register 2 and another day outside. Returns the rows as "ORDEN NUMFORCOBRO importe".
+    Private Function DiaDeRendicion(ByVal c1 As Long, ByVal c2 As Long) As String()
+        d.Cobrar(c1, Dia, d.Vender(c1, Dia, 140000), "10000", d.Gs(d.Efe, "100.000"), d.Gs(d.Tar, "50.000"))
+        d.Vender(c1, Dia, 300000, modalidad:=1)
+        d.Vender(c1, Dia, 70000, estado:=1)
+        d.Ingresar(c1, Dia, "80000")
+        d.Egresar(c1, Dia, "30000")
+        d.Ingresar(c2, Dia, "5000")
+        d.Vender(c1, OtroDia, 1000, modalidad:=1)
+        Dim credito As String = "FC 001-001-" & CLng(Ejecutar("SELECT MAX(CODVENTA) FROM VENTAS WHERE MODALIDADPAGO = 1 AND CODEMPRESA = @p0 AND FECHAVENTA = CONVERT(DATETIME, @p1, 103)", d.emp.Codigo, Dia))
+        Dim anulada As String = "FC 001-001-" & CLng(Ejecutar("SELECT MAX(CODVENTA) FROM VENTAS WHERE ESTADO = 1 AND CODEMPRESA = @p0", d.emp.Codigo))
+        Return {"1 EFE -10000", "1 EFE 100000", "1 TAR 50000", "2 " & credito & " 300000", "3 " & anulada & " 70000", "4 I1 80000", "5 E1 30000"}
+    End Function
+
+    Private Shared Function Rendicion(ByVal ds As DataSet) As IEnumerable(Of String)
+        Return ds.Tables("Detalle").Rows.Cast(Of DataRow).Select(Function(f) CStr(f("Campo11") & " " & f("Campo3") & " " & CDec(f("Numero1")).ToString("0"))).OrderBy(Function(x) x, StringComparer.Ordinal)
+    End Function
+
+    <Fact>
+    Public Sub InfPlanillaRendicionCajaSinCerrar_MovimientosAbiertosYVentasDelDia()
+        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2")
+        Dim apertura As Long = d.Abrir(c1, Dia)
+        Dim esperado As String() = DiaDeRendicion(c1, c2)
+        d.Ingresar(c1, OtroDia, "6000")
+
+        Dim ds As DataSet = inf.infPlanillaRendicionCajaSinCerrar("1", Dia, "", d.emp.Moneda, "GUARANIES", "1", 0,
+            " AND C.NUMEROCAJA = '1' AND CI.FECINGRESO = CONVERT(DATETIME, '10/11/2026', 103) ", " AND C.NUMEROCAJA = '1' AND CE.FECHAMOVIMIENTO = CONVERT(DATETIME, '10/11/2026', 103) ",
+            " AND C.NUMEROCAJA = '1' AND V.FECHAVENTA = CONVERT(DATETIME, '10/11/2026', 103) ", "", "", "MAÑANA", "MAÑANA", CStr(apertura), " AND CA.NUMAPERTURA = " & apertura)
+        Assert.Equal(esperado, Rendicion(ds))
+        Dim filas As DataRow() = ds.Tables("Detalle").Rows.Cast(Of DataRow).ToArray()
+        Assert.Equal({"10/11/2026"}, Campos(ds, "Campo1").Distinct())
+        Assert.Equal("VENTAS POR FACTURA CRÉDITO " & esperado(3).Substring(2, esperado(3).Length - 9) & " - PEREZ ANA", filas.First(Function(f) f("Campo11") = "2")("Campo12") & " " & filas.First(Function(f) f("Campo11") = "2")("Campo4"))
+        Assert.Equal("VI VISA TAR", Campos(ds, "Campo5", "Campo6", "Campo7").Single(Function(c) c.EndsWith("TAR")))
+        Assert.Equal("EGRESOS VARIOS LIMPIEZA ESCOBAS 1 MAÑANA", filas.Single(Function(f) f("Campo11") = "5")("Campo12") & " " & Campos(ds, "Campo4", "Campo13", "Campo8", "Campo9").Single(Function(c) c.StartsWith("LIMPIEZA")))
+        Dim cab As DataRow = ds.Tables("Cabecera").Rows(0)
+        Assert.Equal({Dia, "1", CStr(apertura)}, {cab("Campo2"), cab("Campo4"), cab("Campo9")})
+    End Sub
+
+    <Fact>
+    Public Sub InfPlanillaRendicionCajaCerrada_MovimientosDelCierreYVentasDelDia()
+        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2")
+        Dim apertura As Long = d.Abrir(c1, Dia), apertura2 As Long = d.Abrir(c2, Dia)
+        Dim esperado As String() = DiaDeRendicion(c1, c2)
+        Dim cierre As Long = d.Cerrar(c1, Dia, apertura, "250.000")
+        d.Cerrar(c2, Dia, apertura2, "5.000")
+        Dim otra As Long = d.Abrir(c1, OtroDia)
+        d.Ingresar(c1, OtroDia, "6000")
+        d.Cerrar(c1, OtroDia, otra, "6.000")
+
+        Dim ds As DataSet = inf.infPlanillaRendicionCajaCerrada("1", Dia, "", d.emp.Moneda, "GUARANIES", "1", 0,
+            " AND C.NUMEROCAJA = '1' AND CC.FECCIERRE = CONVERT(DATETIME, '10/11/2026', 103) ", "", "", "MAÑANA", "MAÑANA", CStr(apertura),
+            " AND V.FECHAVENTA = CONVERT(DATETIME, '10/11/2026', 103) ", " AND CA.NUMAPERTURA = " & apertura)
+        Assert.Equal(esperado, Rendicion(ds))
+        Assert.Equal({CStr(cierre) & " 1 - COBRADOR " & d.emp.Cobrador & " 1 MAÑANA"}, Campos(ds, "Campo1", "Campo2", "Campo8", "Campo9").Distinct())
+        Assert.Equal("ESCOBAS", Campos(ds, "Campo13").Single(Function(c) c <> ""))
+        Assert.Equal({Dia, "1", CStr(apertura)}, {ds.Tables("Cabecera").Rows(0)("Campo2"), ds.Tables("Cabecera").Rows(0)("Campo4"), ds.Tables("Cabecera").Rows(0)("Campo9")})
+    End Sub
+
+    <Fact>
+    Public Sub InfRangoTotalConceptoCaja_TotalesPorConceptoDeCadaCaja()
+        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        d.Ingresar(c1, Dia, "80000")
+        d.Ingresar(c1, Dia, "20000")
+        d.Egresar(c1, Dia, "30000")
+        d.Cobrar(c1, Dia, d.Vender(c1, Dia, 150000), "50000", d.Gs(d.Efe, "200.000"))
+        d.Ingresar(c2, Dia, "5000")
+        d.Ingresar(c3, Dia, "6000")
+        d.Egresar(c1, OtroDia, "4000")
+
+        Dim ds As DataSet = inf.infRangoTotalConceptoCaja("1", "2", "01/11/2026", "15/11/2026", d.emp.Moneda, "GUARANIES", "1", 0, 0,
+            " AND C.NUMEROCAJA BETWEEN '1' AND '2' AND CI.FECINGRESO" & EnRango, " AND C.NUMEROCAJA BETWEEN '1' AND '2' AND CE.FECHAMOVIMIENTO" & EnRango, "", "", "MAÑANA", "MAÑANA", "", "")
+        Assert.Equal({"1 1 ALQUILER COBRADO 100000 0", "1 1 EFECTIVO POR FACTURAS CONTADO  -50000 0", "1 1 EFECTIVO POR FACTURAS CONTADO  200000 0", "1 2 LIMPIEZA 0 30000", "2 1 ALQUILER COBRADO 5000 0"},
+                     ds.Tables("Detalle").Rows.Cast(Of DataRow).Select(Function(f) CStr(f("Campo2")).Substring(0, 1) & " " & f("Campo1") & " " & f("Campo3") & " " &
+                         If(IsDBNull(f("Numero2")), 0D, CDec(f("Numero2"))).ToString("0") & " " & If(IsDBNull(f("Numero4")), 0D, CDec(f("Numero4"))).ToString("0")).OrderBy(Function(x) x, StringComparer.Ordinal))
+        Assert.Equal({"GS 1 MAÑANA"}, Campos(ds, "Campo4", "Campo5", "Campo6").Distinct())
+        Assert.Equal({"01/11/2026", "15/11/2026", "1", "2"}, {ds.Tables("Cabecera").Rows(0)("Campo2"), ds.Tables("Cabecera").Rows(0)("Campo3"), ds.Tables("Cabecera").Rows(0)("Campo4"), ds.Tables("Cabecera").Rows(0)("Campo5")})
+    End Sub
+
+    <Fact>
+    Public Sub InfArqueoCajaShop_TotalesDelTurno()
+        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2")
+        Dim apertura As Long = d.Abrir(c1, Dia)
+        ' The report counts cash income as payment form code 1.
+        d.Cobrar(c1, Dia, d.Vender(c1, Dia, 100000, descuento:=10000), "0", {1L, d.emp.Moneda, "1", "100.000"})
+        d.Cobrar(c1, Dia, d.Vender(c1, Dia, 50000), "0", d.Gs(d.Tar, "50.000"))
+        d.Vender(c1, Dia, 300000, modalidad:=1)
+        d.Vender(c1, Dia, 7000, estado:=1)
+        d.Vender(c1, OtroDia, 9000)
+        d.Vender(c2, Dia, 8000)
+        For Each dv As Object() In {New Object() {c1, Dia, 20000}, New Object() {c1, OtroDia, 3000}}
+            NuevoCodigo("DEVOLUCION", "CODDEVOLUCION", "INSERT INTO DEVOLUCION (CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, FECHADEVOLUCION, ESTADO, TOTALDEVOLUCION, NUMCAJA, CODTURNO) " &
+                        "VALUES (@p0, @p1, @p2, CONVERT(DATETIME, @p3, 103), 0, @p4, @p5, @p6)", d.emp.Codigo, d.emp.Sucursal, dv(1), dv(2), dv(0), d.Turno)
+        Next
+        d.Egresar(c1, Dia, "30000")
+        d.Egresar(c1, Dia, "5000")
+        d.Egresar(c2, Dia, "1000")
+        d.Ingresar(c1, Dia, "40000")
+        d.Cerrar(c1, Dia, apertura, "250.000")
+
+        Dim ds As DataSet = inf.infArqueoCajaShop("1", "1", Dia, Dia, d.emp.Moneda, "GUARANIES", "1", 0, 0,
+            " AND C.CODEMPRESA = " & d.emp.Codigo & " AND C.NUMEROCAJA = '1' AND T.NUMTURNO = '1' AND FECHAVENTA = CONVERT(DATETIME, '10/11/2026', 103) ", "1", "1", CStr(apertura))
+        Assert.Equal(1, ds.Tables("Detalle").Rows.Count)
+        ' cash and credit sales, discounts, card, returns, cash income, expenses, closing balance less the income counted as opening
+        Assert.Equal({150000D, 300000D, 10000D, 50000D, 20000D, 100000D, 35000D, 210000D}, Enumerable.Range(1, 8).Select(Function(n) CDec(ds.Tables("Detalle").Rows(0)("Numero" & n))))
+        Dim cab As DataRow = ds.Tables("Cabecera").Rows(0)
+        Assert.Equal({"EMPRESA " & d.emp.Codigo, Dia, "1", "GUARANIES", CStr(apertura), "1"}, {cab("Campo1"), cab("Campo2"), cab("Campo4"), cab("Campo6"), cab("Campo7"), cab("Campo8")})
+    End Sub
+
+    <Fact>
+    Public Sub InfListadoComprobanteAnulado_AnuladosDelRangoPorTipo()
+        Dim caja As New SentCaja.Caja
+        For Each a As Object() In {New Object() {"001-001-0000010", Dia, 1}, New Object() {"001-001-0000011", "12/11/2026", 0}, New Object() {"001-001-0000012", OtroDia, 0}}
+            Assert.True(caja.AnularComprobante(d.emp.Sucursal, d.Factura, CStr(a(0)), CStr(a(1)), d.Cliente, d.emp.Cobrador, CInt(a(2)), d.emp.Moneda, "1", "1", d.emp.Usuario, d.emp.Codigo))
+        Next
+
+        Dim ds As DataSet = inf.infListadoComprobanteAnulado(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DsInforme.xsd"), d.emp.Codigo, "EMPRESA", d.emp.Moneda,
+            "GS", "GUARANIES", 1D, "01/11/2026", "15/11/2026", "1", "9", 0, " AND CA.FECHACOMPROBANTE" & EnRango)
+        Assert.Equal({"RECIBO 12/11/2026 FC 001-001-0000011", "NOTA DE CREDITO 10/11/2026 FC 001-001-0000010"}, Campos(ds, "Campo1", "Campo2", "Campo3", "Campo4"))
+        Assert.Equal({d.emp.Cobrador & " COBRADOR " & d.emp.Cobrador & " CL1 PEREZ ANA"}, Campos(ds, "Campo5", "Campo6", "Campo7", "Campo8").Distinct())
+        Assert.Equal({0D, 0D}, Numeros(ds, "Numero1"))
+        Dim cab As DataRow = ds.Tables("Cabecera").Rows(0)
+        Assert.Equal({"EMPRESA", "GUARANIES", "01/11/2026", "15/11/2026", "1", "9"}, {cab("Campo1"), cab("Campo2"), cab("Campo3"), cab("Campo4"), cab("Campo7"), cab("Campo8")})
+    End Sub
 End Class
