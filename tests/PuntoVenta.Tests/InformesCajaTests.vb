@@ -1,6 +1,7 @@
 ' What the report tests share: an Informes of one company, master rows, and the Detalle columns read back.
-Friend Module InformesDatos
-    Friend Function NuevoInforme(ByVal emp As Empresa) As TalnoTec.Informes
+' A class, not a module, so its names never clash with other tests' helpers; the report tests inherit it.
+Public MustInherit Class InformesDatos
+    Friend Shared Function NuevoInforme(ByVal emp As Empresa) As TalnoTec.Informes
         Dim inf As New TalnoTec.Informes
         inf.empCodigo = emp.Codigo
         inf.empDescripcion = "EMPRESA " & emp.Codigo
@@ -8,52 +9,53 @@ Friend Module InformesDatos
     End Function
 
     ' The given columns of each Detalle row, joined by a space (a null column as "").
-    Friend Function Campos(ByVal ds As DataSet, ByVal ParamArray columnas() As String) As String()
+    Friend Shared Function Campos(ByVal ds As DataSet, ByVal ParamArray columnas() As String) As String()
         Return ds.Tables("Detalle").Rows.Cast(Of DataRow).Select(
             Function(f) String.Join(" ", columnas.Select(Function(c) If(IsDBNull(f(c)), "", CStr(f(c)))))).ToArray()
     End Function
 
     ' The given numeric column of each Detalle row (a null one as 0).
-    Friend Function Numeros(ByVal ds As DataSet, ByVal columna As String) As Decimal()
+    Friend Shared Function Numeros(ByVal ds As DataSet, ByVal columna As String) As Decimal()
         Return ds.Tables("Detalle").Rows.Cast(Of DataRow).Select(Function(f) If(IsDBNull(f(columna)), 0D, CDec(f(columna)))).ToArray()
     End Function
 
     ' Inserts a row whose first value (@p0) is the table's next code, and returns that code.
-    Friend Function NuevoCodigo(ByVal tabla As String, ByVal campo As String, ByVal sql As String, ByVal ParamArray valores() As Object) As Long
+    Friend Shared Function NuevoCodigo(ByVal tabla As String, ByVal campo As String, ByVal sql As String, ByVal ParamArray valores() As Object) As Long
         Dim codigo As Long = Nuevo(tabla, campo)
         Ejecutar(sql, New Object() {codigo}.Concat(valores).ToArray())
         Return codigo
     End Function
 
-    Friend Function NuevaCuenta(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String) As Long
+    Friend Shared Function NuevaCuenta(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String) As Long
         Return NuevoCodigo("PLANCUENTAS", "CODPLANCUENTA", "INSERT INTO PLANCUENTAS (CODPLANCUENTA, CODEMPRESA, NUMPLANCUENTA, DESPLANCUENTA) VALUES (@p0, @p1, @p2, @p3)",
                            emp.Codigo, numero, descripcion)
     End Function
 
-    Friend Function NuevoTipoEgreso(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String, ByVal prioridad As Integer, ByVal cuenta As Long) As Long
+    Friend Shared Function NuevoTipoEgreso(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String, ByVal prioridad As Integer, ByVal cuenta As Long) As Long
         Return NuevoCodigo("TIPOEGRESO", "CODTIPOEGRESO", "INSERT INTO TIPOEGRESO (CODTIPOEGRESO, CODEMPRESA, NUMTIPOEGRESO, DESTIPOEGRESO, PRIORIDAD, CODPLANCUENTA, CODUSUARIO, FECGRA) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, GETDATE())",
                            emp.Codigo, numero, descripcion, prioridad, If(cuenta = 0, CObj(DBNull.Value), cuenta), emp.Usuario)
     End Function
 
-    Friend Function NuevaMoneda(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String, ByVal simbolo As String, ByVal decimales As Integer, ByVal prioridad As Integer) As Long
+    Friend Shared Function NuevaMoneda(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String, ByVal simbolo As String, ByVal decimales As Integer, ByVal prioridad As Integer) As Long
         Return NuevoCodigo("MONEDA", "CODMONEDA", "INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, SIMBOLO, DECIMALES, PRIORIDAD) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
                            emp.Codigo, numero, descripcion, simbolo, decimales, prioridad)
     End Function
 
-    Friend Function NuevaFormaCobro(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String) As Long
+    Friend Shared Function NuevaFormaCobro(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String) As Long
         Return NuevoCodigo("TIPOFORMACOBRO", "CODFORCOBRO", "INSERT INTO TIPOFORMACOBRO (CODFORCOBRO, CODEMPRESA, NUMFORCOBRO, DESFORCOBRO, FECGRA) VALUES (@p0, @p1, @p2, @p3, GETDATE())",
                            emp.Codigo, numero, descripcion)
     End Function
 
-    Friend Function NuevoTurno(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String) As Long
+    Friend Shared Function NuevoTurno(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String) As Long
         Return NuevoCodigo("TURNO", "CODTURNO", "INSERT INTO TURNO (CODTURNO, CODEMPRESA, NUMTURNO, DESTURNO, INDICE) VALUES (@p0, @p1, @p2, @p3, 1)",
                            emp.Codigo, numero, descripcion)
     End Function
-End Module
+End Class
 
 ' One company's registers for a day, with the master rows they need; openings, income, expenses,
 ' payments of cash invoices and closings go through the project's own classes.
 Friend Class DiaCaja
+    Inherits InformesDatos
     Friend Const Dia As String = "10/11/2026"
     Friend Const OtroDia As String = "20/11/2026"
     Friend Const EnRango As String = " BETWEEN CONVERT(DATETIME, '01/11/2026', 103) AND CONVERT(DATETIME, '15/11/2026', 103) "
@@ -171,6 +173,7 @@ End Class
 ' Cash-register reports (003 Informes) on a day of registers 1 and 2, with register 3 and another day outside
 ' the range the caller's conditions ask for.
 Public Class InformesCajaTests
+    Inherits InformesDatos
     Private ReadOnly d As New DiaCaja
     Private ReadOnly inf As TalnoTec.Informes = d.Informe()
     Private Const Dia As String = DiaCaja.Dia, OtroDia As String = DiaCaja.OtroDia, EnRango As String = DiaCaja.EnRango
@@ -185,6 +188,9 @@ Public Class InformesCajaTests
         Dim ds As DataSet = inf.InfCajaChequesRecibidos("", "", "", "", "", "", "", "", "01/11/2026", "15/11/2026", "", "", "", "", "", "", "", "", "", "", "", "",
             d.emp.Moneda, "GS", "GUARANIES", 1D, 0, " AND CR.FECHAVCTO" & EnRango, "", "vencimiento", "", "CR.FECHAVCTO", "", "", "MAÑANA", "MAÑANA")
         Assert.Equal({"111 12/11/2026 10/11/2026 GS", "222 14/11/2026 10/11/2026 US"}, Campos(ds, "Campo8", "Campo5", "Campo12", "Campo11"))
+        Dim porFecha As DataSet = d.Informe().InfCajaChequesRecibidos("", "", "", "", "", "", "", "", "01/11/2026", "15/11/2026", "", "", "", "", "", "", "", "", "", "", "", "",
+            d.emp.Moneda, "GS", "GUARANIES", 1D, 0, " AND CR.FECHAVCTO" & EnRango, "", "fecha", " DESC", "I.FECINGRESO", "", "", "MAÑANA", "MAÑANA")
+        Assert.Equal({"222 10/11/2026 14/11/2026 Fecha Movimiento  Vcto.", "111 10/11/2026 12/11/2026 Fecha Movimiento  Vcto."}, Campos(porFecha, "Campo8", "Campo5", "Campo12", "Campo14", "Campo15"))
         Assert.Equal({300000D, 100D}, Numeros(ds, "Numero1"))
         Assert.Equal({300000D, 700000D}, Numeros(ds, "Numero2"))
         Assert.Equal("CENTRAL " & d.emp.Sucursal & " EN CARTERA Fecha Vencimiento  Emision B1 BANCO UNO CL1 PEREZ , ANA JUAN LIBRADOR 1 MAÑANA",
@@ -247,18 +253,23 @@ Public Class InformesCajaTests
 
     <Fact>
     Public Sub InfSaldoCaja_SaldoRealYMovimientosDeCadaCierre()
-        Dim c1 As Long = d.NuevaCaja("1"), c3 As Long = d.NuevaCaja("3")
-        Dim cierre As Long = DiaCerrado(c1, Dia)
+        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        Dim cierre1 As Long = DiaCerrado(c1, Dia), cierre2 As Long = DiaCerrado(c2, Dia)
         DiaCerrado(c3, Dia)
-        d.Ingresar(c1, Dia, "9000")      ' after the closing: open
+        DiaCerrado(c1, OtroDia)
+        d.Ingresar(c2, Dia, "9000")      ' after the closing: still open
 
         Dim ds As DataSet = inf.infSaldoCaja("1", "2", "01/11/2026", "15/11/2026", "", "", False, d.emp.Moneda, "GUARANIES", "1", 0,
             " AND C.NUMEROCAJA BETWEEN '1' AND '2' AND CC.FECCIERRE" & EnRango, "", "", "MAÑANA", "MAÑANA", "")
-        Dim filas As DataRowCollection = ds.Tables("Detalle").Rows
-        Assert.Equal("SALDO REAL", filas(0)("Campo3"))
-        Assert.Equal({"SALDO REAL 250000 0", "ALQUILER COBRADO 80000 0", "EFECTIVO POR FACTURAS CONTADO  200000 0", "LIMPIEZA 0 30000", "VUELTO -50000 0"},
-                     filas.Cast(Of DataRow).Select(Function(f) f("Campo3") & " " & CDec(f("Numero2")).ToString("0") & " " & If(IsDBNull(f("Numero4")), 0D, CDec(f("Numero4"))).ToString("0")).OrderBy(Function(x) x.Replace("SALDO", " ")))
-        Assert.Equal({CStr(cierre) & " 1 - COBRADOR " & d.emp.Cobrador & " GUARANIES EFECTIVO 1 MAÑANA"}, Campos(ds, "Campo1", "Campo2", "Campo4", "Campo5", "Campo6", "Campo7").Distinct())
+        Dim filas As DataRow() = ds.Tables("Detalle").Rows.Cast(Of DataRow).ToArray()
+        Assert.Equal({CStr(cierre1), CStr(cierre2)}, filas.Select(Function(f) CStr(f("Campo1"))).Distinct())
+        For Each cierre As IGrouping(Of String, DataRow) In filas.GroupBy(Function(f) CStr(f("Campo1")))
+            Assert.Equal("SALDO REAL", cierre.First()("Campo3"))     ' the real balance heads each closing
+            Assert.Equal({"SALDO REAL 250000 0", "ALQUILER COBRADO 80000 0", "EFECTIVO POR FACTURAS CONTADO  200000 0", "LIMPIEZA 0 30000", "VUELTO -50000 0"},
+                         cierre.Select(Function(f) CStr(f("Campo3") & " " & CDec(f("Numero2")).ToString("0") & " " & If(IsDBNull(f("Numero4")), 0D, CDec(f("Numero4"))).ToString("0"))).OrderBy(Function(x) x.Replace("SALDO", " ")))
+        Next
+        Assert.Equal({CStr(cierre1) & " 1 - COBRADOR " & d.emp.Cobrador & " GUARANIES EFECTIVO 1 MAÑANA", CStr(cierre2) & " 2 - COBRADOR " & d.emp.Cobrador & " GUARANIES EFECTIVO 1 MAÑANA"},
+                     Campos(ds, "Campo1", "Campo2", "Campo4", "Campo5", "Campo6", "Campo7").Distinct())
         Assert.StartsWith("10/11/2026 ", CStr(filas(0)("Campo8")))
         Assert.StartsWith("10/11/2026 ", CStr(filas(0)("Campo9")))
         Assert.Equal({0D, 1D}, Numeros(ds, "Numero5").Distinct().OrderBy(Function(n) n))

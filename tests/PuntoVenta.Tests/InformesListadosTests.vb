@@ -1,6 +1,7 @@
 ' Listings of master data (003 Informes): each report lists the rows of its company only, and where
 ' it takes a tipo, 1 orders by the zero-padded number and anything else by the code as text.
 Public Class InformesListadosTests
+    Inherits InformesDatos
     Private ReadOnly emp As New Empresa
     Private ReadOnly inf As TalnoTec.Informes = NuevoInforme(emp)
 
