@@ -60,8 +60,8 @@ public sealed class Parser
     {
         SkipSemis();
         var x = Next();
-        if (x.Kind == K.Group && x.Items!.Count > 0 && (x.Items[0].Is("SELECT") || x.Items[0].Is("WITH")))
-        { p--; return new SqlStmt { Toks = Sql("(") }; }        // (SELECT ...): a query in parentheses
+        // "(SELECT ...)" as a statement: SQL Server runs the query inside the parentheses.
+        if (x.Kind == K.Group && x.Items!.Count > 0 && x.Items[0].Is("SELECT") && Parse(x.Items) is [var inner]) return inner;
         if (x.Kind != K.Word) throw new TSqlError(102, $"Incorrect syntax near '{x.Text}'.");
         switch (x.U)
         {
