@@ -240,6 +240,8 @@ Public Class InformesCajaTests
         Assert.Equal({80000D, 70000D, 30000D}, Numeros(ds, "Numero4"))
         Assert.Equal({1D, 1D, 2D}, Numeros(ds, "Numero5"))
         Assert.Equal({1D, 7000D, 1D}, Numeros(ds, "Numero2"))
+        Dim cab As DataRow = ds.Tables("Cabecera").Rows(0)
+        Assert.Equal({"EMPRESA " & d.emp.Codigo, "01/11/2026", "15/11/2026", "1", "2", "GUARANIES", "MAÑANA"}, {1, 2, 3, 4, 5, 6, 7}.Select(Function(n) CStr(cab("Campo" & n))))
     End Sub
 
     ' Register 1 opened, moved and closed on the day: its real balance and each movement of the closing.

@@ -68,9 +68,11 @@ Public Class InformesListadosTests
         Ejecutar("INSERT INTO COBRADOR (CODCOBRADOR, NUMCOBRADOR, DESCOBRADOR, CODEMPRESA, USUARIO) VALUES (@p0, '10', 'JUAN', @p1, @p2)", Nuevo("COBRADOR", "CODCOBRADOR"), emp.Codigo, emp.Usuario)
         Ejecutar("INSERT INTO COBRADOR (CODCOBRADOR, NUMCOBRADOR, DESCOBRADOR, CODEMPRESA) VALUES (@p0, '9', 'PEDRO', @p1)", Nuevo("COBRADOR", "CODCOBRADOR"), emp.Codigo)
         OrdenPorTipo(AddressOf inf.infCobrador)
-        Dim filas As DataRowCollection = inf.infCobrador(1).Tables("Detalle").Rows
+        Dim ds As DataSet = inf.infCobrador(1)
+        Dim filas As DataRowCollection = ds.Tables("Detalle").Rows
         Assert.Equal({"PEDRO", ""}, {filas(0)("Campo2"), filas(0)("Campo3")})
         Assert.Equal({"JUAN", "USUARIO " & emp.Usuario}, {filas(1)("Campo2"), filas(1)("Campo3")})
+        Assert.Equal("EMPRESA " & emp.Codigo, ds.Tables("Cabecera").Rows(0)("Campo1"))
     End Sub
 
     <Fact>
@@ -114,7 +116,9 @@ Public Class InformesListadosTests
         Assert.True(tc.Insertar("10", "FACTURA CONTADO", "0", "1", "1", "0", "1", "0", "0", "0", "0", "0", CStr(cuenta), emp.Usuario, emp.Codigo, "0", 0))
         Assert.True(tc.Insertar("9", "NOTA DE CREDITO", "1", "0", "0", "1", "0", "0", "0", "1", "1", "1", "", emp.Usuario, emp.Codigo, "0", 0))
         OrdenPorTipo(AddressOf inf.infTipoComprobante)
-        Dim filas As DataRowCollection = inf.infTipoComprobante(0).Tables("Detalle").Rows
+        Dim ds As DataSet = inf.infTipoComprobante(0)
+        Dim filas As DataRowCollection = ds.Tables("Detalle").Rows
+        Assert.Equal("EMPRESA " & emp.Codigo, ds.Tables("Cabecera").Rows(0)("Campo1"))
         Dim marcas = Function(f As DataRow) String.Join("", {3, 6, 7, 8, 9, 10, 11, 12}.Select(Function(n) CStr(f("Campo" & n))))
         Assert.Equal("FACTURA CONTADO", filas(0)("Campo2"))
         Assert.Equal(" XX X   ", marcas(filas(0)))
@@ -146,6 +150,8 @@ Public Class InformesListadosTests
         NuevoTurno(emp, "10", "NOCHE")
         NuevoTurno(emp, "9", "MAÑANA")
         OrdenPorTipo(AddressOf inf.infTurno)
-        Assert.Equal({"MAÑANA", "NOCHE"}, Campos(inf.infTurno(1), "Campo2"))
+        Dim ds As DataSet = inf.infTurno(1)
+        Assert.Equal({"MAÑANA", "NOCHE"}, Campos(ds, "Campo2"))
+        Assert.Equal("EMPRESA " & emp.Codigo, ds.Tables("Cabecera").Rows(0)("Campo1"))
     End Sub
 End Class
