@@ -244,7 +244,7 @@ Public Class InformesCajaTests
         Assert.Equal({"EMPRESA " & d.emp.Codigo, "01/11/2026", "15/11/2026", "1", "2", "GUARANIES", "MAÑANA"}, {1, 2, 3, 4, 5, 6, 7}.Select(Function(n) CStr(cab("Campo" & n))))
     End Sub
 
-    ' Register 1 opened, moved and closed on the day: its real balance and each movement of the closing.
+    ' A register opened, moved (income, expense, a cash invoice paid with change) and closed on a day; returns NUMCIERRE.
     Private Function DiaCerrado(ByVal numCaja As Long, ByVal fecha As String) As Long
         Dim apertura As Long = d.Abrir(numCaja, fecha)
         d.Ingresar(numCaja, fecha, "80000")
