@@ -10,8 +10,8 @@ Public Class CierreCajaTests
         Ejecutar("UPDATE MONEDA SET NUMMONEDA = 'GS' WHERE CODMONEDA = @p0", emp.Moneda)
     End Sub
 
-    ' Cash movements of the opening (an income of a type with PRIORIDAD, an expense). 013 and 014 leave
-    ' NUMAPERTURA empty, so the test writes them itself.
+    ' Cash movements of the opening (an income of a type with PRIORIDAD, an expense), written directly:
+    ' 013 and 014 link a movement only to an opening of the movement's own day, and these fall on later days too.
     Private Function Ingreso(ByVal caja As Long, ByVal apertura As Long, ByVal prioridad As Integer, ByVal forma As Long, ByVal importe As Decimal, ByVal fecha As String) As Long
         Dim tipo As Long = Nuevo("TIPOEGRESO", "CODTIPOEGRESO")
         Ejecutar("INSERT INTO TIPOEGRESO (CODTIPOEGRESO, CODEMPRESA, DESTIPOEGRESO, PRIORIDAD) VALUES (@p0, @p1, 'FONDO', @p2)", tipo, emp.Codigo, prioridad)
