@@ -290,7 +290,7 @@ Partial Public Class Informes
                 row.Item("Campo10") = "( OPERADOR :" & dtRecibo.Rows(i)("USUARIO") & " )"
                 Dim fechaVta As Date = dtRecibo.Rows(i)("FECHACOBRO")
                 row.Item("Campo5") = fechaVta.Day & "                        " & _
-                textomes(fechaVta.Month).ToUpper & "                       " & CStr(fechaVta).Substring(8, 2)
+                textomes(fechaVta.Month).ToUpper & "                       " & Format(fechaVta, "yy")
                 row.Item("Campo6") = dtRecibo.Rows(i)("CLIENTE") & " ( " & dtRecibo.Rows(i)("NUMCLIENTE") & " )"
                 row.Item("Campo9") = Global.Funcion.Funcion.NumeroaLetras(CDec(dtRecibo.Rows(i)("IMPORTERECIBO"))) & ".------"
                 row.Item("Numero9") = dtRecibo.Rows(i)("IMPORTERECIBO")
