@@ -4,7 +4,7 @@ Public Class InformesVentasTests
     Private ReadOnly emp As New Empresa
     Private ReadOnly venta As New SentVentas.Ventas
     Private ReadOnly cliente, comprobante, recibo, vendedor, producto, caja, turno As Long
-    Private ReadOnly efe, che, vale, banco As Long
+    Private ReadOnly efe, che, vale, banco, estadoCheque As Long
     Private Const Ip As String = "PC1"
     Private Const Dia As String = "10/11/2026"
     Private ReadOnly fecha As New Date(2026, 11, 10)
@@ -42,6 +42,8 @@ Public Class InformesVentasTests
         banco = Nuevo("BANCO", "CODBANCO")
         Ejecutar("INSERT INTO BANCO (CODBANCO, NUMBANCO, DESBANCO) VALUES (@p0, 'B1', 'BANCO UNO')", banco)
         Ejecutar("UPDATE MONEDA SET NUMMONEDA = 'GS' WHERE CODMONEDA = @p0", emp.Moneda)
+        estadoCheque = Nuevo("ESTADOCHEQUE", "CODESTADO")
+        Ejecutar("INSERT INTO ESTADOCHEQUE (CODESTADO, CODEMPRESA, NUMESTADO, DESESTADO) VALUES (@p0, @p1, '0', 'EN CARTERA')", estadoCheque, emp.Codigo)
     End Sub
 
     Private Function Informe() As TalnoTec.Informes
@@ -355,9 +357,10 @@ Public Class InformesVentasTests
         Return cod
     End Function
 
-    ' A wholesale-screen sale at box C1, shift T1 and the given opening: cash (paid in EFE) or credit.
+    ' A wholesale-screen sale at box C1, shift T1 and the given opening: cash, paid in the form cobro
+    ' (a cheque of ACME S.A. for che), or on credit when cobro is 0.
     Private Function VentaCaja(ByVal dia As Date, ByVal prod As Long, ByVal cantidad As String, ByVal precio As String, ByVal total As String, _
-            ByVal credito As Boolean, ByVal apertura As Long) As Long
+            ByVal cobro As Long, ByVal apertura As Long) As Long
         Dim lineas As DataTable = Tabla("Cantidad", "PrecioVentaBruto", "PrecioVentaNeto", "PrecioVentaLista", "CostoPromedio", "UltimoCosto", _
             "PorIva", "PorDesc", "PorcenComi", "Exenta", "Gravada", "CodProducto", "CodMonedaProducto")
         lineas.Rows.Add(cantidad, precio, precio, precio, "4.000", "4.100", "0", "0", "0", total, "0", prod, emp.Moneda)
@@ -365,10 +368,12 @@ Public Class InformesVentasTests
         formas.Columns("LINEA").DataType = GetType(Integer)
         formas.PrimaryKey = {formas.Columns("LINEA")}
         Dim cuotas As DataTable = Tabla("CUOTA", "Importe", "VENCIMIENTO")
-        If credito Then cuotas.Rows.Add("1", total, dia.AddMonths(1).ToShortDateString()) Else formas.Rows.Add(1, efe, emp.Moneda, "1", "1", total)
+        Dim cheques As DataTable = Tabla("linea", "CODBANCO", "CODESTADO", "VENCIMIENTO", "NUMERO", "LIBRADOR")
+        If cobro = 0 Then cuotas.Rows.Add("1", total, dia.AddMonths(1).ToShortDateString()) Else formas.Rows.Add(1, cobro, emp.Moneda, "1", "1", total)
+        If cobro = che Then cheques.Rows.Add(1, banco, estadoCheque, dia.AddDays(10).ToShortDateString(), "000777", "ACME S.A.")
         Return venta.Insertar_Mayorista(emp.Moneda, emp.Usuario, emp.Codigo, CInt(emp.Sucursal), "001", cliente, CInt(comprobante), "", "", dia, _
-            "1", "1", total.Replace(".", ""), "0", "0", "0", "0", CInt(vendedor), 0, "1", lineas, cuotas, If(credito, "1", "0"), "", Ip, caja, "0", _
-            formas, Tabla("linea"), Tabla("linea"), Tabla("linea"), New DataTable, turno, "0", "0", apertura, "001", "002", "", 0, 0, 0, "0")
+            "1", "1", total.Replace(".", ""), "0", "0", "0", "0", CInt(vendedor), 0, "1", lineas, cuotas, If(cobro = 0, "1", "0"), "", Ip, caja, "0", _
+            formas, cheques, Tabla("linea"), Tabla("linea"), New DataTable, turno, "0", "0", apertura, "001", "002", "", 0, 0, 0, "0")
     End Function
 
     Private Sub CierreMedidor(ByVal dia As Date, ByVal medidor As Long, ByVal lectura As String)
@@ -378,23 +383,31 @@ Public Class InformesVentasTests
     End Sub
 
     ' A fuel-station day at box C1, shift T1: pump M1 (diesel, 1.000 l in stock) read 1.000 at the
-    ' day before's closing and 1.100 now; 30 l sold cash and 20 l on credit at 5.000; 2 cans of oil
-    ' and the last 10 l of petrol sold cash; a 15.000 expense; 150.000 cash counted at the closing.
-    ' The count for that day.
+    ' day before's closing and 1.100 now; 30 l sold cash (5 of them returned) and 20 l on credit at
+    ' 5.000; 2 cans of oil paid by cheque, the last 10 l of petrol and 3 soft drinks in cash; a
+    ' 15.000 expense; 150.000 cash counted at the closing. The count for that day.
     Private Function Arqueo(ByVal dia As Date) As DataSet
         Dim diesel As Long = NuevoProducto("001", "DIESEL", 1000D)
         Dim aceite As Long = NuevoProducto("002", "ACEITE", 50D)
         Dim nafta As Long = NuevoProducto("001", "NAFTA", 10D)
+        Dim gaseosa As Long = NuevoProducto("005", "GASEOSA", 24D)
         Dim medidor As Long = Nuevo("MEDIDORES", "CODMEDIDOR")
         Ejecutar("INSERT INTO MEDIDORES (CODMEDIDOR, NUMMEDIDOR, DESMEDIDOR, CODPRODUCTO, ACTIVO) VALUES (@p0, 'M1', 'PICO ACTUAL', @p1, 1)", medidor, diesel)
         Ejecutar("INSERT INTO MEDIDORESDETALLE (CODMEDIDOR, NUMMEDIDOR, DESMEDIDOR, CODPRODUCTO, FECHADESDE) VALUES (@p0, 'M1', 'PICO 2026', @p1, '1/1/2026')", medidor, diesel)
         Dim apertura As Long = Nuevo("CAJAAPERTURA", "NUMAPERTURA")
         Ejecutar("INSERT INTO CAJAAPERTURA (NUMAPERTURA, NUMCAJA, CODEMPRESA, CODTURNO, FECAPERTURA) VALUES (@p0, @p1, @p2, @p3, @p4)", apertura, caja, emp.Codigo, turno, dia)
         CierreMedidor(dia.AddDays(-1), medidor, "1.000")
-        Assert.NotEqual(0L, VentaCaja(dia, diesel, "30", "5.000", "150.000", False, apertura))
-        Assert.NotEqual(0L, VentaCaja(dia, diesel, "20", "5.000", "100.000", True, apertura))
-        Assert.NotEqual(0L, VentaCaja(dia, aceite, "2", "20.000", "40.000", False, apertura))
-        Assert.NotEqual(0L, VentaCaja(dia, nafta, "10", "6.000", "60.000", False, apertura))
+        Dim vendida As Long = VentaCaja(dia, diesel, "30", "5.000", "150.000", efe, apertura)
+        Assert.NotEqual(0L, vendida)
+        Assert.NotEqual(0L, VentaCaja(dia, diesel, "20", "5.000", "100.000", 0, apertura))
+        Assert.NotEqual(0L, VentaCaja(dia, aceite, "2", "20.000", "40.000", che, apertura))
+        Assert.NotEqual(0L, VentaCaja(dia, nafta, "10", "6.000", "60.000", efe, apertura))
+        Assert.NotEqual(0L, VentaCaja(dia, gaseosa, "3", "5.000", "15.000", efe, apertura))
+        ' 5 l of the cash diesel come back (no class of the project records returns).
+        Dim devolucion As Long = Nuevo("DEVOLUCION", "CODDEVOLUCION")
+        Ejecutar("INSERT INTO DEVOLUCION (CODDEVOLUCION, CODEMPRESA, CODSUCURSAL, FECHADEVOLUCION, CODVENTA, COTIZACION1, ESTADO, TOTALDEVOLUCION, NUMCAJA, CODTURNO, NUMAPERTURA) " & _
+            "VALUES (@p0, @p1, @p2, @p3, @p4, 1, 0, 25000, @p5, @p6, @p7)", devolucion, emp.Codigo, emp.Sucursal, dia, vendida, caja, turno, apertura)
+        Ejecutar("INSERT INTO DEVOLUCIONDETALLE (CODDEVOLUCION, CODPRODUCTO, CANTIDADDEVUELTA, PRECIOBRUTO, IMPORTELINEA) VALUES (@p0, @p1, 5, 5000, 25000)", devolucion, diesel)
         Dim tipoEgreso As Long = Nuevo("TIPOEGRESO", "CODTIPOEGRESO")
         Ejecutar("INSERT INTO TIPOEGRESO (CODTIPOEGRESO, CODEMPRESA, NUMTIPOEGRESO, DESTIPOEGRESO) VALUES (@p0, @p1, 'G1', 'LIMPIEZA')", tipoEgreso, emp.Codigo)
         Assert.True(New SentEgresos.Egresos().Insertar(tipoEgreso, 0, 0, caja, "15000", emp.Moneda, "1", "1", dia.ToShortDateString(), "BALDES", emp.Usuario, emp.Codigo, efe, turno))
@@ -424,8 +437,13 @@ Public Class InformesVentasTests
         Assert.Equal(1000D, CDec(surtidor("Numero2")))
         Assert.Equal(5000D, CDec(surtidor("Numero3")))
         Assert.Equal(0D, CDec(surtidor("Numero10")))
-        Assert.Equal(20D, CDec(surtidor("Numero20")))
+        Assert.Equal(25D, CDec(surtidor("Numero20")))
         Assert.Equal(30D, CDec(surtidor("Numero21")))
+        Dim devuelto As DataRow = Una(t, "Campo3 = '1'")
+        Assert.Equal("DIESEL", devuelto("Campo1"))
+        Assert.Equal(5D, CDec(devuelto("Numero1")))
+        Assert.Equal(25000D, CDec(devuelto("Numero2")))
+        Assert.Equal(5000D, CDec(devuelto("Numero3")))
         ' Fuel in stock: 100 l through the pump, 20 of them on credit; petrol sold out is left out.
         Dim diesel As DataRow = Una(t, "Campo3 = '2'")
         Assert.Equal("DIESEL", diesel("Campo1"))
@@ -441,20 +459,32 @@ Public Class InformesVentasTests
         Assert.Equal(2D, CDec(aceite("Numero2")))
         Assert.Equal(20000D, CDec(aceite("Numero3")))
         Assert.Equal(40000D, CDec(aceite("Numero6")))
+        Dim otro As DataRow = Una(t, "Campo3 = '8'")
+        Assert.Equal("GASEOSA", otro("Campo1"))
+        Assert.Equal(3D, CDec(otro("Numero2")))
+        Assert.Equal(15000D, CDec(otro("Numero6")))
         Dim gasto As DataRow = Una(t, "Campo3 = '5'")
         Assert.Equal("LIMPIEZA", gasto("Campo5"))
         Assert.Equal("BALDES", gasto("Campo7"))
         Assert.Equal(15000D, CDec(gasto("Numero7")))
+        Dim cheque As DataRow = Una(t, "Campo3 = '6'")
+        Assert.Equal("ACME S.A.", cheque("Campo1"))
+        Assert.Equal("000777", cheque("Campo2"))
+        Assert.Equal("BANCO UNO", cheque("Campo4"))
+        Assert.Equal(40000D, CDec(cheque("Numero8")))
         Dim saldo As DataRow = Una(t, "Campo3 = '7'")
         Assert.Equal("EFECTIVO", saldo("Campo1"))
         Assert.Equal(150000D, CDec(saldo("Numero12")))
-        ' Totals: credit sales, cash sales (diesel, oil and petrol) and expenses.
+        ' Totals: credit sales, sales paid in cash (diesel, petrol, drinks), expenses and returns.
         Assert.Equal(100000D, CDec(Una(t, "Campo3 IS NULL AND Numero11 <> 0")("Numero11")))
-        Assert.Equal(250000D, CDec(Una(t, "Campo3 IS NULL AND Numero13 <> 0")("Numero13")))
+        Assert.Equal(225000D, CDec(Una(t, "Campo3 IS NULL AND Numero13 <> 0")("Numero13")))
         Assert.Equal(15000D, CDec(Una(t, "Campo3 IS NULL AND Numero14 <> 0")("Numero14")))
-        Assert.Equal(8, t.Rows.Count)
+        Assert.Equal(25000D, CDec(Una(t, "Campo3 IS NULL AND Numero16 <> 0")("Numero16")))
+        Assert.Equal(12, t.Rows.Count)
+        ' Meter litres not accounted for by credit and returns, at the pump price: (100 - 25) x 5.000.
         Dim cab As DataRow = ds.Tables("Cabecera").Rows(0)
-        Assert.Equal(400000D, CDec(cab("Numero5")))
+        Assert.Equal(375000D, CDec(cab("Numero5")))
+        Assert.Equal(15000D, CDec(cab("Numero1")))
         Assert.Equal(150000D, CDec(cab("Numero6")))
         Assert.Equal(150000D, CDec(cab("Numero17")))
         Assert.Equal("MAÑANA", cab("Campo8"))
