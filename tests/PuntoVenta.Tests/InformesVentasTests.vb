@@ -19,7 +19,7 @@ Public Class InformesVentasTests
             "VALUES (@p0, @p1, 'C7', 'PEREZ', 'JUAN', '', '1234567', @p2, 0)", cliente, emp.Codigo, zona)
         comprobante = Nuevo("TIPOCOMPROBANTE", "CODCOMPROBANTE")
         Ejecutar("INSERT INTO TIPOCOMPROBANTE (CODCOMPROBANTE, CODEMPRESA, NUMTIPOCOMPRO, DESCOMPROBANTE, NCREDITO) VALUES (@p0, @p1, 'FAC', 'FACTURA', 0)", comprobante, emp.Codigo)
-        recibo = comprobante + 1
+        recibo = Nuevo("TIPOCOMPROBANTE", "CODCOMPROBANTE")
         Ejecutar("INSERT INTO TIPOCOMPROBANTE (CODCOMPROBANTE, CODEMPRESA, NUMTIPOCOMPRO, DESCOMPROBANTE, NCREDITO) VALUES (@p0, @p1, 'REC', 'RECIBO', 0)", recibo, emp.Codigo)
         Ejecutar("INSERT INTO DETPC (CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, IP, NROTIMBRADO, ULTIMO) VALUES (@p0, @p1, @p2, @p3, '12345678', 41)", emp.Codigo, emp.Sucursal, comprobante, Ip)
         vendedor = Nuevo("VENDEDOR", "CODVENDEDOR")
