@@ -15,6 +15,7 @@ dotnet build PuntoVenta.slnx -nologo -v q -clp:ErrorsOnly
 bash stubs/SqlServer/start.sh fresh
 bash stubs/printer/setup.sh >/dev/null
 export LANG=es_PY.UTF-8 MONO_IOMAP=all
+for run in 1 2; do xvfb-run -a mono examples/DiaDeCaja/bin/Debug/DiaDeCaja.exe >/dev/null; done
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 status=0
 xvfb-run -a mono "$runner" tests/PuntoVenta.Tests/bin/Debug/PuntoVenta.Tests.dll \
