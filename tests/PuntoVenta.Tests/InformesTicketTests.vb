@@ -28,14 +28,6 @@ Public Class InformesTicketTests
         Next
     End Sub
 
-    Private Shared Function Tabla(ByVal ParamArray columnas() As String) As DataTable
-        Dim dt As New DataTable
-        For Each c As String In columnas
-            dt.Columns.Add(c)
-        Next
-        Return dt
-    End Function
-
     ' A sale as the sales screen saves it: 3 x NAFTA 95 at 12.500 (10% VAT) and 2 x AGUA 2L at 4.000
     ' (exempt), 45.500 in all, cash ("0") or credit ("1").
     Private Function Venta(ByVal modalidad As String) As Long

@@ -50,14 +50,6 @@ Public Class InformesVentasTests
         Return New TalnoTec.Informes() With {.empCodigo = emp.Codigo, .empDescripcion = "EMPRESA " & emp.Codigo}
     End Function
 
-    Private Shared Function Tabla(ByVal ParamArray columnas() As String) As DataTable
-        Dim dt As New DataTable
-        For Each c As String In columnas
-            dt.Columns.Add(c)
-        Next
-        Return dt
-    End Function
-
     ' A counter sale at box C1, shift T1: 2 x the product at 12.500, paid in cash (25.000).
     Private Function Contado(Optional ByVal estado As Integer = 0) As Long
         Dim detalles As DataTable = Tabla("CODIGO", "Cantidad_AFacturar", "Precio", "Cantidad")

@@ -59,6 +59,15 @@ Friend Module MovimientosDatos
         Return filas
     End Function
 
+    ' An empty table with these columns, as the screens hand their grids to the jobs.
+    Friend Function Tabla(ByVal ParamArray columnas() As String) As DataTable
+        Dim dt As New DataTable
+        For Each c As String In columnas
+            dt.Columns.Add(c)
+        Next
+        Return dt
+    End Function
+
     ' Rows of an open reader as a table, the reader closed.
     Friend Function Tabla(ByVal dr As SqlClient.SqlDataReader) As DataTable
         Dim dt As New DataTable

@@ -55,14 +55,6 @@ Public Class VentasTests
         End Try
     End Function
 
-    Private Shared Function Tabla(ByVal ParamArray columnas() As String) As DataTable
-        Dim dt As New DataTable
-        For Each c As String In columnas
-            dt.Columns.Add(c)
-        Next
-        Return dt
-    End Function
-
     ' A counter sale as the POS screen records it: 2 x A at 12.500 and 1,5 x B at 4.000, cash 31.000.
     ' Header totals and exchange rates go into the SQL text as given, so they come without separators.
     Private Function VentaContado() As Long
