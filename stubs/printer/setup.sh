@@ -25,4 +25,6 @@ if ! lpstat -v PDF >/dev/null 2>&1; then
 fi
 
 # cups-pdf writes to ${HOME}/PDF of the user who prints (cups-pdf.conf "Out").
-echo "$(getent passwd "${SUDO_USER:-$(id -un)}" | cut -d: -f6)/PDF"
+out="$(getent passwd "${SUDO_USER:-$(id -un)}" | cut -d: -f6)/PDF"
+mkdir -p "$out"
+echo "$out"
