@@ -151,13 +151,12 @@ Public Class AperturaCajaTests
 
     <Fact>
     Public Sub RecorrerCotizacion_DaLaUltimaCotizacionDeCadaMoneda()
-        Ejecutar("INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORCOBRO, FACTORVENTA) VALUES (@p0, @p1, '1/10/2026', 7000, 7100)", emp.Codigo, emp.Moneda)
-        Ejecutar("INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORCOBRO, FACTORVENTA) VALUES (@p0, @p1, '2/10/2026', 7200, 7300)", emp.Codigo, emp.Moneda)
+        Cotizaciones(emp)
         Dim filas = Leer(apertura.RecorrerCotizacion(CInt(emp.Codigo)))
         Assert.Equal(1, filas.Count)
         Assert.Equal("GUARANIES", filas(0)("DESMONEDA"))
         Assert.Equal(7200D, CDec(filas(0)("FACTORCOBRO")))
         Assert.Equal(7300D, CDec(filas(0)("FACTORVENTA")))
-        Assert.Equal("02/10/2026", filas(0)("FECHA"))
+        Assert.Equal("09/11/2026", filas(0)("FECHA"))
     End Sub
 End Class

@@ -114,12 +114,11 @@ Public Class CierreCajaTests
 
     <Fact>
     Public Sub RecorrerCotizacion_DaLaUltimaCotizacionDeCadaMoneda()
-        Ejecutar("INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORCOBRO, FACTORVENTA) VALUES (@p0, @p1, '1/9/2026', 6900, 7000)", emp.Codigo, emp.Moneda)
-        Ejecutar("INSERT INTO COTIZACION (CODEMPRESA, CODMONEDA, FECHAMOVIMIENTO, FACTORCOBRO, FACTORVENTA) VALUES (@p0, @p1, '15/9/2026', 7050, 7150)", emp.Codigo, emp.Moneda)
+        Cotizaciones(emp)
         Dim filas = Leer(cierre.RecorrerCotizacion(CInt(emp.Codigo)))
         Assert.Equal(1, filas.Count)
-        Assert.Equal(7150D, CDec(filas(0)("FACTORVENTA")))
-        Assert.Equal("15/09/2026", filas(0)("FECHA"))
+        Assert.Equal(7300D, CDec(filas(0)("FACTORVENTA")))
+        Assert.Equal("09/11/2026", filas(0)("FECHA"))
     End Sub
 
     ' Fuel: litres metered on the day (closing reading - earlier reading - purge) less credit and cash sales,
