@@ -81,6 +81,9 @@ Public Class CobranzaCobrador
             cmd.Connection = cnn
             cmd.Transaction = myTrans
             cmd.Parameters.AddWithValue("@fechaIngreso", If(fechaIngreso, ""))
+            ' The register's opening of that shift and day, which CierreCaja closes by.
+            cmd.Parameters.AddWithValue("@codTurno", CodTurno)
+            cmd.Parameters.AddWithValue("@numCaja", numCaja)
             observacion = "COBROS POR COBRADOR CONFIRMADOS"
             sql = ""
             For i As Integer = 0 To dtCobranza.Rows.Count - 1
@@ -121,12 +124,13 @@ Public Class CobranzaCobrador
                     "CODUSUARIO, CODEMPRESA, NUMCAJA, " & _
                     "CODMONEDA, COTIZACION1, COTIZACION2, " & _
                     "IMPORTE, FECINGRESO, FECGRA, " & _
-                    "OBSERVACION, CODFORCOBRO,CODTURNO) " & _
+                    "OBSERVACION, CODFORCOBRO,CODTURNO, NUMAPERTURA) " & _
                     "VALUES(" & codIngreso & ", 1, " & codTipoEgreso & ", " & _
                     codUsuario & ", " & codEmpresa & ", " & numCaja & ", " & _
                     codMoneda & ", @cotizacion1_" & i & ", @cotizacion2_" & i & ", " & _
                     "@importe" & i & ", @fechaIngreso, GETDATE(), '" & _
-                    observacion & "', @codFormaCobro" & i & ", " & CodTurno & ")" & ControlChars.NewLine
+                    observacion & "', @codFormaCobro" & i & ", " & CodTurno & ", " & _
+                    "(SELECT NUMAPERTURA FROM CAJAAPERTURA WHERE CODTURNO = @codTurno AND NUMCAJA = @numCaja AND FECAPERTURA = @fechaIngreso))" & ControlChars.NewLine
 
                     sql1 = ""
                     sql1 = "SELECT MAX(CB.CODCOBRANZA) AS CODCOBRANZA, MAX(CB.CODMONEDA) AS CODMONEDA, " & _

@@ -1,69 +1,62 @@
 Public Class CierreCajaTests
-    Private ReadOnly emp As New Empresa
+    Private ReadOnly d As New DiaCaja
+    Private ReadOnly emp As Empresa = d.emp
     Private ReadOnly cierre As New SentCierreCaja.CierreCaja
-    Private ReadOnly turno As Long = NuevoTurno(emp, "MAÑANA")
-    Private ReadOnly efectivo As Long = NuevaFormaCobro(emp, "EFE", "EFECTIVO")
-    Private ReadOnly tarjeta As Long = NuevaFormaCobro(emp, "TAR", "TARJETA")
-
-    Sub New()
-        NumeracionApertura(emp)
-        Ejecutar("UPDATE MONEDA SET NUMMONEDA = 'GS' WHERE CODMONEDA = @p0", emp.Moneda)
-    End Sub
-
-    ' Cash movements of the opening (an income of a type with PRIORIDAD, an expense), written directly:
-    ' 013 and 014 link a movement only to an opening of the movement's own day, and these fall on later days too.
-    Private Function Ingreso(ByVal caja As Long, ByVal apertura As Long, ByVal prioridad As Integer, ByVal forma As Long, ByVal importe As Decimal, ByVal fecha As String) As Long
-        Dim tipo As Long = Nuevo("TIPOEGRESO", "CODTIPOEGRESO")
-        Ejecutar("INSERT INTO TIPOEGRESO (CODTIPOEGRESO, CODEMPRESA, DESTIPOEGRESO, PRIORIDAD) VALUES (@p0, @p1, 'FONDO', @p2)", tipo, emp.Codigo, prioridad)
-        Dim cod As Long = Nuevo("CAJAINGRESOS", "CODINGRESO")
-        Ejecutar("INSERT INTO CAJAINGRESOS (CODINGRESO, TIPOINGRESO, CODTIPOEGRESO, CODEMPRESA, NUMCAJA, CODTURNO, NUMAPERTURA, CODMONEDA, CODFORCOBRO, IMPORTE, FECINGRESO) " & _
-            "VALUES (@p0, 1, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9)", cod, tipo, emp.Codigo, caja, turno, apertura, emp.Moneda, forma, importe, fecha)
-        Return cod
-    End Function
-
-    Private Function Egreso(ByVal caja As Long, ByVal apertura As Long) As Long
-        Dim cod As Long = Nuevo("CAJAEGRESOS", "CODEGRESO")
-        Ejecutar("INSERT INTO CAJAEGRESOS (CODEGRESO, CODEMPRESA, NUMCAJA, CODTURNO, NUMAPERTURA, CODMONEDA, CODFORCOBRO, IMPORTE, FECHAMOVIMIENTO) " & _
-            "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, 5000, '20/11/2026')", cod, emp.Codigo, caja, turno, apertura, emp.Moneda, efectivo)
-        Return cod
-    End Function
+    Private ReadOnly turno As Long = d.Turno
+    Private ReadOnly efectivo As Long = d.Efe
+    Private ReadOnly tarjeta As Long = d.Tar
 
     Private Function Cerrar(ByVal caja As Long, ByVal fecha As String, ByVal apertura As Long, ByVal saldo As DataTable) As Long
         Assert.True(cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, fecha, saldo, emp.Sucursal, turno, apertura))
         Return CLng(Ejecutar("SELECT NUMCIERRE FROM CAJACIERRE WHERE NUMCAJA = @p0 AND FECCIERRE = CAST(@p1 AS DATETIME)", caja, fecha))
     End Function
 
+    ' The movements of the register's day with their closing number: "n NUMCIERRE" per table, n the count of all.
+    Private Shared Function Cerrados(ByVal caja As Long, ByVal num As Object) As String()
+        Return {"CAJAINGRESOS", "CAJAEGRESOS"}.Select(Function(t) CStr(Ejecutar("SELECT COUNT(*) FROM " & t & " WHERE NUMCAJA = @p0", caja) & " " & _
+            Ejecutar("SELECT COUNT(*) FROM " & t & " WHERE NUMCAJA = @p0 AND NUMCIERRE = @p1", caja, num))).ToArray()
+    End Function
+
+    ' One day of register B1 as the screens join it: the opening (010), a manual income (014), an expense (013), a cash
+    ' invoice paid (012) and two collectors' receipts (002) taken into cash (004); the closing (011) the next morning.
     <Fact>
-    Public Sub RealizarCierre_GuardaSaldosPorFormaYMarcaLosMovimientosDeLaApertura()
-        Dim caja As Long = NuevaCaja(emp, "C1")
-        Dim apertura As Long = Abrir(emp, caja, turno, "19/11/2026", Saldos(emp, efectivo, "200.000"))
-        Dim fondo As Long = Ingreso(caja, apertura, 1, efectivo, 200000, "19/11/2026")
-        Dim otro As Long = Ingreso(caja, apertura, 0, efectivo, 70000, "20/11/2026")
-        Dim gasto As Long = Egreso(caja, apertura)
-        Dim num As Long = Cerrar(caja, "20/11/2026", apertura, Saldos(emp, efectivo, "1.250.000", tarjeta, "300.000,5"))
-        Assert.Equal(New Date(2026, 11, 19), Ejecutar("SELECT FECAPERTURA FROM CAJACIERRE WHERE NUMCIERRE = @p0", num))
+    Public Sub RealizarCierre_SumaLosIngresosDelDiaPorFormaYCierraTodosLosMovimientos()
+        Dim caja As Long = NuevaCaja(emp, "B1")
+        Dim apertura As Long = d.Abrir(caja, DiaCaja.Dia)
+        d.Ingresar(caja, DiaCaja.Dia, "300000")
+        d.Egresar(caja, DiaCaja.Dia, "30000")
+        d.Cobrar(caja, DiaCaja.Dia, d.Vender(caja, DiaCaja.Dia, 150000), "0", d.Gs(efectivo, "150.000"))
+        Dim rosa As Long = Nuevo("COBRADOR", "CODCOBRADOR")
+        Ejecutar("INSERT INTO COBRADOR (CODCOBRADOR, NUMCOBRADOR, DESCOBRADOR, CODEMPRESA) VALUES (@p0, 'R', 'ROSA', @p1)", rosa, emp.Codigo)
+        Dim recibo As Long = NuevoComprobante(emp, "REC", "0")
+        NuevaCobranza(emp, emp.Cobrador, efectivo, recibo, "0000001", 150000D, DiaCaja.Dia)
+        NuevaCobranza(emp, emp.Cobrador, efectivo, recibo, "0000002", 80000D, DiaCaja.Dia)
+        NuevaCobranza(emp, emp.Cobrador, d.Che, recibo, "0000003", 200000D, DiaCaja.Dia)
+        NuevaCobranza(emp, rosa, efectivo, recibo, "0000004", 60000D, DiaCaja.Dia)
+        TomarCobranzas(emp, DiaCaja.Dia, caja, NuevoTipoEgreso(emp, "COBRANZAS"), turno)
+
+        Dim num As Long = Cerrar(caja, "11/11/2026", apertura, Saldos(emp, efectivo, "1.250.000", d.Che, "200.000", tarjeta, "300.000,5"))
+        Assert.Equal(New Date(2026, 11, 10), Ejecutar("SELECT FECAPERTURA FROM CAJACIERRE WHERE NUMCIERRE = @p0", num))
         Assert.Equal(apertura, CLng(Ejecutar("SELECT NUMAPERTURA FROM CAJACIERRE WHERE NUMCIERRE = @p0 AND CODTURNO = @p1", num, turno)))
-        Assert.Equal(200000D, CDec(Ejecutar("SELECT SALDOINICIAL FROM CAJASALDO WHERE NUMCIERRE = @p0 AND CODFORCOBRO = @p1", num, efectivo)))
-        Assert.Equal(1250000D, CDec(Ejecutar("SELECT SALDOCIERRE FROM CAJASALDO WHERE NUMCIERRE = @p0 AND CODFORCOBRO = @p1", num, efectivo)))
-        Assert.Equal(0D, CDec(Ejecutar("SELECT SALDOINICIAL FROM CAJASALDO WHERE NUMCIERRE = @p0 AND CODFORCOBRO = @p1", num, tarjeta)))
-        Assert.Equal(300000.5D, CDec(Ejecutar("SELECT SALDOCIERRE FROM CAJASALDO WHERE NUMCIERRE = @p0 AND CODFORCOBRO = @p1", num, tarjeta)))
-        For Each cod As Long In {fondo, otro}
-            Assert.Equal(num, CLng(Ejecutar("SELECT NUMCIERRE FROM CAJAINGRESOS WHERE CODINGRESO = @p0", cod)))
-        Next
-        Assert.Equal(num, CLng(Ejecutar("SELECT NUMCIERRE FROM CAJAEGRESOS WHERE CODEGRESO = @p0", gasto)))
+        ' Opening balance: the income of types with PRIORIDAD 1 (the manual one and the collectors') by payment form;
+        ' closing balance: the amounts typed.
+        Dim saldo = Function(forma As Long, campo As String) CDec(Ejecutar("SELECT " & campo & " FROM CAJASALDO WHERE NUMCIERRE = @p0 AND CODFORCOBRO = @p1", num, forma))
+        Assert.Equal({590000D, 200000D, 0D}, {efectivo, d.Che, tarjeta}.Select(Function(f) saldo(f, "SALDOINICIAL")))
+        Assert.Equal({1250000D, 200000D, 300000.5D}, {efectivo, d.Che, tarjeta}.Select(Function(f) saldo(f, "SALDOCIERRE")))
+        Assert.Equal({"5 5", "1 1"}, Cerrados(caja, num))
         Assert.Equal("GUARANIES", Ejecutar("SELECT MONEDA FROM AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Cierre de Caja' AND INSERTAR = 1 AND CODEMPRESA = @p0 AND NUMERO = @p1", emp.Codigo, " Cierre Nro.: " & num))
     End Sub
 
     <Fact>
     Public Sub RealizarCierre_ConImporteQueNoEsNumero_NoCierraNiMarcaMovimientos()
         Dim caja As Long = NuevaCaja(emp, "C5")
-        Dim apertura As Long = Abrir(emp, caja, turno, "19/11/2026", Saldos(emp, efectivo, "1"))
-        Dim gasto As Long = Egreso(caja, apertura)
+        Dim apertura As Long = d.Abrir(caja, "19/11/2026")
+        d.Egresar(caja, "19/11/2026", "5000")
         Dim mensajes As Integer = Datos.Mensajes
         Assert.False(cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "20/11/2026", Saldos(emp, efectivo, "mucho"), emp.Sucursal, turno, apertura))
         Assert.True(Datos.Mensajes > mensajes)
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJACIERRE WHERE NUMCAJA = @p0", caja)))
-        Assert.True(IsDBNull(Ejecutar("SELECT NUMCIERRE FROM CAJAEGRESOS WHERE CODEGRESO = @p0", gasto)))
+        Assert.Equal({"0 0", "1 0"}, Cerrados(caja, 0))
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Cierre de Caja' AND CODEMPRESA = @p0", emp.Codigo)))
     End Sub
 
@@ -83,7 +76,7 @@ Public Class CierreCajaTests
     <Fact>
     Public Sub DsRecorrerFormasCobroCierre_DevuelveLosSaldosDeEseCierre()
         Dim caja As Long = NuevaCaja(emp, "C3")
-        Dim apertura As Long = Abrir(emp, caja, turno, "23/11/2026", Saldos(emp, efectivo, "1"))
+        Dim apertura As Long = d.Abrir(caja, "23/11/2026")
         Dim num As Long = Cerrar(caja, "23/11/2026", apertura, Saldos(emp, tarjeta, "45.000"))
         Dim filas = Leer(cierre.DsRecorrerFormasCobroCierre(caja, emp.Codigo, "23/11/2026", turno))
         Assert.Equal(1, filas.Count)
@@ -98,17 +91,16 @@ Public Class CierreCajaTests
     <Fact>
     Public Sub EliminarCierre_BorraCierreYSaldos_YSueltaLosMovimientos()
         Dim caja As Long = NuevaCaja(emp, "C4")
-        Dim apertura As Long = Abrir(emp, caja, turno, "25/11/2026", Saldos(emp, efectivo, "1"))
-        Dim fondo As Long = Ingreso(caja, apertura, 1, efectivo, 1000, "25/11/2026")
-        Dim gasto As Long = Egreso(caja, apertura)
+        Dim apertura As Long = d.Abrir(caja, "25/11/2026")
+        d.Ingresar(caja, "25/11/2026", "1000")
+        d.Egresar(caja, "25/11/2026", "5000")
         Dim num As Long = Cerrar(caja, "25/11/2026", apertura, Saldos(emp, efectivo, "1.000"))
         Assert.True(cierre.EliminarCierre(caja, "26/11/2026", emp.Sucursal, emp.Usuario, emp.Codigo, turno, num))
         Assert.Equal(1, CInt(Ejecutar("SELECT COUNT(*) FROM CAJASALDO WHERE NUMCIERRE = @p0", num)))
         Assert.True(cierre.EliminarCierre(caja, "25/11/2026", emp.Sucursal, emp.Usuario, emp.Codigo, turno, num))
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJACIERRE WHERE NUMCIERRE = @p0", num)))
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJASALDO WHERE NUMCIERRE = @p0", num)))
-        Assert.True(IsDBNull(Ejecutar("SELECT NUMCIERRE FROM CAJAINGRESOS WHERE CODINGRESO = @p0", fondo)))
-        Assert.True(IsDBNull(Ejecutar("SELECT NUMCIERRE FROM CAJAEGRESOS WHERE CODEGRESO = @p0", gasto)))
+        Assert.Equal({"1 0", "1 0"}, Cerrados(caja, num))
         Assert.Equal(1, CInt(Ejecutar("SELECT COUNT(*) FROM AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Cierre de Caja' AND ELIMINAR = 1 AND FECHA1 = '25/11/2026' AND CODEMPRESA = @p0", emp.Codigo)))
     End Sub
 

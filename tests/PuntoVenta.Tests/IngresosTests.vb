@@ -10,14 +10,7 @@ Public Class IngresosTests
         Dim recibo As Long = NuevoComprobante(emp, "REC", "0")
         NuevaCobranza(emp, emp.Cobrador, efectivo, recibo, "0000012", 100000D, "10/11/2026")
         NuevaCobranza(emp, emp.Cobrador, efectivo, recibo, "0000011", 50000D, "10/11/2026")
-        Dim dt As DataTable = Tabla(New SentCobranzaCobrador.CobranzaCobrador().RecorrerCobranzas(emp.Codigo, "10/11/2026"))
-        dt.Columns.Add("CONFIRMAR")
-        dt.Columns.Add("CODTIPOEGRESO")
-        For Each f As DataRow In dt.Rows
-            f("CONFIRMAR") = "Si"
-            f("CODTIPOEGRESO") = alquiler
-        Next
-        Assert.True(New SentCobranzaCobrador.CobranzaCobrador().InsertarCobranzasIngresos(emp.Codigo, emp.Sucursal, emp.Usuario, "10/11/2026", caja, dt, 1))
+        TomarCobranzas(emp, "10/11/2026", caja, alquiler, 1)
         Return CLng(Ejecutar("SELECT CODINGRESO FROM CAJAINGRESOS WHERE CODEMPRESA = @p0", emp.Codigo))
     End Function
 

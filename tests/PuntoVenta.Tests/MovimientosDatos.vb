@@ -30,17 +30,30 @@ Friend Module MovimientosDatos
         Return CLng(Ejecutar("SELECT CODCOMPROBANTE FROM TIPOCOMPROBANTE WHERE CODEMPRESA = @p0 AND NUMTIPOCOMPRO = @p1", emp.Codigo, numero))
     End Function
 
-    ' A collector's collection waiting in CAJAFACTURASCREDITO to be taken into cash (as 002 Cobranzas leaves it).
+    ' A collector's receipt in one payment form, applied to no instalment, recorded by 002 Cobranzas.Insertar_Recibo:
+    ' it waits in CAJAFACTURASCREDITO to be taken into cash. Returns CODCOBRANZA.
     Friend Function NuevaCobranza(ByVal emp As Empresa, ByVal cobrador As Long, ByVal forma As Long, ByVal comprobante As Long, _
             ByVal recibo As String, ByVal importe As Decimal, ByVal fechaProceso As String) As Long
-        Dim cod As Long = Nuevo("COBRANZAS", "CODCOBRANZA")
-        Ejecutar("INSERT INTO COBRANZAS (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO, CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, NUMCOMPROBANTE, " & _
-            "FECHACOBRO, FECHAPROCESO, CODCOBRADOR, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTECOBRO) " & _
-            "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p7, @p8, @p1, 1, 1, @p9)", _
-            cod, emp.Moneda, forma, emp.Codigo, emp.Sucursal, comprobante, recibo, fechaProceso, cobrador, importe)
-        Ejecutar("INSERT INTO CAJAFACTURASCREDITO (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO) VALUES (@p0, @p1, @p2)", cod, emp.Moneda, forma)
+        Dim formas As DataTable = Tabla("importe", "CodMoneda", "CODTIPOCOBRO", "cotizacion1", "cotizacion2", "DecimalMonedaPrincipal")
+        formas.Rows.Add(CStr(importe), emp.Moneda, forma, "1", "1", "0")
+        Dim cod As Long = New ZalroRex.Cobranzas().Insertar_Recibo(emp.Usuario, emp.Sucursal, emp.Codigo, comprobante, recibo, "0", fechaProceso, 0D, emp.Moneda, "1", "1", _
+            0, cobrador, formas, Tabla("impRecibo"), Tabla("importe"), Tabla("importe"), Tabla("importe"), Tabla("importe"), 0, 0D, fechaProceso, CStr(importe), Tabla("LINEACOBRO"))
+        Assert.True(cod > 0)
         Return cod
     End Function
+
+    ' The day's pending collections (004 RecorrerCobranzas), all confirmed into the register's cash under one income type.
+    Friend Sub TomarCobranzas(ByVal emp As Empresa, ByVal fecha As String, ByVal caja As Long, ByVal concepto As Long, ByVal turno As Long)
+        Dim cobranzas As New SentCobranzaCobrador.CobranzaCobrador
+        Dim dt As DataTable = Tabla(cobranzas.RecorrerCobranzas(emp.Codigo, fecha))
+        dt.Columns.Add("CONFIRMAR")
+        dt.Columns.Add("CODTIPOEGRESO")
+        For Each f As DataRow In dt.Rows
+            f("CONFIRMAR") = "Si"
+            f("CODTIPOEGRESO") = concepto
+        Next
+        Assert.True(cobranzas.InsertarCobranzasIngresos(emp.Codigo, emp.Sucursal, emp.Usuario, fecha, caja, dt, turno))
+    End Sub
 
     ' Two rates of the company's currency; RecorrerCotizacion must give only the later one.
     Friend Sub Cotizaciones(ByVal emp As Empresa)
