@@ -18,6 +18,9 @@ namespace Funcion.Tests
 
         static Thread Vigilar()
         {
+            // One form made and disposed here first: a watcher that reached Application.OpenForms before any
+            // form existed made the first message box fail now and then.
+            new Form().Dispose();
             var hilo = new Thread(() =>
             {
                 var vistos = new System.Collections.Generic.HashSet<Form>();

@@ -1,9 +1,9 @@
 ' What the register opening and closing tests share: a register, shift and payment forms of the
 ' test's company, the balance and meter tables the screens hand over, and an opening made through 010.
 Friend Module CajasDePrueba
-    Friend Function NuevoTurno(ByVal emp As Empresa, ByVal nombre As String) As Long
+    Friend Function NuevoTurno(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String) As Long
         Dim cod As Long = Nuevo("TURNO", "CODTURNO")
-        Ejecutar("INSERT INTO TURNO (CODTURNO, CODEMPRESA, NUMTURNO, DESTURNO) VALUES (@p0, @p1, @p2, @p2)", cod, emp.Codigo, nombre)
+        Ejecutar("INSERT INTO TURNO (CODTURNO, CODEMPRESA, NUMTURNO, DESTURNO, INDICE) VALUES (@p0, @p1, @p2, @p3, 1)", cod, emp.Codigo, numero, descripcion)
         Return cod
     End Function
 
@@ -67,7 +67,7 @@ End Module
 Public Class AperturaCajaTests
     Private ReadOnly emp As New Empresa
     Private ReadOnly apertura As New SentAperturaCaja.AperturaCaja
-    Private ReadOnly turno As Long = NuevoTurno(emp, "MAÑANA")
+    Private ReadOnly turno As Long = NuevoTurno(emp, "1", "MAÑANA")
     Private ReadOnly efectivo As Long = NuevaFormaCobro(emp, "EFE", "EFECTIVO")
     Private ReadOnly tarjeta As Long = NuevaFormaCobro(emp, "TAR", "TARJETA")
 
@@ -114,7 +114,7 @@ Public Class AperturaCajaTests
         Assert.False(apertura.VerificarApertura(caja, emp.Codigo, "4/11/2026", "<=", turno))
         Assert.True(apertura.VerificarAperturaFecha(caja, emp.Codigo, "3/11/2026", "", turno))
         Assert.False(apertura.VerificarAperturaFecha(caja, emp.Codigo, "4/11/2026", "", turno))
-        Assert.False(apertura.VerificarAperturaFecha(caja, emp.Codigo, "3/11/2026", "", NuevoTurno(emp, "TARDE")))
+        Assert.False(apertura.VerificarAperturaFecha(caja, emp.Codigo, "3/11/2026", "", NuevoTurno(emp, "2", "TARDE")))
     End Sub
 
     <Fact>

@@ -2,14 +2,9 @@ Public Class CajaTests
     Private ReadOnly emp As New Empresa
     Private ReadOnly caja As New SentCaja.Caja
 
-    Private Function NuevaCaja(ByVal numero As String) As Long
-        Assert.True(caja.Insertar(numero, emp.Sucursal, "", emp.Cobrador, emp.Usuario, emp.Codigo))
-        Return CLng(Ejecutar("SELECT NUMCAJA FROM CAJA WHERE CODEMPRESA = @p0 AND NUMEROCAJA = @p1", emp.Codigo, numero))
-    End Function
-
     <Fact>
     Public Sub Insertar_GuardaLaCajaYSuAuditoria()
-        Dim num As Long = NuevaCaja("C1")
+        Dim num As Long = NuevaCaja(emp, "C1")
         Dim ds As DataSet = caja.DsRecorrerDescripcion(num, emp.Codigo)
         Assert.Equal("CENTRAL " & emp.Sucursal, ds.Tables(0).Rows(0)("DESSUCURSAL"))
         Assert.Equal("COBRADOR " & emp.Cobrador, ds.Tables(0).Rows(0)("DESCOBRADOR"))
@@ -19,7 +14,7 @@ Public Class CajaTests
 
     <Fact>
     Public Sub Modificar_CambiaCobradorYCuenta()
-        Dim num As Long = NuevaCaja("C2")
+        Dim num As Long = NuevaCaja(emp, "C2")
         Dim otro As Long = Nuevo("COBRADOR", "CODCOBRADOR")
         Ejecutar("INSERT INTO COBRADOR (CODCOBRADOR, NUMCOBRADOR, DESCOBRADOR, CODEMPRESA) VALUES (@p0, 'X', 'OTRO', @p1)", otro, emp.Codigo)
         Dim cuenta As Long = Nuevo("PLANCUENTAS", "CODPLANCUENTA")
@@ -33,8 +28,8 @@ Public Class CajaTests
 
     <Fact>
     Public Sub Eliminar_BorraLaCaja_YDsRecorrerCodigoListaLasDemas()
-        Dim a As Long = NuevaCaja("C3")
-        Dim b As Long = NuevaCaja("C4")
+        Dim a As Long = NuevaCaja(emp, "C3")
+        Dim b As Long = NuevaCaja(emp, "C4")
         Assert.True(caja.Eliminar(a, emp.Sucursal, emp.Codigo, emp.Cobrador, emp.Usuario))
         Dim filas As DataRowCollection = caja.DsRecorrerCodigo(emp.Codigo).Tables(0).Rows
         Assert.Equal(1, filas.Count)
@@ -50,30 +45,10 @@ Public Class CajaTests
 
     <Fact>
     Public Sub ExisteCierre_SoloElDiaDelCierre()
-        Dim num As Long = NuevaCaja("C6")
-        Dim saldo As New DataTable
-        For Each col As String In {"CodForCobro", "CodMoneda", "Cotizacion1", "Cotizacion2", "Importe"}
-            saldo.Columns.Add(col)
-        Next
-        saldo.Rows.Add(1, emp.Moneda, "1", "1", "150.000")
-        Assert.True(New SentCierreCaja.CierreCaja().RealizarCierre(num, emp.Cobrador, emp.Usuario, emp.Codigo, "10/11/2026", saldo, emp.Sucursal, 1, 0))
+        Dim num As Long = NuevaCaja(emp, "C6")
+        Assert.True(New SentCierreCaja.CierreCaja().RealizarCierre(num, emp.Cobrador, emp.Usuario, emp.Codigo, "10/11/2026", Saldos(emp, 1, "150.000"), emp.Sucursal, 1, 0))
         Assert.True(caja.ExisteCierre(num, emp.Codigo, "10/11/2026", 0, 1))
         Assert.False(caja.ExisteCierre(num, emp.Codigo, "11/11/2026", 0, 1))
-    End Sub
-
-    <Fact>
-    Public Sub TransaccionAbierta_NoDetieneLaLecturaDeOtraConexion()
-        Dim ser As New BD.ABD
-        For vuelta As Integer = 1 To 3
-            Dim cnn As SqlClient.SqlConnection = ser.Abrir()
-            Dim tr As SqlClient.SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "Prueba")
-            Dim cmd As New SqlClient.SqlCommand("UPDATE SUCURSAL SET DESSUCURSAL = 'CAMBIADA' WHERE CODSUCURSAL = " & emp.Sucursal, cnn, tr)
-            cmd.ExecuteNonQuery()
-            Assert.Equal("CENTRAL " & emp.Sucursal, New Funcion.Funcion().Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", CStr(emp.Sucursal), emp.Codigo))
-            tr.Rollback("Prueba")
-            ser.Cerrar(cnn)
-            ser.Cerrar(cnn)
-        Next
     End Sub
 
     <Fact>

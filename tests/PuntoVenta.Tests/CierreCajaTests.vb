@@ -33,7 +33,7 @@ Public Class CierreCajaTests
         NuevaCobranza(emp, emp.Cobrador, efectivo, recibo, "0000002", 80000D, DiaCaja.Dia)
         NuevaCobranza(emp, emp.Cobrador, d.Che, recibo, "0000003", 200000D, DiaCaja.Dia)
         NuevaCobranza(emp, rosa, efectivo, recibo, "0000004", 60000D, DiaCaja.Dia)
-        TomarCobranzas(emp, DiaCaja.Dia, caja, NuevoTipoEgreso(emp, "COBRANZAS"), turno)
+        TomarCobranzas(emp, DiaCaja.Dia, caja, NuevoTipoEgreso(emp, "I2", "COBRANZAS", 1, 0), turno)
 
         Dim num As Long = Cerrar(caja, "11/11/2026", apertura, Saldos(emp, efectivo, "1.250.000", d.Che, "200.000", tarjeta, "300.000,5"))
         Assert.Equal(New Date(2026, 11, 10), Ejecutar("SELECT FECAPERTURA FROM CAJACIERRE WHERE NUMCIERRE = @p0", num))

@@ -1,7 +1,7 @@
 Public Class CierreMedidorTests
     Private ReadOnly emp As New Empresa
     Private ReadOnly cierre As New SentCierreMedidor.CierreMedidor
-    Private ReadOnly turno As Long = NuevoTurno(emp, "NOCHE")
+    Private ReadOnly turno As Long = NuevoTurno(emp, "3", "NOCHE")
     Private ReadOnly caja As Long = NuevaCaja(emp, "M1")
     Private ReadOnly picoA As Long = NuevoMedidor("PICO A")
     Private ReadOnly picoB As Long = NuevoMedidor("PICO B")

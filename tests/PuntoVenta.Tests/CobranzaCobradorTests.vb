@@ -5,7 +5,7 @@ Public Class CobranzaCobradorTests
     Private ReadOnly efectivo As Long = NuevaFormaCobro(emp, "EFECTIVO")
     Private ReadOnly cheque As Long = NuevaFormaCobro(emp, "CHEQUE")
     Private ReadOnly recibo As Long = NuevoComprobante(emp, "REC", "0")
-    Private ReadOnly cobros As Long = NuevoTipoEgreso(emp, "COBRANZAS")
+    Private ReadOnly cobros As Long = NuevoTipoEgreso(emp, "I1", "COBRANZAS", 1, 0)
 
     ' The day's collections: the company's collector two in cash and one by cheque, another collector one in cash;
     ' and one of another day.

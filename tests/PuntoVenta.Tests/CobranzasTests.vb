@@ -45,19 +45,6 @@ Public Class CobranzasTests
         Return cod
     End Function
 
-    ' A DataTable with the named columns, each typed as its value in the first row (String when there is none).
-    Private Shared Function Tabla(ByVal columnas As String, ByVal ParamArray filas As Object()()) As DataTable
-        Dim t As New DataTable
-        Dim nombres() As String = columnas.Split(","c)
-        For i As Integer = 0 To nombres.Length - 1
-            t.Columns.Add(nombres(i).Trim(), If(filas.Length > 0, filas(0)(i).GetType(), GetType(String)))
-        Next
-        For Each fila As Object() In filas
-            t.Rows.Add(fila)
-        Next
-        Return t
-    End Function
-
     Private Shared Function Vacia() As DataTable
         Return Tabla("importe")
     End Function
@@ -127,13 +114,6 @@ Public Class CobranzasTests
 
     Private Shared Function Cuenta(ByVal tabla As String, ByVal cod As Long) As Integer
         Return CInt(Ejecutar("SELECT COUNT(*) FROM " & tabla & " WHERE CODCOBRANZA = @p0", cod))
-    End Function
-
-    Private Shared Function Leer(ByVal dr As SqlClient.SqlDataReader) As DataTable
-        Dim t As New DataTable
-        t.Load(dr)
-        dr.Close()
-        Return t
     End Function
 
     ' ---- J1 record a receipt
@@ -228,7 +208,7 @@ Public Class CobranzasTests
         Assert.Equal(30000D, SaldoPagare(pag, 2))
         Assert.Equal(30000D, CDec(Ejecutar("SELECT SALDOPAGARE FROM PAGARE WHERE CODPAGARE = @p0", pag)))
         Assert.Equal(2, CInt(Ejecutar("SELECT COUNT(DISTINCT CODAFECTADA) FROM APLICACIONRECIBO WHERE CODCOBRANZA = @p0 AND TIPOAFECTADO = @p1 AND FECHAAPLICACION = '2026-11-10'", cod, pag)))
-        Dim filas As DataTable = Leer(cob.ReciboAplicado_Pagare(cod, emp.Codigo))
+        Dim filas As DataTable = Tabla(cob.ReciboAplicado_Pagare(cod, emp.Codigo))
         Assert.Equal({60000D, 30000D}, filas.Rows.Cast(Of DataRow).OrderBy(Function(r) r("CODNUMEROCUOTA")).Select(Function(r) CDec(r("IMPORTEPAGARE"))).ToArray())
     End Sub
 
@@ -243,7 +223,7 @@ Public Class CobranzasTests
         Assert.Equal(50000D, SaldoCuota(venta, 2))
 
         ' The screen reads the application back and hands its rows to EliminarAplicacionRecibo.
-        Dim aplicadas As DataTable = Leer(cob.ReciboAplicado_Facturas(cod, emp.Codigo))
+        Dim aplicadas As DataTable = Tabla(cob.ReciboAplicado_Facturas(cod, emp.Codigo))
         Assert.Equal(2, aplicadas.Rows.Count)
         Dim det As DataTable = Tabla("CodAplicada,Codaplica,Importe,CodPagare,Codventa,Cuota",
             aplicadas.Rows.Cast(Of DataRow).Select(Function(r) New Object() {CLng(r("CODAPLICADA")), CLng(r("CODAPLICADA")), CDec(r("IMPORTEDEBITO")), 0L, CLng(r("CODVENTA")), CInt(r("CODNUMEROCUOTA"))}).ToArray())
@@ -316,15 +296,15 @@ Public Class CobranzasTests
         Dim venta As Long = NuevaVenta(100000D)
         Dim pag As Long = NuevoPagare(40000D)
         Dim cod As Long = Cobrar(Formas("140.000"), Cuotas(New Object() {venta, 0, 1, 100000D, 0D}, New Object() {pag, pag, 1, 40000D, 0D}), Cheques("20.000"), Tarjetas("30.000"), Notas("5.000"), Definidos("1.000"))
-        Dim formasCobro As DataTable = Leer(cob.Cobranzas_FormaCobro(cod, emp.Codigo))
+        Dim formasCobro As DataTable = Tabla(cob.Cobranzas_FormaCobro(cod, emp.Codigo))
         Assert.Equal(1, formasCobro.Rows.Count)
         Assert.Equal("EFECTIVO", formasCobro.Rows(0)("DESFORCOBRO"))
         Assert.Equal("CH-778", formasCobro.Rows(0)("NUMCHEQUE"))
         Assert.Equal("20/12/2026", formasCobro.Rows(0)("FECHAVCTO"))
-        Dim facturas As DataTable = Leer(cob.Cobranzas_FacturaAfectada(cod, emp.Codigo))
+        Dim facturas As DataTable = Tabla(cob.Cobranzas_FacturaAfectada(cod, emp.Codigo))
         Assert.Equal(100000D, CDec(facturas.Rows(0)("IMPORTEDEBITO")))
         Assert.Equal("001-001-" & venta, facturas.Rows(0)("NUMVENTA"))
-        Dim pagares As DataTable = Leer(cob.Cobranzas_PagareAfectado(cod, emp.Codigo))
+        Dim pagares As DataTable = Tabla(cob.Cobranzas_PagareAfectado(cod, emp.Codigo))
         Assert.Equal(40000D, CDec(pagares.Rows(0)("IMPORTEPAGARE")))
         Assert.Equal("P-" & pag, pagares.Rows(0)("NUMPAGARE"))
         Assert.Equal("BANCO NACIONAL", cob.DsCargarCheque(cod, emp.Moneda, forma, emp.Codigo).Tables(0).Rows(0)("DESBANCO"))
@@ -359,7 +339,7 @@ Public Class CobranzasTests
         Dim venta As Long = NuevaVenta(100000D, 100000D)
         Dim pag As Long = NuevoPagare(40000D, 40000D)
         Ejecutar("UPDATE FACTURACOBRAR SET SALDOCUOTA = 0 WHERE CODVENTA = @p0 AND CODNUMEROCUOTA = 1", venta)
-        Dim debitos As DataTable = Leer(cob.Debitos_Cliente(cliente, emp.Codigo, emp.Moneda))
+        Dim debitos As DataTable = Tabla(cob.Debitos_Cliente(cliente, emp.Codigo, emp.Moneda))
         Assert.Equal({"P1", "D2", "P2"}, debitos.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DEBITO")) & CStr(r("CODNUMEROCUOTA"))).ToArray())
         Assert.Equal("15/11/2026", debitos.Rows(0)("FECHAVENCIMIENTO"))
         Dim deb As DataRow = cob.Ventas_Debitos(venta, CInt(emp.Codigo)).Tables(0).Rows(0)
@@ -369,7 +349,7 @@ Public Class CobranzasTests
         Assert.Equal("BENITEZ, ANA", deb("NOMBRECLIENTE"))
         Dim cuotasVenta As DataTable = cob.Ventas_Debitos_Cuotas("FC.CODVENTA = " & venta, CInt(emp.Codigo)).Tables(0)
         Assert.Equal(2, cuotasVenta.Rows.Count)
-        Assert.Equal("01/12/2026", cuotasVenta.Rows(1)("FECHAVCTO"))
+        Assert.Equal("01/12/2026", cuotasVenta.Select("CODNUMEROCUOTA = 2")(0)("FECHAVCTO"))    ' ordered by sale only
         Dim p As DataRow = cob.Pagares(pag, emp.Codigo).Tables(0).Rows(0)
         Assert.Equal(80000D, CDec(p("SALDOMONEDAPRINCIPAL")))
         Assert.Equal(1, CInt(p("CUOTACONSALDO")))

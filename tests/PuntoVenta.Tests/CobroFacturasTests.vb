@@ -28,13 +28,7 @@ Public Class CobroFacturasTests
 
     ' The register opened for the day as the program opens it (010 AperturaCaja); returns NUMAPERTURA.
     Private Function Abrir() As Long
-        Dim saldo As New DataTable
-        For Each col As String In {"CodForCobro", "CodMoneda", "Cotizacion1", "Cotizacion2", "Importe"}
-            saldo.Columns.Add(col)
-        Next
-        saldo.Rows.Add(efectivo, emp.Moneda, "1", "1", "50.000")
-        Assert.True(New sentAperturaCaja.AperturaCaja().RealizarApertura(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "10/11/2026", saldo, emp.Sucursal, 1))
-        Return CLng(Ejecutar("SELECT NUMAPERTURA FROM CAJAAPERTURA WHERE NUMCAJA = @p0", caja))
+        Return CajasDePrueba.Abrir(emp, caja, 1, "10/11/2026", Saldos(emp, efectivo, "50.000"))
     End Function
 
     ' Both invoices paid with four forms: cash, a cheque, a card and a credit note (the screen's tables).

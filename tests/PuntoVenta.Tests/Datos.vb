@@ -6,6 +6,9 @@ Friend Module Datos
     Private ReadOnly vigilante As Threading.Thread = Vigilar()
 
     Private Function Vigilar() As Threading.Thread
+        ' One form made and disposed here first: a watcher that reached Application.OpenForms before any form
+        ' existed made the first message box fail now and then.
+        Call New Windows.Forms.Form().Dispose()
         Dim hilo As New Threading.Thread(
             Sub()
                 Do
@@ -21,8 +24,8 @@ Friend Module Datos
         Return hilo
     End Function
 
-    ' Runs sql with @p0, @p1... bound to valores and returns the first column of the first row.
-    Friend Function Ejecutar(ByVal sql As String, ByVal ParamArray valores() As Object) As Object
+    ' Runs sql with @p0, @p1... bound to valores and returns the first row it gives (Nothing when there is none).
+    Friend Function Fila(ByVal sql As String, ByVal ParamArray valores() As Object) As DataRow
         Dim ser As New BD.ABD
         Dim cnn As SqlClient.SqlConnection = ser.Abrir()
         Try
@@ -30,10 +33,18 @@ Friend Module Datos
             For i As Integer = 0 To valores.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, valores(i))
             Next
-            Return cmd.ExecuteScalar()
+            Dim dt As New DataTable
+            dt.Load(cmd.ExecuteReader())
+            Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0))
         Finally
             ser.Cerrar(cnn)
         End Try
+    End Function
+
+    ' The first column of the first row that sql gives.
+    Friend Function Ejecutar(ByVal sql As String, ByVal ParamArray valores() As Object) As Object
+        Dim f As DataRow = Fila(sql, valores)
+        Return If(f Is Nothing, Nothing, f(0))
     End Function
 
     ' The next free code of a table, so every test makes rows of its own.

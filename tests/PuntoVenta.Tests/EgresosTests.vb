@@ -2,7 +2,7 @@ Public Class EgresosTests
     Private ReadOnly emp As New Empresa
     Private ReadOnly egresos As New SentEgresos.Egresos
     Private ReadOnly caja As Long = NuevaCaja(emp, "E1")
-    Private ReadOnly luz As Long = NuevoTipoEgreso(emp, "PAGO LUZ")
+    Private ReadOnly luz As Long = NuevoTipoEgreso(emp, "E1", "PAGO LUZ", 1, 0)
     Private ReadOnly efectivo As Long = NuevaFormaCobro(emp, "EFECTIVO")
 
     Private Function Registrar(ByVal codCompra As Long, ByVal cuota As Integer) As Long
@@ -47,7 +47,7 @@ Public Class EgresosTests
     <Fact>
     Public Sub Modificar_CambiaConceptoImporteFechaYTurno_NoLaMoneda()
         Dim cod As Long = Registrar(0, 0)
-        Dim agua As Long = NuevoTipoEgreso(emp, "PAGO AGUA")
+        Dim agua As Long = NuevoTipoEgreso(emp, "E2", "PAGO AGUA", 1, 0)
         Assert.True(egresos.Modificar(cod, agua, caja, "175000", "12/11/2026", "CORREGIDO", emp.Usuario, emp.Codigo, emp.Moneda + 1, "7000", "7100", efectivo, 2))
         Dim fila As DataRow = egresos.DsRecorrerDescripcion(cod, emp.Codigo).Tables(0).Rows(0)
         Assert.Equal("PAGO AGUA", fila("DESTIPOEGRESO"))

@@ -31,24 +31,9 @@ Public MustInherit Class InformesDatos
                            emp.Codigo, numero, descripcion)
     End Function
 
-    Friend Shared Function NuevoTipoEgreso(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String, ByVal prioridad As Integer, ByVal cuenta As Long) As Long
-        Return NuevoCodigo("TIPOEGRESO", "CODTIPOEGRESO", "INSERT INTO TIPOEGRESO (CODTIPOEGRESO, CODEMPRESA, NUMTIPOEGRESO, DESTIPOEGRESO, PRIORIDAD, CODPLANCUENTA, CODUSUARIO, FECGRA) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, GETDATE())",
-                           emp.Codigo, numero, descripcion, prioridad, If(cuenta = 0, CObj(DBNull.Value), cuenta), emp.Usuario)
-    End Function
-
     Friend Shared Function NuevaMoneda(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String, ByVal simbolo As String, ByVal decimales As Integer, ByVal prioridad As Integer) As Long
         Return NuevoCodigo("MONEDA", "CODMONEDA", "INSERT INTO MONEDA (CODMONEDA, CODEMPRESA, NUMMONEDA, DESMONEDA, SIMBOLO, DECIMALES, PRIORIDAD) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
                            emp.Codigo, numero, descripcion, simbolo, decimales, prioridad)
-    End Function
-
-    Friend Shared Function NuevaFormaCobro(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String) As Long
-        Return NuevoCodigo("TIPOFORMACOBRO", "CODFORCOBRO", "INSERT INTO TIPOFORMACOBRO (CODFORCOBRO, CODEMPRESA, NUMFORCOBRO, DESFORCOBRO, FECGRA) VALUES (@p0, @p1, @p2, @p3, GETDATE())",
-                           emp.Codigo, numero, descripcion)
-    End Function
-
-    Friend Shared Function NuevoTurno(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String) As Long
-        Return NuevoCodigo("TURNO", "CODTURNO", "INSERT INTO TURNO (CODTURNO, CODEMPRESA, NUMTURNO, DESTURNO, INDICE) VALUES (@p0, @p1, @p2, @p3, 1)",
-                           emp.Codigo, numero, descripcion)
     End Function
 End Class
 
@@ -65,6 +50,7 @@ Friend Class DiaCaja
     Sub New()
         Ejecutar("UPDATE MONEDA SET NUMMONEDA = 'GS', DECIMALES = 0 WHERE CODMONEDA = @p0", emp.Moneda)
         Ejecutar("UPDATE COBRADOR SET USUARIO = @p0 WHERE CODCOBRADOR = @p1", emp.Usuario, emp.Cobrador)
+        NumeracionApertura(emp)
         Dolar = NuevaMoneda(emp, "US", "DOLARES", "US$", 1, 0)
         Turno = NuevoTurno(emp, "1", "MAÑANA")
         Efe = NuevaFormaCobro(emp, "EFE", "EFECTIVO")
@@ -84,35 +70,14 @@ Friend Class DiaCaja
         Return NuevoInforme(emp)
     End Function
 
-    Function NuevaCaja(ByVal numero As String) As Long
-        Assert.True(New SentCaja.Caja().Insertar(numero, emp.Sucursal, "", emp.Cobrador, emp.Usuario, emp.Codigo))
-        Return CLng(Ejecutar("SELECT NUMCAJA FROM CAJA WHERE CODEMPRESA = @p0 AND NUMEROCAJA = @p1", emp.Codigo, numero))
-    End Function
-
-    ' The balance table of an opening or a closing: cash in guaraníes.
-    Function Saldo(ByVal importe As String) As DataTable
-        Dim t As New DataTable
-        For Each c As String In {"CodForCobro", "CodMoneda", "Cotizacion1", "Cotizacion2", "Importe"}
-            t.Columns.Add(c)
-        Next
-        t.Rows.Add(Efe, emp.Moneda, "1", "1", importe)
-        Return t
-    End Function
-
-    ' Openings are numbered by DETPC for the one document type 'APT' of the database; returns NUMAPERTURA.
+    ' Opens the register with 50.000 in cash; returns NUMAPERTURA.
     Function Abrir(ByVal numCaja As Long, ByVal fecha As String) As Long
-        Ejecutar("IF NOT EXISTS (SELECT 1 FROM TIPOCOMPROBANTE WHERE NUMTIPOCOMPRO = 'APT') " &
-                 "INSERT INTO TIPOCOMPROBANTE (CODCOMPROBANTE, NUMTIPOCOMPRO, DESCOMPROBANTE) SELECT ISNULL(MAX(CODCOMPROBANTE), 0) + 1, 'APT', 'APERTURA DE CAJA' FROM TIPOCOMPROBANTE")
-        Ejecutar("IF NOT EXISTS (SELECT 1 FROM DETPC WHERE CODEMPRESA = @p0 AND IP = '001') " &
-                 "INSERT INTO DETPC (CODEMPRESA, CODSUCURSAL, CODCOMPROBANTE, IP, ULTIMO) SELECT @p0, @p1, CODCOMPROBANTE, '001', " &
-                 "(SELECT ISNULL(MAX(NUMAPERTURA), 0) FROM CAJAAPERTURA) FROM TIPOCOMPROBANTE WHERE NUMTIPOCOMPRO = 'APT'", emp.Codigo, emp.Sucursal)
-        Assert.True(New sentAperturaCaja.AperturaCaja().RealizarApertura(numCaja, emp.Cobrador, emp.Usuario, emp.Codigo, fecha, Saldo("50.000"), emp.Sucursal, Turno))
-        Return CLng(Ejecutar("SELECT MAX(NUMAPERTURA) FROM CAJAAPERTURA WHERE NUMCAJA = @p0", numCaja))
+        Return CajasDePrueba.Abrir(emp, numCaja, Turno, fecha, Saldos(emp, Efe, "50.000"))
     End Function
 
     ' Returns NUMCIERRE.
     Function Cerrar(ByVal numCaja As Long, ByVal fecha As String, ByVal apertura As Long, ByVal importe As String) As Long
-        Assert.True(New SentCierreCaja.CierreCaja().RealizarCierre(numCaja, emp.Cobrador, emp.Usuario, emp.Codigo, fecha, Saldo(importe), emp.Sucursal, Turno, apertura))
+        Assert.True(New SentCierreCaja.CierreCaja().RealizarCierre(numCaja, emp.Cobrador, emp.Usuario, emp.Codigo, fecha, Saldos(emp, Efe, importe), emp.Sucursal, Turno, apertura))
         Return CLng(Ejecutar("SELECT MAX(NUMCIERRE) FROM CAJACIERRE WHERE NUMCAJA = @p0", numCaja))
     End Function
 
@@ -180,7 +145,7 @@ Public Class InformesCajaTests
 
     <Fact>
     Public Sub InfCajaChequesRecibidos_ChequesQueVencenEnElRango()
-        Dim c1 As Long = d.NuevaCaja("1")
+        Dim c1 As Long = NuevaCaja(d.emp, "1")
         d.Cobrar(c1, Dia, d.Vender(c1, Dia, 300000), "0", {d.Che, d.emp.Moneda, "1", "300.000", "111", "12/11/2026"})
         d.Cobrar(c1, Dia, d.Vender(c1, Dia, 700000), "0", {d.Che, d.Dolar, "7.000", "100", "222", "14/11/2026"})
         d.Cobrar(c1, Dia, d.Vender(c1, Dia, 50000), "0", {d.Che, d.emp.Moneda, "1", "50.000", "333", "15/12/2026"})
@@ -201,7 +166,7 @@ Public Class InformesCajaTests
 
     <Fact>
     Public Sub InfControlCargaMovimientosCaja_FacturasYFormasDeCadaIngreso()
-        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        Dim c1 As Long = NuevaCaja(d.emp, "1"), c2 As Long = NuevaCaja(d.emp, "2"), c3 As Long = NuevaCaja(d.emp, "3")
         d.Cobrar(c1, Dia, d.Vender(c1, Dia, 150000), "50000", d.Gs(d.Efe, "200.000"))
         d.Cobrar(c2, Dia, d.Vender(c2, Dia, 100, moneda:=d.Dolar, cotizacion:=7000), "0", d.Gs(d.Efe, "700.000"))
         d.Cobrar(c3, Dia, d.Vender(c3, Dia, 1000), "0", d.Gs(d.Efe, "1.000"))
@@ -224,7 +189,7 @@ Public Class InformesCajaTests
 
     <Fact>
     Public Sub InfControlCargaMovimientosIngresoEgreso_IngresosYEgresosVarios()
-        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        Dim c1 As Long = NuevaCaja(d.emp, "1"), c2 As Long = NuevaCaja(d.emp, "2"), c3 As Long = NuevaCaja(d.emp, "3")
         d.Ingresar(c1, Dia, "80000")
         d.Ingresar(c1, Dia, "10", d.Dolar, "7000")
         d.Egresar(c2, Dia, "30000")
@@ -255,7 +220,7 @@ Public Class InformesCajaTests
 
     <Fact>
     Public Sub InfSaldoCaja_SaldoRealYMovimientosDeCadaCierre()
-        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        Dim c1 As Long = NuevaCaja(d.emp, "1"), c2 As Long = NuevaCaja(d.emp, "2"), c3 As Long = NuevaCaja(d.emp, "3")
         Dim cierre1 As Long = DiaCerrado(c1, Dia), cierre2 As Long = DiaCerrado(c2, Dia)
         DiaCerrado(c3, Dia)
         DiaCerrado(c1, OtroDia)
@@ -280,7 +245,7 @@ Public Class InformesCajaTests
 
     <Fact>
     Public Sub InfResumenCobroContado_FormasYVueltoEnLaMonedaDelInforme()
-        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        Dim c1 As Long = NuevaCaja(d.emp, "1"), c2 As Long = NuevaCaja(d.emp, "2"), c3 As Long = NuevaCaja(d.emp, "3")
         d.Cobrar(c1, Dia, d.Vender(c1, Dia, 140000), "10000", d.Gs(d.Efe, "100.000"), d.Gs(d.Tar, "50.000"))
         d.Cobrar(c2, Dia, d.Vender(c2, Dia, 140000), "0", {d.Efe, d.Dolar, "7.000", "20"})
         d.Cobrar(c3, Dia, d.Vender(c3, Dia, 1000), "0", d.Gs(d.Efe, "1.000"))
@@ -302,7 +267,7 @@ Public Class InformesCajaTests
 
     <Fact>
     Public Sub InfComposicionMoneda_TotalesPorCajaMonedaYOrigen()
-        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        Dim c1 As Long = NuevaCaja(d.emp, "1"), c2 As Long = NuevaCaja(d.emp, "2"), c3 As Long = NuevaCaja(d.emp, "3")
         d.Cobrar(c1, Dia, d.Vender(c1, Dia, 140000), "10000", d.Gs(d.Efe, "150.000"))
         d.Ingresar(c1, Dia, "80000")
         d.Ingresar(c1, Dia, "20000")
@@ -344,7 +309,7 @@ Public Class InformesCajaTests
 
     <Fact>
     Public Sub InfPlanillaRendicionCajaSinCerrar_MovimientosAbiertosYVentasDelDia()
-        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2")
+        Dim c1 As Long = NuevaCaja(d.emp, "1"), c2 As Long = NuevaCaja(d.emp, "2")
         Dim apertura As Long = d.Abrir(c1, Dia)
         Dim esperado As String() = DiaDeRendicion(c1, c2)
         d.Ingresar(c1, OtroDia, "6000")
@@ -364,7 +329,7 @@ Public Class InformesCajaTests
 
     <Fact>
     Public Sub InfPlanillaRendicionCajaCerrada_MovimientosDelCierreYVentasDelDia()
-        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2")
+        Dim c1 As Long = NuevaCaja(d.emp, "1"), c2 As Long = NuevaCaja(d.emp, "2")
         Dim apertura As Long = d.Abrir(c1, Dia), apertura2 As Long = d.Abrir(c2, Dia)
         Dim esperado As String() = DiaDeRendicion(c1, c2)
         Dim cierre As Long = d.Cerrar(c1, Dia, apertura, "250.000")
@@ -384,7 +349,7 @@ Public Class InformesCajaTests
 
     <Fact>
     Public Sub InfRangoTotalConceptoCaja_TotalesPorConceptoDeCadaCaja()
-        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2"), c3 As Long = d.NuevaCaja("3")
+        Dim c1 As Long = NuevaCaja(d.emp, "1"), c2 As Long = NuevaCaja(d.emp, "2"), c3 As Long = NuevaCaja(d.emp, "3")
         d.Ingresar(c1, Dia, "80000")
         d.Ingresar(c1, Dia, "20000")
         d.Egresar(c1, Dia, "30000")
@@ -404,7 +369,7 @@ Public Class InformesCajaTests
 
     <Fact>
     Public Sub InfArqueoCajaShop_TotalesDelTurno()
-        Dim c1 As Long = d.NuevaCaja("1"), c2 As Long = d.NuevaCaja("2")
+        Dim c1 As Long = NuevaCaja(d.emp, "1"), c2 As Long = NuevaCaja(d.emp, "2")
         Dim apertura As Long = d.Abrir(c1, Dia)
         ' The report counts cash income as payment form code 1.
         d.Cobrar(c1, Dia, d.Vender(c1, Dia, 100000, descuento:=10000), "0", {1L, d.emp.Moneda, "1", "100.000"})

@@ -31,12 +31,11 @@ Public Class InformesTicketTests
     ' A sale as the sales screen saves it: 3 x NAFTA 95 at 12.500 (10% VAT) and 2 x AGUA 2L at 4.000
     ' (exempt), 45.500 in all, cash ("0") or credit ("1").
     Private Function Venta(ByVal modalidad As String) As Long
-        Dim lineas As DataTable = Tabla("Cantidad", "PrecioVentaBruto", "PrecioVentaNeto", "PrecioVentaLista", "CostoPromedio", "UltimoCosto", _
-            "PorIva", "PorDesc", "PorcenComi", "Exenta", "Gravada", "CodProducto", "CodMonedaProducto")
+        Dim lineas As DataTable = Tabla("Cantidad,PrecioVentaBruto,PrecioVentaNeto,PrecioVentaLista,CostoPromedio,UltimoCosto,PorIva,PorDesc,PorcenComi,Exenta,Gravada,CodProducto,CodMonedaProducto")
         lineas.Rows.Add("3", "12.500", "12.500", "12.500", "1.000", "1.000", "10", "0", "0", "0", "37.500", gravado, emp.Moneda)
         lineas.Rows.Add("2", "4.000", "4.000", "4.000", "1.000", "1.000", "0", "0", "0", "8.000", "0", exento, emp.Moneda)
-        Dim formas As DataTable = Tabla("LINEA", "CODFORCOBRO", "CODMONEDA", "cotizacion1", "cotizacion2", "importeformacobro")
-        Dim cuotas As DataTable = Tabla("CUOTA", "Importe", "VENCIMIENTO")
+        Dim formas As DataTable = Tabla("LINEA,CODFORCOBRO,CODMONEDA,cotizacion1,cotizacion2,importeformacobro")
+        Dim cuotas As DataTable = Tabla("CUOTA,Importe,VENCIMIENTO")
         If modalidad = "1" Then cuotas.Rows.Add("1", "45.500", "10/12/2026")
         Dim cod As Long = New SentVentas.Ventas().Insertar_Mayorista(emp.Moneda, emp.Usuario, emp.Codigo, CInt(emp.Sucursal), "001", cliente, CInt(comprobante), "", "", _
             New Date(2026, 11, 10), "1", "1", "8000", "37500", "3409", "0", "0", CInt(vendedor), 0, "1", lineas, cuotas, modalidad, "", Ip, 1, "0", _

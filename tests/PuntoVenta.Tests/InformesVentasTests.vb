@@ -52,7 +52,7 @@ Public Class InformesVentasTests
 
     ' A counter sale at box C1, shift T1: 2 x the product at 12.500, paid in cash (25.000).
     Private Function Contado(Optional ByVal estado As Integer = 0) As Long
-        Dim detalles As DataTable = Tabla("CODIGO", "Cantidad_AFacturar", "Precio", "Cantidad")
+        Dim detalles As DataTable = Tabla("CODIGO,Cantidad_AFacturar,Precio,Cantidad")
         detalles.Rows.Add("780" & producto, "2", "12.500", "2")
         Return venta.Insertar(emp.Moneda, emp.Usuario, emp.Codigo, CInt(emp.Sucursal), "001", cliente, CInt(comprobante), "", "", fecha, _
             "1", "1", "25000", "0", "0", "0", "0", CInt(vendedor), estado, "1", detalles, New DataTable, "0", "", Ip, caja, "0", _
@@ -61,10 +61,9 @@ Public Class InformesVentasTests
 
     ' A credit sale of 4 x the product at 10.000 (40.000), one instalment due a month later.
     Private Function Credito() As Long
-        Dim lineas As DataTable = Tabla("Cantidad", "PrecioVentaBruto", "PrecioVentaNeto", "PrecioVentaLista", "CostoPromedio", "UltimoCosto", _
-            "PorIva", "PorDesc", "PorcenComi", "Exenta", "Gravada", "CodProducto", "CodMonedaProducto")
+        Dim lineas As DataTable = Tabla("Cantidad,PrecioVentaBruto,PrecioVentaNeto,PrecioVentaLista,CostoPromedio,UltimoCosto,PorIva,PorDesc,PorcenComi,Exenta,Gravada,CodProducto,CodMonedaProducto")
         lineas.Rows.Add("4", "10.000", "10.000", "10.000", "6.000", "6.100", "0", "0", "0", "40.000", "0", producto, emp.Moneda)
-        Dim cuotas As DataTable = Tabla("CUOTA", "Importe", "VENCIMIENTO")
+        Dim cuotas As DataTable = Tabla("CUOTA,Importe,VENCIMIENTO")
         cuotas.Rows.Add("1", "40.000", "10/12/2026")
         Return venta.Insertar_Mayorista(emp.Moneda, emp.Usuario, emp.Codigo, CInt(emp.Sucursal), "001", cliente, CInt(comprobante), "", "", fecha, _
             "1", "1", "40000", "0", "0", "0", "0", CInt(vendedor), 0, "1", lineas, cuotas, "1", "", Ip, caja, "0", _
@@ -74,16 +73,15 @@ Public Class InformesVentasTests
     ' The collector's receipt 001-0000001 for the credit sale: 20.000 cash, a 10.000 cheque and
     ' 10.000 in two vouchers, applied to its instalment.
     Private Function Cobro(ByVal codVenta As Long, Optional ByVal dia As String = Dia) As Long
-        Dim formas As DataTable = Tabla("importe", "CodMoneda", "CODTIPOCOBRO", "cotizacion1", "cotizacion2", "DecimalMonedaPrincipal")
+        Dim formas As DataTable = Tabla("importe,CodMoneda,CODTIPOCOBRO,cotizacion1,cotizacion2,DecimalMonedaPrincipal")
         formas.Rows.Add("20.000", emp.Moneda, efe, "1", "1", "0")
         formas.Rows.Add("10.000", emp.Moneda, che, "1", "1", "0")
         formas.Rows.Add("10.000", emp.Moneda, vale, "1", "1", "0")
-        Dim facturas As DataTable = Tabla("impRecibo", "CODMONEDA", "COTIZACIONDEBITO", "Importe", "SALDOMONEDAPRINCIPAL", "CUOTA", _
-            "CotizacionDia", "CantidadDecimales", "CodPagare", "Codventa")
+        Dim facturas As DataTable = Tabla("impRecibo,CODMONEDA,COTIZACIONDEBITO,Importe,SALDOMONEDAPRINCIPAL,CUOTA,CotizacionDia,CantidadDecimales,CodPagare,Codventa")
         If codVenta <> 0 Then facturas.Rows.Add("40000", emp.Moneda, "1", "40000", "40000", "1", "1", "0", "0", codVenta)
-        Dim cheques As DataTable = Tabla("importe", "cotizacion1", "cotizacion2", "codmoneda", "codTipoFP", "codbanco", "Vencimiento", "numerocheque", "librador")
+        Dim cheques As DataTable = Tabla("importe,cotizacion1,cotizacion2,codmoneda,codTipoFP,codbanco,Vencimiento,numerocheque,librador")
         cheques.Rows.Add("10.000", "1", "1", emp.Moneda, che, banco, "20/11/2026", "000123", "ACME S.A.")
-        Dim definidos As DataTable = Tabla("importe", "cotizacion1", "cotizacion2", "codmoneda", "codTipoFP", "DesDefinido")
+        Dim definidos As DataTable = Tabla("importe,cotizacion1,cotizacion2,codmoneda,codTipoFP,DesDefinido")
         definidos.Rows.Add("6.000", "1", "1", emp.Moneda, vale, "Vale a")
         definidos.Rows.Add("4.000", "1", "1", emp.Moneda, vale, "Vale b")
         Return New ZalroRex.Cobranzas().Insertar_Recibo(emp.Usuario, emp.Sucursal, emp.Codigo, recibo, "001-0000001", "1", dia, 0D, emp.Moneda, "1", "1", _
@@ -168,7 +166,7 @@ Public Class InformesVentasTests
 
     <Fact>
     Public Sub InfConsultaVerificacionStock_CopiaElDetalleOrdenadoPorDescripcion()
-        Dim det As DataTable = Tabla("codigo", "descripcion", "cantidad_afacturar", "precio", "total_importe")
+        Dim det As DataTable = Tabla("codigo,descripcion,cantidad_afacturar,precio,total_importe")
         det.Rows.Add("002", "NAFTA 95", "10", "7000", "70000")
         det.Rows.Add("001", "ACEITE 1L", "2", "20000", "40000")
         Dim ds As DataSet = Informe().infConsultaVerificacionStock(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DsInforme.xsd"), _
@@ -252,7 +250,7 @@ Public Class InformesVentasTests
     <Fact>
     Public Sub InfResumenValores_CierreDeCajaYCobrosACreditoPorForma()
         Cobro(Credito())
-        Dim saldo As DataTable = Tabla("CodForCobro", "CodMoneda", "Cotizacion1", "Cotizacion2", "Importe")
+        Dim saldo As DataTable = Tabla("CodForCobro,CodMoneda,Cotizacion1,Cotizacion2,Importe")
         saldo.Rows.Add(efe, emp.Moneda, "1", "1", "150.000")
         saldo.Rows.Add(che, emp.Moneda, "1", "1", "30.000")
         Assert.True(New SentCierreCaja.CierreCaja().RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, Dia, saldo, emp.Sucursal, turno, 0))
@@ -353,14 +351,13 @@ Public Class InformesVentasTests
     ' (a cheque of ACME S.A. for che), or on credit when cobro is 0.
     Private Function VentaCaja(ByVal dia As Date, ByVal prod As Long, ByVal cantidad As String, ByVal precio As String, ByVal total As String, _
             ByVal cobro As Long, ByVal apertura As Long) As Long
-        Dim lineas As DataTable = Tabla("Cantidad", "PrecioVentaBruto", "PrecioVentaNeto", "PrecioVentaLista", "CostoPromedio", "UltimoCosto", _
-            "PorIva", "PorDesc", "PorcenComi", "Exenta", "Gravada", "CodProducto", "CodMonedaProducto")
+        Dim lineas As DataTable = Tabla("Cantidad,PrecioVentaBruto,PrecioVentaNeto,PrecioVentaLista,CostoPromedio,UltimoCosto,PorIva,PorDesc,PorcenComi,Exenta,Gravada,CodProducto,CodMonedaProducto")
         lineas.Rows.Add(cantidad, precio, precio, precio, "4.000", "4.100", "0", "0", "0", total, "0", prod, emp.Moneda)
-        Dim formas As DataTable = Tabla("LINEA", "CODFORCOBRO", "CODMONEDA", "cotizacion1", "cotizacion2", "importeformacobro")
+        Dim formas As DataTable = Tabla("LINEA,CODFORCOBRO,CODMONEDA,cotizacion1,cotizacion2,importeformacobro")
         formas.Columns("LINEA").DataType = GetType(Integer)
         formas.PrimaryKey = {formas.Columns("LINEA")}
-        Dim cuotas As DataTable = Tabla("CUOTA", "Importe", "VENCIMIENTO")
-        Dim cheques As DataTable = Tabla("linea", "CODBANCO", "CODESTADO", "VENCIMIENTO", "NUMERO", "LIBRADOR")
+        Dim cuotas As DataTable = Tabla("CUOTA,Importe,VENCIMIENTO")
+        Dim cheques As DataTable = Tabla("linea,CODBANCO,CODESTADO,VENCIMIENTO,NUMERO,LIBRADOR")
         If cobro = 0 Then cuotas.Rows.Add("1", total, dia.AddMonths(1).ToShortDateString()) Else formas.Rows.Add(1, cobro, emp.Moneda, "1", "1", total)
         If cobro = che Then cheques.Rows.Add(1, banco, estadoCheque, dia.AddDays(10).ToShortDateString(), "000777", "ACME S.A.")
         Return venta.Insertar_Mayorista(emp.Moneda, emp.Usuario, emp.Codigo, CInt(emp.Sucursal), "001", cliente, CInt(comprobante), "", "", dia, _
@@ -369,7 +366,7 @@ Public Class InformesVentasTests
     End Function
 
     Private Sub CierreMedidor(ByVal dia As Date, ByVal medidor As Long, ByVal lectura As String)
-        Dim saldo As DataTable = Tabla("COTIZACION1", "COTIZACION2", "CODMONEDA", "CANTIDAD", "PURGA", "CODMEDIDOR")
+        Dim saldo As DataTable = Tabla("COTIZACION1,COTIZACION2,CODMONEDA,CANTIDAD,PURGA,CODMEDIDOR")
         saldo.Rows.Add("1", "1", emp.Moneda, lectura, "0", medidor)
         Assert.True(New SentCierreMedidor.CierreMedidor().RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, dia.ToShortDateString(), saldo, emp.Sucursal, turno))
     End Sub
@@ -404,7 +401,7 @@ Public Class InformesVentasTests
         Ejecutar("INSERT INTO TIPOEGRESO (CODTIPOEGRESO, CODEMPRESA, NUMTIPOEGRESO, DESTIPOEGRESO) VALUES (@p0, @p1, 'G1', 'LIMPIEZA')", tipoEgreso, emp.Codigo)
         Assert.True(New SentEgresos.Egresos().Insertar(tipoEgreso, 0, 0, caja, "15000", emp.Moneda, "1", "1", dia.ToShortDateString(), "BALDES", emp.Usuario, emp.Codigo, efe, turno))
         CierreMedidor(dia, medidor, "1.100")
-        Dim saldo As DataTable = Tabla("CodForCobro", "CodMoneda", "Cotizacion1", "Cotizacion2", "Importe")
+        Dim saldo As DataTable = Tabla("CodForCobro,CodMoneda,Cotizacion1,Cotizacion2,Importe")
         saldo.Rows.Add(efe, emp.Moneda, "1", "1", "150.000")
         Assert.True(New SentCierreCaja.CierreCaja().RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, dia.ToShortDateString(), saldo, emp.Sucursal, turno, apertura))
 

@@ -2,7 +2,7 @@ Public Class IngresosTests
     Private ReadOnly emp As New Empresa
     Private ReadOnly ingresos As New SentIngresos.Ingresos
     Private ReadOnly caja As Long = NuevaCaja(emp, "I1")
-    Private ReadOnly alquiler As Long = NuevoTipoEgreso(emp, "ALQUILER COBRADO")
+    Private ReadOnly alquiler As Long = NuevoTipoEgreso(emp, "I1", "ALQUILER COBRADO", 1, 0)
     Private ReadOnly efectivo As Long = NuevaFormaCobro(emp, "EFECTIVO")
 
     ' Two receipts of one collector confirmed into one cash income by 004 CobranzaCobrador; returns its CODINGRESO.

@@ -1,4 +1,4 @@
-' What the cash movement tests (CobroFacturas, Egresos, Ingresos, CobranzaCobrador) share: a register
+' What the cash movement tests (CobroFacturas, Egresos, Ingresos, CobranzaCobrador, CierreCaja) share: a register
 ' made by SentCaja, and plain rows for the master tables that no class of the project writes.
 Friend Module MovimientosDatos
     Friend Function NuevaCaja(ByVal emp As Empresa, ByVal numero As String) As Long
@@ -17,9 +17,11 @@ Friend Module MovimientosDatos
         Return cod
     End Function
 
-    Friend Function NuevoTipoEgreso(ByVal emp As Empresa, ByVal descripcion As String) As Long
+    ' An income and expense type of the company; cuenta 0: none.
+    Friend Function NuevoTipoEgreso(ByVal emp As Empresa, ByVal numero As String, ByVal descripcion As String, ByVal prioridad As Integer, ByVal cuenta As Long) As Long
         Dim cod As Long = Nuevo("TIPOEGRESO", "CODTIPOEGRESO")
-        Ejecutar("INSERT INTO TIPOEGRESO (CODTIPOEGRESO, CODEMPRESA, NUMTIPOEGRESO, DESTIPOEGRESO, PRIORIDAD) VALUES (@p0, @p1, @p2, @p3, 1)", cod, emp.Codigo, "T" & cod, descripcion)
+        Ejecutar("INSERT INTO TIPOEGRESO (CODTIPOEGRESO, CODEMPRESA, NUMTIPOEGRESO, DESTIPOEGRESO, PRIORIDAD, CODPLANCUENTA, CODUSUARIO, FECGRA) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, GETDATE())", _
+            cod, emp.Codigo, numero, descripcion, prioridad, If(cuenta = 0, CObj(DBNull.Value), cuenta), emp.Usuario)
         Return cod
     End Function
 
@@ -34,8 +36,7 @@ Friend Module MovimientosDatos
     ' it waits in CAJAFACTURASCREDITO to be taken into cash. Returns CODCOBRANZA.
     Friend Function NuevaCobranza(ByVal emp As Empresa, ByVal cobrador As Long, ByVal forma As Long, ByVal comprobante As Long, _
             ByVal recibo As String, ByVal importe As Decimal, ByVal fechaProceso As String) As Long
-        Dim formas As DataTable = Tabla("importe", "CodMoneda", "CODTIPOCOBRO", "cotizacion1", "cotizacion2", "DecimalMonedaPrincipal")
-        formas.Rows.Add(CStr(importe), emp.Moneda, forma, "1", "1", "0")
+        Dim formas As DataTable = Tabla("importe,CodMoneda,CODTIPOCOBRO,cotizacion1,cotizacion2,DecimalMonedaPrincipal", New Object() {CStr(importe), emp.Moneda, forma, "1", "1", "0"})
         Dim cod As Long = New ZalroRex.Cobranzas().Insertar_Recibo(emp.Usuario, emp.Sucursal, emp.Codigo, comprobante, recibo, "0", fechaProceso, 0D, emp.Moneda, "1", "1", _
             0, cobrador, formas, Tabla("impRecibo"), Tabla("importe"), Tabla("importe"), Tabla("importe"), Tabla("importe"), 0, 0D, fechaProceso, CStr(importe), Tabla("LINEACOBRO"))
         Assert.True(cod > 0)
@@ -72,13 +73,18 @@ Friend Module MovimientosDatos
         Return filas
     End Function
 
-    ' An empty table with these columns, as the screens hand their grids to the jobs.
-    Friend Function Tabla(ByVal ParamArray columnas() As String) As DataTable
-        Dim dt As New DataTable
-        For Each c As String In columnas
-            dt.Columns.Add(c)
+    ' A table as the screens hand their grids to the jobs: the named columns (comma-separated), each typed as its
+    ' value in the first row (String when there is none), and the rows.
+    Friend Function Tabla(ByVal columnas As String, ByVal ParamArray filas As Object()()) As DataTable
+        Dim t As New DataTable
+        Dim nombres() As String = columnas.Split(","c)
+        For i As Integer = 0 To nombres.Length - 1
+            t.Columns.Add(nombres(i).Trim(), If(filas.Length > 0, filas(0)(i).GetType(), GetType(String)))
         Next
-        Return dt
+        For Each fila As Object() In filas
+            t.Rows.Add(fila)
+        Next
+        Return t
     End Function
 
     ' Rows of an open reader as a table, the reader closed.

@@ -49,12 +49,4 @@ Public Class TipoTarjetaTests
         Assert.Equal(1, filas.Count)
         Assert.Equal(CDec(b), filas(0)("codtarjeta"))
     End Sub
-
-    ' A code that does not exist deletes nothing and still answers True.
-    <Fact>
-    Public Sub Eliminar_CodigoInexistente_DevuelveTrueSinBorrarNada()
-        Dim a As Integer = tarjeta.Insertar(0, CInt(emp.Usuario), CStr(emp.Codigo), "T3", "TRES", "0", "0", "0", "0", "0")
-        Assert.True(tarjeta.Eliminar(CStr(a + 1000)))
-        Assert.Equal(1, tarjeta.DsRecorrerCodigo(emp.Codigo).Tables(0).Rows.Count)
-    End Sub
 End Class

@@ -38,27 +38,10 @@ Public Class VentasTests
         Return cod
     End Function
 
-    ' The first row a query gives.
-    Private Shared Function Fila(ByVal sql As String, ByVal ParamArray valores() As Object) As DataRow
-        Dim ser As New BD.ABD
-        Dim cnn As SqlClient.SqlConnection = ser.Abrir()
-        Try
-            Dim cmd As New SqlClient.SqlCommand(sql, cnn)
-            For i As Integer = 0 To valores.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, valores(i))
-            Next
-            Dim dt As New DataTable
-            dt.Load(cmd.ExecuteReader())
-            Return If(dt.Rows.Count = 0, Nothing, dt.Rows(0))
-        Finally
-            ser.Cerrar(cnn)
-        End Try
-    End Function
-
     ' A counter sale as the POS screen records it: 2 x A at 12.500 and 1,5 x B at 4.000, cash 31.000.
     ' Header totals and exchange rates go into the SQL text as given, so they come without separators.
     Private Function VentaContado() As Long
-        Dim detalles As DataTable = Tabla("CODIGO", "Cantidad_AFacturar", "Precio", "Cantidad")
+        Dim detalles As DataTable = Tabla("CODIGO,Cantidad_AFacturar,Precio,Cantidad")
         detalles.Rows.Add("779" & prodA, "2", "12.500", "2")
         detalles.Rows.Add("779" & prodB, "1,5", "4.000", "1,5")
         Return venta.Insertar(emp.Moneda, emp.Usuario, emp.Codigo, CInt(emp.Sucursal), "001", cliente, CInt(comprobante), "", "", fecha, _
@@ -144,8 +127,7 @@ Public Class VentasTests
 
     ' Wholesale lines as the sales screen fills them: 3 x A at 12.500 (taxed), 2 x B at 4.000 (exempt).
     Private Function LineasMayorista() As DataTable
-        Dim d As DataTable = Tabla("Cantidad", "PrecioVentaBruto", "PrecioVentaNeto", "PrecioVentaLista", "CostoPromedio", "UltimoCosto", _
-            "PorIva", "PorDesc", "PorcenComi", "Exenta", "Gravada", "CodProducto", "CodMonedaProducto")
+        Dim d As DataTable = Tabla("Cantidad,PrecioVentaBruto,PrecioVentaNeto,PrecioVentaLista,CostoPromedio,UltimoCosto,PorIva,PorDesc,PorcenComi,Exenta,Gravada,CodProducto,CodMonedaProducto")
         d.Rows.Add("3", "12.500", "12.500", "13.000", "8.000", "8.100", "10", "0", "2,5", "0", "37.500", prodA, emp.Moneda)
         d.Rows.Add("2", "4.000", "4.000", "4.000", "3.000", "3.100", "0", "0", "0", "8.000", "0", prodB, emp.Moneda)
         Return d
@@ -167,7 +149,7 @@ Public Class VentasTests
         Ejecutar("INSERT INTO PRESUPUESTOVENTAS (CODPRESUPUESTO, CODCOMPROBANTE, NUMPRESUPUESTO, CODCLIENTE, CODMONEDA, COTIZACION1) VALUES (@p0, @p1, 'P-9', @p2, @p3, 1)", pre, tipoPre, cliente, emp.Moneda)
         Ejecutar("INSERT INTO PRESUPUESTOVENTASDETALLE (CODPRESUPUESTO, LINEANUMERO, CODPRODUCTO, CANTIDAD, PRECIOVENTANETO, IMPORTELINEA) VALUES (@p0, 1, @p1, 2, 4000, 8000)", pre, prodB)
         Ejecutar("INSERT INTO PRESUPUESTOVENTASDETALLE (CODPRESUPUESTO, LINEANUMERO, CODPRODUCTO, CANTIDAD, PRECIOVENTANETO, IMPORTELINEA) VALUES (@p0, 0, @p1, 3, 12500, 37500)", pre, prodA)
-        Dim cuotas As DataTable = Tabla("CUOTA", "Importe", "VENCIMIENTO")
+        Dim cuotas As DataTable = Tabla("CUOTA,Importe,VENCIMIENTO")
         cuotas.Rows.Add("1", "22.750", "10/12/2026")
         cuotas.Rows.Add("2", "22.750", "10/1/2027")
         Dim presupuestos As DataTable = Tabla("CODPRESUPUESTOVENTA")
@@ -228,18 +210,18 @@ Public Class VentasTests
             Ejecutar("INSERT INTO TIPOCOMPROBANTE (CODCOMPROBANTE, CODEMPRESA, NUMTIPOCOMPRO, DESCOMPROBANTE, NCREDITO) VALUES (@p0, @p1, @p2, @p2, @p3)", _
                 Nuevo("TIPOCOMPROBANTE", "CODCOMPROBANTE"), emp.Codigo, t(0), CInt(t(1)))
         Next
-        formas = Tabla("LINEA", "CODFORCOBRO", "CODMONEDA", "cotizacion1", "cotizacion2", "importeformacobro")
+        formas = Tabla("LINEA,CODFORCOBRO,CODMONEDA,cotizacion1,cotizacion2,importeformacobro")
         formas.Columns("LINEA").DataType = GetType(Integer)
         formas.PrimaryKey = {formas.Columns("LINEA")}
         formas.Rows.Add(1, efectivo, emp.Moneda, "1", "1", "5.500")
         formas.Rows.Add(2, efectivo + 1, emp.Moneda, "1", "1", "10.000")
         formas.Rows.Add(3, efectivo + 2, emp.Moneda, "1", "1", "22.000")
         formas.Rows.Add(4, efectivo + 3, emp.Moneda, "1", "1", "8.000")
-        cheques = Tabla("linea", "CODBANCO", "CODESTADO", "VENCIMIENTO", "NUMERO", "LIBRADOR")
+        cheques = Tabla("linea,CODBANCO,CODESTADO,VENCIMIENTO,NUMERO,LIBRADOR")
         cheques.Rows.Add(2, banco, 1, "20/12/2026", "000123", "ACME S.A.")
-        tarjetas = Tabla("linea", "CODTARJETA", "NUMERO", "cuotas", "vencimiento")
+        tarjetas = Tabla("linea,CODTARJETA,NUMERO,cuotas,vencimiento")
         tarjetas.Rows.Add(3, tarjeta, "4111", "3", "1/12/2026")
-        notas = Tabla("linea", "NUMERO")
+        notas = Tabla("linea,NUMERO")
         notas.Rows.Add(4, "555")
         Return emisora
     End Function
@@ -328,7 +310,7 @@ Public Class VentasTests
 
     <Fact>
     Public Sub Eliminar_VentaACredito_BorraSusCuotasYPresupuestos()
-        Dim cuotas As DataTable = Tabla("CUOTA", "Importe", "VENCIMIENTO")
+        Dim cuotas As DataTable = Tabla("CUOTA,Importe,VENCIMIENTO")
         cuotas.Rows.Add("1", "45.500", "10/12/2026")
         Dim presupuestos As DataTable = Tabla("CODPRESUPUESTOVENTA")
         presupuestos.Rows.Add(Nuevo("PRESUPUESTOVENTAS", "CODPRESUPUESTO"))
