@@ -11,14 +11,14 @@ Public Class CierreCajaTests
         Return CLng(Ejecutar("SELECT NUMCIERRE FROM CAJACIERRE WHERE NUMCAJA = @p0 AND FECCIERRE = CAST(@p1 AS DATETIME)", caja, fecha))
     End Function
 
-    ' The movements of the register's day with their closing number: "n NUMCIERRE" per table, n the count of all.
+    ' Per table, the register's movements as "n m": n in all, m with that closing number (0: not closed).
     Private Shared Function Cerrados(ByVal caja As Long, ByVal num As Object) As String()
         Return {"CAJAINGRESOS", "CAJAEGRESOS"}.Select(Function(t) CStr(Ejecutar("SELECT COUNT(*) FROM " & t & " WHERE NUMCAJA = @p0", caja) & " " & _
-            Ejecutar("SELECT COUNT(*) FROM " & t & " WHERE NUMCAJA = @p0 AND NUMCIERRE = @p1", caja, num))).ToArray()
+            Ejecutar("SELECT COUNT(*) FROM " & t & " WHERE NUMCAJA = @p0 AND ISNULL(NUMCIERRE, 0) = @p1", caja, num))).ToArray()
     End Function
 
     ' One day of register B1 as the screens join it: the opening (010), a manual income (014), an expense (013), a cash
-    ' invoice paid (012) and two collectors' receipts (002) taken into cash (004); the closing (011) the next morning.
+    ' invoice paid (012) and the receipts of two collectors (002) taken into cash (004); the closing (011) the next morning.
     <Fact>
     Public Sub RealizarCierre_SumaLosIngresosDelDiaPorFormaYCierraTodosLosMovimientos()
         Dim caja As Long = NuevaCaja(emp, "B1")
@@ -56,7 +56,7 @@ Public Class CierreCajaTests
         Assert.False(cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "20/11/2026", Saldos(emp, efectivo, "mucho"), emp.Sucursal, turno, apertura))
         Assert.True(Datos.Mensajes > mensajes)
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJACIERRE WHERE NUMCAJA = @p0", caja)))
-        Assert.Equal({"0 0", "1 0"}, Cerrados(caja, 0))
+        Assert.Equal({"0 0", "1 1"}, Cerrados(caja, 0))
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Cierre de Caja' AND CODEMPRESA = @p0", emp.Codigo)))
     End Sub
 
@@ -100,7 +100,7 @@ Public Class CierreCajaTests
         Assert.True(cierre.EliminarCierre(caja, "25/11/2026", emp.Sucursal, emp.Usuario, emp.Codigo, turno, num))
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJACIERRE WHERE NUMCIERRE = @p0", num)))
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJASALDO WHERE NUMCIERRE = @p0", num)))
-        Assert.Equal({"1 0", "1 0"}, Cerrados(caja, num))
+        Assert.Equal({"1 1", "1 1"}, Cerrados(caja, 0))
         Assert.Equal(1, CInt(Ejecutar("SELECT COUNT(*) FROM AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Cierre de Caja' AND ELIMINAR = 1 AND FECHA1 = '25/11/2026' AND CODEMPRESA = @p0", emp.Codigo)))
     End Sub
 
