@@ -12,9 +12,9 @@ Public Class CierreCajaTests
     End Function
 
     ' Per table, the register's movements as "n m": n in all, m with that closing number (0: not closed).
-    Private Shared Function Cerrados(ByVal caja As Long, ByVal num As Object) As String()
-        Return {"CAJAINGRESOS", "CAJAEGRESOS"}.Select(Function(t) CStr(Ejecutar("SELECT COUNT(*) FROM " & t & " WHERE NUMCAJA = @p0", caja) & " " & _
-            Ejecutar("SELECT COUNT(*) FROM " & t & " WHERE NUMCAJA = @p0 AND ISNULL(NUMCIERRE, 0) = @p1", caja, num))).ToArray()
+    Private Function Cerrados(ByVal caja As Long, ByVal num As Object) As String()
+        Return {"CAJAINGRESOS", "CAJAEGRESOS"}.Select(Function(t) CStr(Ejecutar("SELECT COUNT(*) FROM " & t & " WHERE NUMCAJA = @p0 AND CODEMPRESA = @p1", caja, emp.Codigo) & " " & _
+            Ejecutar("SELECT COUNT(*) FROM " & t & " WHERE NUMCAJA = @p0 AND CODEMPRESA = @p1 AND ISNULL(NUMCIERRE, 0) = @p2", caja, emp.Codigo, num))).ToArray()
     End Function
 
     ' One day of register B1 as the screens join it: the opening (010), a manual income (014), an expense (013), a cash

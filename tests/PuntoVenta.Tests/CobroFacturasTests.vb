@@ -68,7 +68,7 @@ Public Class CobroFacturasTests
     End Function
 
     Private Function Ingreso() As Long
-        Return CLng(Ejecutar("SELECT CODINGRESO FROM CAJAINGRESOS WHERE NUMCAJA = @p0", caja))
+        Return CLng(Ejecutar("SELECT CODINGRESO FROM CAJAINGRESOS WHERE NUMCAJA = @p0 AND CODEMPRESA = @p1", caja, emp.Codigo))
     End Function
 
     Private Function Filas(ByVal tabla As String, ByVal cod As Long, Optional ByVal condicion As String = "") As Integer
@@ -137,7 +137,7 @@ Public Class CobroFacturasTests
         Dim antes As Integer = Mensajes
         Assert.False(Cobrar(lineaCheque:=9))
         Assert.True(Mensajes > antes)
-        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJAINGRESOS WHERE NUMCAJA = @p0", caja)))
+        Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJAINGRESOS WHERE NUMCAJA = @p0 AND CODEMPRESA = @p1", caja, emp.Codigo)))
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM CAJAFACTURASCOBRADAS WHERE CODVENTA = @p0", ventas(0))))
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM AUDITORIAMOVIMIENTO WHERE CODEMPRESA = @p0", emp.Codigo)))
     End Sub
