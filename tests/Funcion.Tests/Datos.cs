@@ -57,6 +57,26 @@ namespace Funcion.Tests
 
         public static int Contar(string sql, params object[] valores) => Convert.ToInt32(Ejecutar(sql, valores));
 
+        // Runs accion three times on emptied connection pools and gives how many more connections to the database
+        // this process holds open after it: three or more when a job leaves its connection open, no more than the
+        // pool keeps (one, two for a job that has two open at once) when it closes it.
+        public static int ConexionesDejadas(Action accion)
+        {
+            SqlConnection.ClearAllPools();
+            int antes = ConexionesAbiertas();
+            for (int i = 0; i < 3; i++) accion();
+            return ConexionesAbiertas() - antes;
+        }
+
+        // Established connections to the configured server's port, from the machine's TCP table.
+        static int ConexionesAbiertas()
+        {
+            string origen = new SqlConnectionStringBuilder(System.Configuration.ConfigurationManager.ConnectionStrings["BD"].ConnectionString).DataSource;
+            string puerto = ":" + int.Parse(origen.Split(',')[1]).ToString("X4");
+            return System.IO.File.ReadAllLines("/proc/net/tcp").Skip(1).Select(l => l.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries))
+                .Count(f => f[2].EndsWith(puerto) && f[3] == "01");
+        }
+
         // The next free code of a table, so every test makes rows of its own.
         public static long Nuevo(string tabla, string campo) =>
             Convert.ToInt64(Ejecutar("SELECT ISNULL(MAX(" + campo + "), 0) + 1 FROM " + tabla));

@@ -47,6 +47,26 @@ Friend Module Datos
         Return If(f Is Nothing, Nothing, f(0))
     End Function
 
+    ' Runs accion three times on emptied connection pools and gives how many more connections to the database
+    ' this process holds open after it: three or more when a job leaves its connection open, no more than the
+    ' pool keeps (one, two for a job that has two open at once) when it closes it.
+    Friend Function ConexionesDejadas(ByVal accion As Action) As Integer
+        SqlClient.SqlConnection.ClearAllPools()
+        Dim antes As Integer = ConexionesAbiertas()
+        For i As Integer = 1 To 3
+            accion()
+        Next
+        Return ConexionesAbiertas() - antes
+    End Function
+
+    ' Established connections to the configured server's port, from the machine's TCP table.
+    Private Function ConexionesAbiertas() As Integer
+        Dim origen As String = New SqlClient.SqlConnectionStringBuilder(Configuration.ConfigurationManager.ConnectionStrings("BD").ConnectionString).DataSource
+        Dim puerto As String = ":" & Hex(CInt(origen.Split(","c)(1))).PadLeft(4, "0"c)
+        Return IO.File.ReadAllLines("/proc/net/tcp").Skip(1).Select(Function(l) l.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)) _
+            .Count(Function(f) f(2).EndsWith(puerto) AndAlso f(3) = "01")
+    End Function
+
     ' The next free code of a table, so every test makes rows of its own.
     Friend Function Nuevo(ByVal tabla As String, ByVal campo As String) As Long
         Return CLng(Ejecutar("SELECT ISNULL(MAX(" & campo & "), 0) + 1 FROM " & tabla))
