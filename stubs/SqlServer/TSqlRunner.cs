@@ -213,6 +213,9 @@ public sealed class Runner
 
     void Sql(List<Tok> toks)
     {
+        foreach (var table in Hints(toks, toks[0].U is "SELECT" or "INSERT" or "UPDATE" or "DELETE"))
+            if (session.InTransaction)
+                Guard(() => { NonQuery(Rewriter.ToPg(new List<Tok> { new(K.Word, "LOCK"), new(K.Word, "TABLE"), table, new(K.Raw, "IN SHARE ROW EXCLUSIVE MODE") }, VarText)); return 0; });
         var sql = Rewriter.ToPg(toks, VarText);
         var first = toks[0].U;
         if (first == "WITH") first = toks.FirstOrDefault(t => t.Kind == K.Word && t.U is "SELECT" or "INSERT" or "UPDATE" or "DELETE")?.U ?? first;
@@ -227,6 +230,25 @@ public sealed class Runner
         rowCount = n;
         if (rs != null) sink.Rows(rs);
         else sink.Done(first is "INSERT" or "UPDATE" or "DELETE" ? n : null);
+    }
+
+    /// <summary>Table hints: WITH (...) after a table of a SELECT/INSERT/UPDATE/DELETE is dropped; the tables
+    /// hinted UPDLOCK, XLOCK, HOLDLOCK or TABLOCKX are given back, to be locked against other such readers
+    /// and writers until the transaction ends, as SQL Server holds them.</summary>
+    static List<Tok> Hints(List<Tok> l, bool dml)
+    {
+        var locked = new List<Tok>();
+        for (int i = 0; dml && i < l.Count; i++)
+        {
+            if (l[i].Kind == K.Group) { locked.AddRange(Hints(l[i].Items!, true)); continue; }
+            if (!(l[i].Is("WITH") && i > 0 && i + 1 < l.Count && l[i + 1].Kind == K.Group && l[i - 1].Kind is K.Word or K.QName)) continue;
+            int t = i - 1;
+            while (t > 0 && !(l[t - 1].Kind == K.Word && l[t - 1].U is "FROM" or "JOIN" or "UPDATE" or "INTO")) t--;
+            if (t + 2 < i && l[t + 1].Kind == K.Dot) t += 2;            // dbo.TABLE
+            if (l[i + 1].Items!.Any(h => h.Kind == K.Word && h.U is "UPDLOCK" or "XLOCK" or "HOLDLOCK" or "TABLOCKX")) locked.Add(l[t]);
+            l.RemoveRange(i, 2); i--;
+        }
+        return locked;
     }
 
     // ---- CREATE FUNCTION → PL/pgSQL --------------------------------------------------------
