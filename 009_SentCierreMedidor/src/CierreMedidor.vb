@@ -28,16 +28,18 @@ Public Class CierreMedidor
         Dim cmd As New SqlClient.SqlCommand
         cnn = New SqlClient.SqlConnection()
         cnn = ser.Abrir()
-        ' The number is taken before the transaction starts. A result of zero is taken as 1, so
-        ' the first closing gets number 1.
-        Dim nummaximo As Long = max.MaximoMas1("NUMCIERRE", "CAJACIERREMEDIDOR", cnn)
-        If nummaximo = 0 Then nummaximo = 1
         ' The header and all meter rows are written in one Serializable transaction. Either the
         ' whole closing is saved or none of it is.
         myTrans = cnn.BeginTransaction(IsolationLevel.Serializable, "CierreCaja")
         cmd.Connection = cnn
         cmd.Transaction = myTrans
         Try
+            ' The number is taken inside the transaction, with the table locked until it ends, so
+            ' two registers closing at the same time get different numbers. A result of zero is
+            ' taken as 1, so the first closing gets number 1.
+            cmd.CommandText = "SELECT ISNULL(MAX(NUMCIERRE), 0) + 1 FROM CAJACIERREMEDIDOR WITH (UPDLOCK, HOLDLOCK)"
+            Dim nummaximo As Long = cmd.ExecuteScalar()
+            If nummaximo = 0 Then nummaximo = 1
             sql = ""
             ' The opening date is always stored as NULL here, and every meter row gets an opening
             ' balance of 0.
@@ -110,6 +112,7 @@ Public Class CierreMedidor
             MsgBox(ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -188,12 +191,13 @@ Public Class CierreMedidor
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
-            ' The reader is returned open on its connection, so the caller has to close it. After
-            ' an error the result is Nothing.
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
+            ' The reader is returned open on its connection, so the caller has to close it, which
+            ' closes the connection too. After an error the result is Nothing.
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
         Finally
         End Try
     End Function
@@ -233,6 +237,7 @@ Public Class CierreMedidor
             MsgBox(ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function RealizarModificacionCierre(ByVal numCaja As Long, ByVal fecha As String, ByVal codSucursal As Long, ByVal codUsuario As Long, ByVal codEmpresa As Long, ByVal codturno As Long, ByVal numcierre As Long, ByVal dtSaldo As DataTable) As Boolean
@@ -261,9 +266,9 @@ Public Class CierreMedidor
                 purga = dtSaldo.Rows(i)("PURGA")
                 purga = purga.Replace(".", "").Replace(",", ".")
                 ' Opening balance is the SALDOCIERRE of the closing that is both the
-                ' highest-numbered and the latest-dated for this meter, currency and register. If
-                ' those are two different closings, or none exists, SUM sees no rows and ISNULL
-                ' gives 0.
+                ' highest-numbered and the latest-dated for this meter, currency and register
+                ' among those numbered before this one. If those are two different closings, or
+                ' none exists, SUM sees no rows and ISNULL gives 0.
                 sql &= "   SET     @SALDOINICIAL = " & _
                        vbCrLf & "                           (SELECT ISNULL(SUM(CI.SALDOCIERRE), 0) AS SALDOINICIAL " & vbCrLf & _
                               "                           FROM CAJASALDOMEDIDOR CI INNER JOIN CAJACIERREMEDIDOR CC ON CC.NUMCIERRE = CI.NUMCIERRE " & vbCrLf & _
@@ -274,12 +279,12 @@ Public Class CierreMedidor
                               "                           FROM CAJASALDOMEDIDOR CIM INNER JOIN CAJACIERREMEDIDOR CCM ON CCM.NUMCIERRE = CIM.NUMCIERRE " & vbCrLf & _
                               "                           WHERE CIM.CODMEDIDOR = " & dtSaldo.Rows(i)("CODMEDIDOR") & " " & vbCrLf & _
                               "                           AND CIM.CODMONEDA = " & dtSaldo.Rows(i)("CodMoneda") & " " & vbCrLf & _
-                              "                           AND CCM.NUMCAJA = " & numCaja & " ) " & vbCrLf & _
+                              "                           AND CCM.NUMCAJA = " & numCaja & " AND CCM.NUMCIERRE < " & numcierre & " ) " & vbCrLf & _
                               "                           AND CC.FECCIERRE = (SELECT MAX(FECCIERRE) " & vbCrLf & _
                               "                           FROM CAJASALDOMEDIDOR CIM INNER JOIN CAJACIERREMEDIDOR CCM ON CCM.NUMCIERRE = CIM.NUMCIERRE " & vbCrLf & _
                               "                           WHERE CIM.CODMEDIDOR = " & dtSaldo.Rows(i)("CODMEDIDOR") & " " & vbCrLf & _
                               "                           AND CIM.CODMONEDA = " & dtSaldo.Rows(i)("CodMoneda") & " " & vbCrLf & _
-                              "                           AND CCM.NUMCAJA = " & numCaja & " ) ) " & vbCrLf & _
+                              "                           AND CCM.NUMCAJA = " & numCaja & " AND CCM.NUMCIERRE < " & numcierre & " ) ) " & vbCrLf & _
                        "   INSERT INTO CAJASALDOMEDIDOR " & vbCrLf & _
                        "   (NUMCIERRE, CODMEDIDOR, CODMONEDA, COTIZACION1, COTIZACION2, " & vbCrLf & _
                        "   SALDOINICIAL, SALDOCIERRE, CANTIDADPURGA) " & vbCrLf & _
@@ -309,6 +314,7 @@ Public Class CierreMedidor
             MsgBox(ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Function DsRecorrerFormasCobroCierre(ByVal numcaja As Long, ByVal codigo_empresa As Long, ByVal Fecha_cierre As String, ByVal codturno As Long) As SqlClient.SqlDataReader
@@ -334,12 +340,13 @@ Public Class CierreMedidor
             cmd.Connection = cnn
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@FECHACIERRE", Fecha_cierre)
-            dr = cmd.ExecuteReader
-            ' The reader is returned open and the caller closes it. After an error the result is
-            ' Nothing.
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
+            ' The reader is returned open and the caller closes it, which closes the connection
+            ' too. After an error the result is Nothing.
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
         Finally
         End Try
     End Function

@@ -50,6 +50,34 @@ Public Class CierreMedidorTests
     End Sub
 
     <Fact>
+    Public Sub RealizarModificacionCierre_DeUnCierreQueNoEsElUltimo_TomaLaLecturaDelAnterior()
+        Cerrar("1/11/2026", Lecturas(emp, picoA, "1.000", "0"))
+        Dim num As Long = Cerrar("2/11/2026", Lecturas(emp, picoA, "1.500", "0"))
+        Cerrar("3/11/2026", Lecturas(emp, picoA, "2.000", "0"))
+        Assert.True(cierre.RealizarModificacionCierre(caja, "2/11/2026", emp.Sucursal, emp.Usuario, emp.Codigo, turno, num, Lecturas(emp, picoA, "1.600", "0")))
+        Assert.Equal(1000D, Lectura(num, picoA, "SALDOINICIAL"))
+    End Sub
+
+    <Fact>
+    Public Sub RealizarCierre_DosCajasALaVez_CadaCierreConSuNumero()
+        Dim otro As Long = Nuevo("CAJACIERREMEDIDOR", "NUMCIERRE")
+        Assert.True(AlMismoTiempo(Function() cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "4/11/2026", Lecturas(emp, picoA, "10", "0"), emp.Sucursal, turno), _
+            "INSERT INTO CAJACIERREMEDIDOR (NUMCIERRE) VALUES (@p0)", otro))
+        Assert.Equal(otro + 1, CLng(Ejecutar("SELECT NUMCIERRE FROM CAJACIERREMEDIDOR WHERE NUMCAJA = @p0", caja)))
+    End Sub
+
+    <Fact>
+    Public Sub LosTrabajos_NoDejanConexionesAbiertas()
+        Dim num As Long = Cerrar("5/11/2026", Lecturas(emp, picoA, "10", "0"))
+        Assert.InRange(ConexionesDejadas(Sub() cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "6/11/2026", Lecturas(emp, picoA, "20", "0"), emp.Sucursal, turno)), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() cierre.RealizarModificacionCierre(caja, "5/11/2026", emp.Sucursal, emp.Usuario, emp.Codigo, turno, num, Lecturas(emp, picoA, "15", "0"))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() Leer(cierre.RecorrerCotizacion(CInt(emp.Codigo)))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() Leer(cierre.DsRecorrerFormasCobroCierre(caja, emp.Codigo, "5/11/2026", turno))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() cierre.DsRecorrerFormasCobroCierre(caja, emp.Codigo, "no es fecha", turno)), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() cierre.EliminarCierre(caja, "5/11/2026", emp.Sucursal, emp.Usuario, emp.Codigo, turno, num)), 0, 2)
+    End Sub
+
+    <Fact>
     Public Sub VerificarCierre_ComparaConElUltimoCierre_YVerificarCierreFechaConEseDia()
         Assert.False(cierre.VerificarCierre(caja, emp.Codigo, "15/11/2026", "<=", turno))
         Cerrar("15/11/2026", Lecturas(emp, picoA, "10", "0"))
