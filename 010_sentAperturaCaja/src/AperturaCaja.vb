@@ -52,19 +52,22 @@ Public Class AperturaCaja
 
         Dim NumAperturaMaximo As Long
 
-        NumAperturaMaximo = CLng(sentFuncion.ExecuteScalar("(SELECT ISNULL(D.ULTIMO + 1,1) AS ULTIMO FROM DETPC D " & _
-                                                           " WHERE D.CODEMPRESA = " & codEmpresa & " AND D.CODSUCURSAL = " & codsucursal & _
-                                                           "  AND D.IP = '001' AND D.CODCOMPROBANTE = " & _
-                                                           "(SELECT CODCOMPROBANTE FROM TIPOCOMPROBANTE WHERE NUMTIPOCOMPRO = 'APT')) "))
-
-        If NumAperturaMaximo = 0 Then
-            NumAperturaMaximo = 1
-        End If
-
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "APERTURACaja")
         cmd.Connection = cnn
         cmd.Transaction = myTrans
         Try
+            ' The number is read inside the transaction, with DETPC locked until it ends, so two
+            ' registers opening at the same time get different numbers.
+            cmd.CommandText = "SELECT ISNULL(D.ULTIMO + 1,1) AS ULTIMO FROM DETPC D WITH (UPDLOCK, HOLDLOCK) " & _
+                                                           " WHERE D.CODEMPRESA = " & codEmpresa & " AND D.CODSUCURSAL = " & codsucursal & _
+                                                           "  AND D.IP = '001' AND D.CODCOMPROBANTE = " & _
+                                                           "(SELECT CODCOMPROBANTE FROM TIPOCOMPROBANTE WHERE NUMTIPOCOMPRO = 'APT') "
+            NumAperturaMaximo = CLng(cmd.ExecuteScalar())
+
+            If NumAperturaMaximo = 0 Then
+                NumAperturaMaximo = 1
+            End If
+
             sql = ""
             sql = "DECLARE @ULTIMAFECHA AS DATETIME " & _
                   vbCrLf & "DECLARE @SALDOINICIAL NUMERIC(18,5) " & _
@@ -142,6 +145,7 @@ Public Class AperturaCaja
             Return 0
 
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -256,13 +260,13 @@ Public Class AperturaCaja
 
             cmd.CommandText = sql
 
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
             Return dr
 
         Catch oExcepcion As Exception
             MsgBox(oExcepcion.ToString)
-
+            ser.Cerrar(cnn)
 
         Finally
         End Try
@@ -316,6 +320,7 @@ Public Class AperturaCaja
             Return 0
 
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -345,13 +350,13 @@ Public Class AperturaCaja
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@FECHAAPERTURA", If(Fecha_APERTURA, ""))
 
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
             Return dr
 
         Catch oExcepcion As Exception
             MsgBox(oExcepcion.ToString)
-
+            ser.Cerrar(cnn)
 
         Finally
         End Try

@@ -150,6 +150,25 @@ Public Class AperturaCajaTests
     End Sub
 
     <Fact>
+    Public Sub RealizarApertura_DosCajasALaVez_CadaAperturaConSuNumero()
+        Dim caja As Long = NuevaCaja(emp, "A6")
+        Dim otra As Long = CLng(Ejecutar("SELECT ULTIMO FROM DETPC WHERE CODEMPRESA = @p0", emp.Codigo)) + 1
+        Assert.True(AlMismoTiempo(Function() apertura.RealizarApertura(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "8/11/2026", Saldos(emp, efectivo, "100"), emp.Sucursal, turno), _
+            "UPDATE DETPC SET ULTIMO = @p0 WHERE CODEMPRESA = @p1 INSERT INTO CAJAAPERTURA (NUMAPERTURA) VALUES (@p0)", otra, emp.Codigo))
+        Assert.Equal(otra + 1, CLng(Ejecutar("SELECT NUMAPERTURA FROM CAJAAPERTURA WHERE NUMCAJA = @p0", caja)))
+    End Sub
+
+    <Fact>
+    Public Sub LosTrabajos_NoDejanConexionesAbiertas()
+        Dim caja As Long = NuevaCaja(emp, "A7")
+        Assert.InRange(ConexionesDejadas(Sub() apertura.RealizarApertura(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "9/11/2026", Saldos(emp, efectivo, "100"), emp.Sucursal, turno)), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() Leer(apertura.RecorrerCotizacion(CInt(emp.Codigo)))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() Leer(apertura.DsRecorrerFormasCobroApertura(caja, emp.Codigo, "9/11/2026", turno))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() apertura.DsRecorrerFormasCobroApertura(caja, emp.Codigo, "no es fecha", turno)), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() apertura.EliminarApertura(caja, "1/11/2026", emp.Sucursal, emp.Usuario, emp.Codigo, turno, 0)), 0, 2)
+    End Sub
+
+    <Fact>
     Public Sub RecorrerCotizacion_DaLaUltimaCotizacionDeCadaMoneda()
         Cotizaciones(emp)
         Dim filas = Leer(apertura.RecorrerCotizacion(CInt(emp.Codigo)))
