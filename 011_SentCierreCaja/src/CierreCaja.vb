@@ -27,14 +27,17 @@ Public Class CierreCaja
         cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
         Dim maximo As Long
-        maximo = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn)
-        If maximo = 0 Then
-            maximo = 1
-        End If
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "CierreCaja")
         cmd.Connection = cnn
         cmd.Transaction = myTrans
         Try
+            ' Read inside the transaction, with the table locked until it ends, so two registers
+            ' closing at the same time get different numbers.
+            cmd.CommandText = "SELECT ISNULL(MAX(NUMCIERRE), 0) + 1 FROM CAJACIERRE WITH (UPDLOCK, HOLDLOCK)"
+            maximo = cmd.ExecuteScalar()
+            If maximo = 0 Then
+                maximo = 1
+            End If
             sql = ""
             sql = " DECLARE @ULTIMAFECHA AS DATETIME " & vbCrLf & _
                   "       DECLARE @SALDOINICIAL NUMERIC(18,5) " & vbCrLf & _
@@ -130,6 +133,7 @@ Public Class CierreCaja
             MsgBox(exc.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function VerificarCierre(ByVal numCaja As Long, ByVal codEmpresa As Long, ByVal fechaCierre As String, ByVal forma As String, ByVal CodTurno As Long) As Boolean
@@ -218,10 +222,11 @@ Public Class CierreCaja
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch exc As Exception
             MsgBox(exc.ToString)
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function EliminarCierre(ByVal numCaja As Long, ByVal fecha As String, ByVal codSucursal As Long, ByVal codUsuario As Long, ByVal codEmpresa As Long, ByVal codturno As Long, ByVal numcierre As Long) As Boolean
@@ -268,6 +273,7 @@ Public Class CierreCaja
             MsgBox(exc.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function DsRecorrerFormasCobroCierre(ByVal numcaja As Long, ByVal codigo_empresa As Long, ByVal Fecha_cierre As String, ByVal codturno As Long) As SqlClient.SqlDataReader
@@ -291,10 +297,11 @@ Public Class CierreCaja
             cmd.Connection = cnn
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@FECHACIERRE", If(Fecha_cierre, ""))
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch exc As Exception
             MsgBox(exc.ToString)
+            ser.Cerrar(cnn)
         End Try
     End Function
 

@@ -113,6 +113,25 @@ Public Class CierreCajaTests
         Assert.Equal("09/11/2026", filas(0)("FECHA"))
     End Sub
 
+    <Fact>
+    Public Sub RealizarCierre_DosCajasALaVez_CadaCierreConSuNumero()
+        Dim caja As Long = NuevaCaja(emp, "C6")
+        Dim otro As Long = Nuevo("CAJACIERRE", "NUMCIERRE")
+        Assert.True(AlMismoTiempo(Function() cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "27/11/2026", Saldos(emp, efectivo, "10"), emp.Sucursal, turno, 0), _
+            "INSERT INTO CAJACIERRE (NUMCIERRE) VALUES (@p0)", otro))
+        Assert.Equal(otro + 1, CLng(Ejecutar("SELECT NUMCIERRE FROM CAJACIERRE WHERE NUMCAJA = @p0", caja)))
+    End Sub
+
+    <Fact>
+    Public Sub LosTrabajos_NoDejanConexionesAbiertas()
+        Dim caja As Long = NuevaCaja(emp, "C7")
+        Assert.InRange(ConexionesDejadas(Sub() cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "28/11/2026", Saldos(emp, efectivo, "10"), emp.Sucursal, turno, 0)), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() Leer(cierre.RecorrerCotizacion(CInt(emp.Codigo)))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() Leer(cierre.DsRecorrerFormasCobroCierre(caja, emp.Codigo, "28/11/2026", turno))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() cierre.DsRecorrerFormasCobroCierre(caja, emp.Codigo, "no es fecha", turno)), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() cierre.EliminarCierre(caja, "29/11/2026", emp.Sucursal, emp.Usuario, emp.Codigo, turno, 0)), 0, 2)
+    End Sub
+
     ' Fuel: litres metered on the day (closing reading - earlier reading - purge) less credit and cash sales,
     ' for the products of family 001 that have stock in the register's branch.
     <Fact>
