@@ -37,13 +37,15 @@ Public Class CobroFacturas
         Dim linea As Integer
         cnn = ser.Abrir()
         Dim valor, codComprobante As Long
-        ' The new CODINGRESO is read before BeginTransaction, so it comes from outside the
-        ' transaction. Every child row below reuses this same value.
-        valor = max.MaximoMas1("CODINGRESO", "CAJAINGRESOS", cnn)
         myTrans = cnn.BeginTransaction(Data.IsolationLevel.ReadCommitted, "InsertarIngreso")
         cmd.Connection = cnn
         cmd.Transaction = myTrans
         Try
+            ' The new CODINGRESO is read inside the transaction, with the table locked until it
+            ' ends, so two tills saving at the same time get different codes. Every child row
+            ' below reuses this same value.
+            cmd.CommandText = "SELECT ISNULL(MAX(CODINGRESO), 0) + 1 FROM CAJAINGRESOS WITH (UPDLOCK, HOLDLOCK)"
+            valor = cmd.ExecuteScalar()
             sql = ""
             sql = "INSERT INTO CAJAINGRESOS(CODINGRESO, TIPOINGRESO, CODUSUARIO, CODEMPRESA, " & vbNewLine & _
                         "NUMCAJA, CODMONEDA, COTIZACION1, COTIZACION2, VUELTO, FECINGRESO, FECGRA,  " & vbNewLine & _
@@ -373,9 +375,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            ' The reader is returned still open on its connection. The caller must close it. On an
-            ' error the message is shown and the function returns Nothing.
-            Dim dr As SqlDataReader = cmd.ExecuteReader()
+            ' The reader is returned still open on its connection. The caller must close it, which
+            ' closes the connection too. On an error the message is shown and the function returns
+            ' Nothing.
+            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -401,7 +404,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            Dim dr As SqlDataReader = cmd.ExecuteReader()
+            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -426,7 +429,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            Dim dr As SqlDataReader = cmd.ExecuteReader()
+            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -445,7 +448,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            Dim dr As SqlDataReader = cmd.ExecuteReader()
+            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -465,7 +468,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            Dim dr As SqlDataReader = cmd.ExecuteReader()
+            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -476,7 +479,8 @@ Public Class CobroFacturas
     ''' <summary>
     ''' For each currency of the company, returns the row with its latest FECHAMOVIMIENTO.
     ''' Currencies with no COTIZACION row do not appear, and two rows on the same latest date both
-    ''' appear. Like the other readers, it returns an open reader or Nothing.
+    ''' appear. Like the other readers, it returns an open reader, which closes its connection
+    ''' when closed, or Nothing.
     ''' </summary>
     Public Function RecorrerCotizacion(ByVal codigo_empresa As Integer) As SqlDataReader
         Dim cmd As New SqlCommand
@@ -491,7 +495,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            Dim dr As SqlDataReader = cmd.ExecuteReader()
+            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)

@@ -143,6 +143,26 @@ Public Class CobroFacturasTests
     End Sub
 
     <Fact>
+    Public Sub Insertar_DosCajasALaVez_CadaCobroConSuCodigo()
+        Dim otro As Long = Nuevo("CAJAINGRESOS", "CODINGRESO")
+        Assert.True(AlMismoTiempo(Function() Cobrar(), "INSERT INTO CAJAINGRESOS (CODINGRESO, CODEMPRESA) VALUES (@p0, @p1)", otro, emp.Codigo))
+        Assert.Equal(otro + 1, Ingreso())
+        Assert.Equal(2, Filas("CAJAFACTURASCOBRADAS", otro + 1))
+    End Sub
+
+    <Fact>
+    Public Sub LasLecturas_NoDejanConexionesAbiertas()
+        Assert.True(Cobrar())
+        Dim cod As Long = Ingreso()
+        Assert.InRange(ConexionesDejadas(Sub() Tabla(cobro.DsRecorrerFacturasCobradas(cod))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() Tabla(cobro.DsRecorrerFormasCobro(cod))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() Tabla(cobro.DsRecorrerCheque(cod))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() Tabla(cobro.DsRecorrerTarjeta(cod))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() Tabla(cobro.DsRecorrerNotaCredito(cod))), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() LeerCotizacion(cobro.RecorrerCotizacion(CInt(emp.Codigo)))), 0, 2)
+    End Sub
+
+    <Fact>
     Public Sub RecorrerCotizacion_DaLaUltimaDeCadaMoneda()
         Cotizaciones(emp)
         Assert.Equal({"GUARANIES 7200 7300 09/11/2026"}, LeerCotizacion(cobro.RecorrerCotizacion(CInt(emp.Codigo))))
