@@ -51,10 +51,6 @@ Public Class Egresos
         Else
             NroCuota = numeroCuota
         End If
-        ' CODEGRESO is chosen here, not by the database, and the same value goes into the audit
-        ' record.
-        codEgreso = max.MaximoMas1("CODEGRESO", "CAJAEGRESOS", cnn)
-
         ' The transaction name given here must match the name passed to Rollback below. Rolling
         ' back by that name undoes the whole transaction, including the audit row written through
         ' comm.
@@ -62,6 +58,11 @@ Public Class Egresos
         comm.Connection = cnn
         comm.Transaction = myTrans
         Try
+            ' CODEGRESO is chosen here, not by the database, and the same value goes into the audit
+            ' record. It is read inside the transaction, with the table locked until it ends, so
+            ' two users saving at the same time get different codes.
+            comm.CommandText = "SELECT ISNULL(MAX(CODEGRESO), 0) + 1 FROM CAJAEGRESOS WITH (UPDLOCK, HOLDLOCK)"
+            codEgreso = comm.ExecuteScalar()
             sql = ""
             sql = "INSERT INTO CAJAEGRESOS(CODEGRESO, CODTIPOEGRESO, NUMEROCUOTA, CODCOMPRA, NUMCAJA, IMPORTE, " & _
                   "CODMONEDA, COTIZACION1, COTIZACION2, FECHAMOVIMIENTO, OBSERVACION, CODUSUARIO, CODEMPRESA, FECGRA, CODFORCOBRO, CODTURNO, NUMAPERTURA) " & _
@@ -254,8 +255,8 @@ Public Class Egresos
         Return ds
     End Function
     ''' <summary>
-    ''' Returns an open reader. The connection stays open because the reader needs it, so the caller
-    ''' must close the reader and the connection.
+    ''' Returns an open reader. The connection stays open because the reader needs it; closing the
+    ''' reader closes the connection.
     ''' </summary>
     Public Function RecorrerCotizacion(ByVal codigo_empresa As Integer) As SqlDataReader
         Dim comando As New SqlCommand
@@ -276,7 +277,7 @@ Public Class Egresos
             cnn = ser.Abrir
             comando.Connection = cnn
             comando.CommandText = sql
-            Rec = comando.ExecuteReader
+            Rec = comando.ExecuteReader(CommandBehavior.CloseConnection)
             RecorrerCotizacion = Rec
         Catch ex As Exception
             MsgBox(ex.ToString)

@@ -86,6 +86,19 @@ Public Class EgresosTests
     End Sub
 
     <Fact>
+    Public Sub Insertar_DosCajasALaVez_CadaEgresoConSuCodigo()
+        Dim otro As Long = Nuevo("CAJAEGRESOS", "CODEGRESO")
+        Assert.True(AlMismoTiempo(Function() egresos.Insertar(luz, 0, 0, caja, "150000", emp.Moneda, "1", "1", "10/11/2026", "", emp.Usuario, emp.Codigo, efectivo, 1), _
+            "INSERT INTO CAJAEGRESOS (CODEGRESO, CODEMPRESA) VALUES (@p0, @p1)", otro, emp.Codigo))
+        Assert.Equal(otro + 1, CLng(Ejecutar("SELECT CODEGRESO FROM CAJAEGRESOS WHERE NUMCAJA = @p0", caja)))
+    End Sub
+
+    <Fact>
+    Public Sub RecorrerCotizacion_NoDejaLaConexionAbierta()
+        Assert.InRange(ConexionesDejadas(Sub() LeerCotizacion(egresos.RecorrerCotizacion(CInt(emp.Codigo)))), 0, 2)
+    End Sub
+
+    <Fact>
     Public Sub RecorrerCotizacion_DaLaUltimaDeCadaMoneda()
         Cotizaciones(emp)
         Assert.Equal({"GUARANIES 7200 7300 09/11/2026"}, LeerCotizacion(egresos.RecorrerCotizacion(CInt(emp.Codigo))))
