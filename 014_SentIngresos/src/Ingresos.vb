@@ -43,15 +43,16 @@ Public Class Ingresos
         cnn = New SqlClient.SqlConnection
         '******inserciones
         cnn = ser.Abrir()
-        ' The new CODINGRESO is read on this connection before BeginTransaction, so that read
-        ' is not part of the transaction below.
-        Dim codIngreso As Long = max.MaximoMas1("CODINGRESO", "CAJAINGRESOS", cnn)
 
         ' The transaction name must match the one passed to Rollback in the Catch block.
         Me.myTrans = Me.cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarIngreso")
         command.Connection = Me.cnn
         command.Transaction = Me.myTrans
         Try
+            ' The new CODINGRESO is read inside the transaction, with the table locked until it
+            ' ends, so two tills saving at the same time get different codes.
+            command.CommandText = "SELECT ISNULL(MAX(CODINGRESO), 0) + 1 FROM CAJAINGRESOS WITH (UPDLOCK, HOLDLOCK)"
+            Dim codIngreso As Long = command.ExecuteScalar()
             sql = ""
             ' TIPOINGRESO is always 1 here, which is the value DsRecorrerCodigo filters on.
             ' FECGRA takes the server clock rather than the caller's date.
@@ -262,13 +263,13 @@ Public Class Ingresos
         " AND C.FECHAMOVIMIENTO = (SELECT MAX(CO.FECHAMOVIMIENTO) FROM COTIZACION CO WHERE CO.CODMONEDA = M.CODMONEDA)"
         Dim dr As SqlClient.SqlDataReader
         ' The reader needs the open connection, so nothing is closed here. The caller owns the
-        ' reader and the connection. On error, the function returns Nothing.
+        ' reader, and closing it closes the connection. On error, the function returns Nothing.
         Try
             cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
         Finally
