@@ -266,7 +266,7 @@ Public Class AperturaCaja
 
         Catch oExcepcion As Exception
             MsgBox(oExcepcion.ToString)
-            ser.Cerrar(cnn)
+
 
         Finally
         End Try

@@ -226,7 +226,6 @@ Public Class CierreCaja
             Return dr
         Catch exc As Exception
             MsgBox(exc.ToString)
-            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function EliminarCierre(ByVal numCaja As Long, ByVal fecha As String, ByVal codSucursal As Long, ByVal codUsuario As Long, ByVal codEmpresa As Long, ByVal codturno As Long, ByVal numcierre As Long) As Boolean
