@@ -5,7 +5,8 @@ Partial Public Class Informes
     ''' <summary>
     ''' Builds and prints the sale receipt. The order is: the company and branch header, the stamp
     ''' number with its validity, the sale lines, the totals split by VAT rate, the exempt total,
-    ''' then the footer. Nothing is printed when the named printer is not found.
+    ''' then the footer. Nothing is printed when the named printer is not found or the sale has
+    ''' no lines.
     ''' </summary>
     Public Sub ImprimirBoletaVenta_VIEJO(ByVal NombreImpresora As String, ByVal Codventa As Long, ByVal Codsucursal As Long, _
         ByVal Descobrador As String, ByVal candecimales As Integer, _
@@ -97,21 +98,27 @@ Partial Public Class Informes
         ' All three values are read from DETPC for this machine's IP, company, branch and voucher
         ' type. Style 103 gives dd/mm/yyyy text, and ISNULL turns a null column into an empty
         ' string.
-        timbrado = funcion.ExecuteScalar("select isnull((CONVERT(VARCHAR(10),NROTIMBRADO,103)),'') from DETPC WHERE IP = " & IpMaquina & _
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@IpMaquina", IpMaquina)
+        cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),NROTIMBRADO,103)),'') from DETPC WHERE IP = @IpMaquina" & _
                                          " AND CODEMPRESA= " & empCodigo & _
                                          " AND CODSUCURSAL = " & Codsucursal & _
                                          " AND CODCOMPROBANTE = " & CodComprobante & _
-                                         "")
-        vigdesde = funcion.ExecuteScalar("select isnull((CONVERT(VARCHAR(10),INICIOVALIDEZ,103)),'') from DETPC WHERE IP = " & IpMaquina & _
+                                         ""
+        timbrado = cmd.ExecuteScalar
+        cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),INICIOVALIDEZ,103)),'') from DETPC WHERE IP = @IpMaquina" & _
                                          " AND CODEMPRESA= " & empCodigo & _
                                          " AND CODSUCURSAL = " & Codsucursal & _
                                          " AND CODCOMPROBANTE = " & CodComprobante & _
-                                         "")
-        vighasta = funcion.ExecuteScalar("select isnull((CONVERT(VARCHAR(10),VALIDEZ,103)),'') from DETPC WHERE IP = " & IpMaquina & _
+                                         ""
+        vigdesde = cmd.ExecuteScalar
+        cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),VALIDEZ,103)),'') from DETPC WHERE IP = @IpMaquina" & _
                                          " AND CODEMPRESA= " & empCodigo & _
                                          " AND CODSUCURSAL = " & Codsucursal & _
                                          " AND CODCOMPROBANTE = " & CodComprobante & _
-                                         "")
+                                         ""
+        vighasta = cmd.ExecuteScalar
+        cmd.Parameters.Clear()
 
         ticket.AddHeaderLine(RecortaCaracteres("NRO. TIMBRADO " + (timbrado), 40))
         ticket.AddHeaderLine(RecortaCaracteres("VIGENCIA DESDE " + (vigdesde), 40))
@@ -245,12 +252,15 @@ Partial Public Class Informes
             MsgBox(ex.ToString())
         Finally
             dr.Close()
+            ser.Cerrar(sqlc)
         End Try
+
+        ' No receipt for a sale without lines, or whose lines could not be read.
+        If numlinea = 0 Then Exit Sub
 
         Rvuelto.Text = cambio
 
         ' MODALIDADPAGO "0" prints the cash heading and any other value prints the credit heading.
-        ' An empty value, when no line was read, also prints the credit heading.
         If modpago = "0" Then
             ticket.AddHeaderLine(RecortaCaracteres("F A C T U R A  C O N T A D O", 40))
         Else

@@ -141,9 +141,15 @@ Partial Public Class Informes
             dr.Close()
         End Try
         ''''AGREGAR TIMBRADO
-        timbradonumero = funcion.ExecuteScalar("select isnull((CONVERT(VARCHAR(10),NROTIMBRADO,103)),'') from DETPC WHERE IP = " & IpMaquina & " AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & "")
-        timbrado = funcion.ExecuteScalar("select isnull((CONVERT(VARCHAR(10),INICIOVALIDEZ,103)),'') from DETPC WHERE IP = " & IpMaquina & " AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & "")
-        validez = funcion.ExecuteScalar("select isnull((CONVERT(VARCHAR(10),VALIDEZ,103)),'') from DETPC WHERE IP = " & IpMaquina & " AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & "")
+        cmd.Parameters.Clear()
+        cmd.Parameters.AddWithValue("@IpMaquina", IpMaquina)
+        cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),NROTIMBRADO,103)),'') from DETPC WHERE IP = @IpMaquina AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & ""
+        timbradonumero = cmd.ExecuteScalar
+        cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),INICIOVALIDEZ,103)),'') from DETPC WHERE IP = @IpMaquina AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & ""
+        timbrado = cmd.ExecuteScalar
+        cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),VALIDEZ,103)),'') from DETPC WHERE IP = @IpMaquina AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & ""
+        validez = cmd.ExecuteScalar
+        cmd.Parameters.Clear()
 
         ''Cabecera de boleta de venta con numero de timbrado
         ticket1.AddHeaderLine(RecortaCaracteres("NRO. TIMBRADO " & timbradonumero, 40))
@@ -258,8 +264,11 @@ Partial Public Class Informes
             MsgBox(ex.ToString)
         Finally
             dr.Close()
+            ser.Cerrar(sqlc)
         End Try
 
+        ' No ticket for a sale without lines, or whose lines could not be read.
+        If secuenciaTicket = 0 Then Exit Sub
 
         txtcambio.Text = cambio
 

@@ -3,12 +3,12 @@
 Public Class InformesTicketTests
     Private ReadOnly emp As New Empresa
     Private ReadOnly cliente, comprobante, vendedor, gravado, exento As Long
-    Private Const Ip As String = "PC1"
+    Private Const Ip As String = "192.168.0.10"
     Private Const Impresora As String = "PDF"
     Private Shared ReadOnly Salida As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
 
     ' A service station with its branch address split by '-' and its minimarket, a stamp valid for
-    ' 2026 at terminal PC1, and two products: one taxed at 10%, one exempt.
+    ' 2026 at terminal 192.168.0.10, and two products: one taxed at 10%, one exempt.
     Sub New()
         Ejecutar("UPDATE EMPRESA SET NOMFANTASIA = 'ESTACION SAN JOSE', RUCCONTRIBUYENTE = '80012345-6', TELEFONO = '021 555 000' WHERE CODEMPRESA = @p0", emp.Codigo)
         Ejecutar("UPDATE SUCURSAL SET DIRECCION = 'RUTA 2 KM 20 - CAPIATA', TELEFONO = '', MINIMARKET = 1 WHERE CODSUCURSAL = @p0", emp.Sucursal)
@@ -70,7 +70,7 @@ Public Class InformesTicketTests
     Public Sub ImprimirBoletaVenta_ImprimeLaFacturaContadoConSusLineasYTotales()
         Dim cod As Long = Venta("0")
         Dim cajero As String = "CAJERO " & emp.Codigo
-        Dim l As String() = Impreso(cajero, 60, Sub() Call New TalnoTec.Informes().ImprimirBoletaVenta(Impresora, cod, emp.Sucursal, cajero, 0, emp.Codigo, "0", "", "", "", "'" & Ip & "'", comprobante))
+        Dim l As String() = Impreso(cajero, 60, Sub() Call New TalnoTec.Informes().ImprimirBoletaVenta(Impresora, cod, emp.Sucursal, cajero, 0, emp.Codigo, "0", "", "", "", Ip, comprobante))
         For Each linea As String In {"* * * * *", "ESTACION SAN JOSE", "ESTACIONES DE SERVICIO", "MINIMARKET", "R.U.C. 80012345-6", "RUTA 2 KM 20", "CAPIATA", _
                 "TEL. 021 555 000", "NRO. TIMBRADO 12345678", "VIGENCIA DESDE 01/01/2026", "VIGENCIA HASTA 31/12/2026", "F A C T U R A C O N T A D O", _
                 "FECHA : 10/11/2026", "NUMERO : 0010020000042", "CLIENTE : BENITEZ ANA", "RUC/CI : 4455667-1", _
@@ -89,7 +89,7 @@ Public Class InformesTicketTests
     Public Sub ImprimirBoletaVentaViejo_ImprimeLaFacturaCreditoConLaFirma()
         Dim cod As Long = Venta("1")
         Dim cajero As String = "CAJERO " & emp.Codigo
-        Dim l As String() = Impreso(cajero, 60, Sub() Call New TalnoTec.Informes().ImprimirBoletaVenta_VIEJO(Impresora, cod, emp.Sucursal, cajero, 0, emp.Codigo, "0", "", "", "", "'" & Ip & "'", comprobante))
+        Dim l As String() = Impreso(cajero, 60, Sub() Call New TalnoTec.Informes().ImprimirBoletaVenta_VIEJO(Impresora, cod, emp.Sucursal, cajero, 0, emp.Codigo, "0", "", "", "", Ip, comprobante))
         For Each linea As String In {"ESTACION SAN JOSE", "R.U.C. 80012345-6", "RUTA 2 KM 20 - CAPIATA", "TEL. 021 555 000", "NRO. TIMBRADO 12345678", _
                 "F A C T U R A C R E D I T O", "NUMERO : 0010020000042", "3,00 12.500 37.500", "2,00 4.000 8.000", "TOTAL A PAGAR 45.500", _
                 "TOTAL I.V.A. 10% 3.409", "TOTAL EXENTA 8.000", "CAJERO : " & cajero, "FIRMA:_________________________________", "CHAPA Nro:_____________________________"}
@@ -103,8 +103,24 @@ Public Class InformesTicketTests
         Dim cod As Long = Venta("0")
         Dim cajero As String = "CAJERO " & emp.Codigo
         Dim antes As Integer = Mensajes
-        Dim l As String() = Impreso(cajero, 5, Sub() Call New TalnoTec.Informes().ImprimirBoletaVenta("NO EXISTE", cod, emp.Sucursal, cajero, 0, emp.Codigo, "0", "", "", "", "'" & Ip & "'", comprobante))
+        Dim l As String() = Impreso(cajero, 5, Sub() Call New TalnoTec.Informes().ImprimirBoletaVenta("NO EXISTE", cod, emp.Sucursal, cajero, 0, emp.Codigo, "0", "", "", "", Ip, comprobante))
         Assert.Empty(l)
         Assert.Equal(antes, Mensajes)
+    End Sub
+
+    ' A sale code with no lines: no ticket, and no error.
+    <Fact>
+    Public Sub ImprimirBoletaVenta_SinLineasNoImprimeNada()
+        Dim cajero As String = "CAJERO " & emp.Codigo
+        Dim cod As Long = Nuevo("VENTAS", "CODVENTA")
+        Assert.Empty(Impreso(cajero, 3, Sub() Call New TalnoTec.Informes().ImprimirBoletaVenta(Impresora, cod, emp.Sucursal, cajero, 0, emp.Codigo, "0", "", "", "", Ip, comprobante)))
+        Assert.Empty(Impreso(cajero, 3, Sub() Call New TalnoTec.Informes().ImprimirBoletaVenta_VIEJO(Impresora, cod, emp.Sucursal, cajero, 0, emp.Codigo, "0", "", "", "", Ip, comprobante)))
+    End Sub
+
+    <Fact>
+    Public Sub ImprimirBoletaVenta_CierraSuConexion()
+        Dim cod As Long = Venta("0")
+        Assert.InRange(ConexionesDejadas(Sub() Call New TalnoTec.Informes().ImprimirBoletaVenta("NO EXISTE", cod, emp.Sucursal, "", 0, emp.Codigo, "0", "", "", "", Ip, comprobante)), 0, 2)
+        Assert.InRange(ConexionesDejadas(Sub() Call New TalnoTec.Informes().ImprimirBoletaVenta_VIEJO("NO EXISTE", cod, emp.Sucursal, "", 0, emp.Codigo, "0", "", "", "", Ip, comprobante)), 0, 2)
     End Sub
 End Class
