@@ -62,7 +62,7 @@ Partial Public Class Informes
                     "        INNER JOIN CAJA C ON C.NUMCAJA = CE.NUMCAJA" & vbCrLf & _
                     "        INNER JOIN TURNO T ON T.CODTURNO = CE.CODTURNO" & vbCrLf & _
                     "        WHERE 1 = 1  " & Replace(condiciones, "FECHAVENTA", "FECHAMOVIMIENTO") & " " & vbCrLf & _
-                    "        GROUP BY FECHAMOVIMIENTO, NUMAPERTURA),0) AS TOTAL_GASTOS_EGRESOS," & vbCrLf & _
+                    "        ),0) AS TOTAL_GASTOS_EGRESOS," & vbCrLf & _
                     " ISNULL((SELECT SUM(CFC.IMPORTE - VUELTO)  FROM CAJAINGRESOS CI" & vbCrLf & _
                     "        INNER JOIN CAJAFORMACOBRO CFC ON CFC.CODINGRESO = CI.CODINGRESO AND CFC.CODFORCOBRO = 1 " & vbCrLf & _
                     "        INNER JOIN CAJA C ON C.NUMCAJA = CI.NUMCAJA" & vbCrLf & _

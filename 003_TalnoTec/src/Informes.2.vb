@@ -158,7 +158,7 @@ Partial Public Class Informes
                         row("Numero6") = dr1("COTIZACION")
                         row("Numero2") = dr1("IMPORTE")
                         If dr("CODMONEDAINGRESO") = dr1("CODMONEDA") Then
-                            row("Numero3") = Math.Round(dr1("IMPORTE"), 0)
+                            row("Numero3") = dr1("IMPORTE")
                         Else
                             If CDbl(funcion.Descripcion_Tabla("DECIMALES", "MONEDA", "CODMONEDA", CStr(dr("CODMONEDAINGRESO")), empCodigo)) = 0 Then
                                 row("Numero3") = Math.Round(dr1("IMPORTEFORMACOBROINGRESO"), 0)

@@ -288,7 +288,7 @@ Partial Public Class Informes
                     row.Item("Numero2") = Math.Round((dr.Item("IMPORTEINFORME") / cotizacion), canDecimales)
                 End If
 
-                If CStr(dr.Item("NUMFORCOBRO")).Substring(0, 2) = "NC" Then
+                If dr.Item("NUMFORCOBRO").ToString().StartsWith("NC") Then
                     row.Item("Campo10") = "NC"
                 Else
                     row.Item("Campo10") = ""
@@ -315,7 +315,9 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dr.Close()
+            If Not dr Is Nothing Then
+                dr.Close()
+            End If
             ser.Cerrar(sqlc)
         End Try
         Return ds
@@ -420,7 +422,9 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dr.Close()
+            If Not dr Is Nothing Then
+                dr.Close()
+            End If
             ser.Cerrar(sqlc)
         End Try
         Return ds

@@ -232,7 +232,9 @@ Partial Public Class Informes
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dr.Close()
+            If Not dr Is Nothing Then
+                dr.Close()
+            End If
             ser.Cerrar(Me.sqlc)
         End Try
 

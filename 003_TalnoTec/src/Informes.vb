@@ -80,6 +80,7 @@ Partial Public Class Informes
         row.Item("Campo1") = empDescripcion
         ds.Tables("Cabecera").Rows.Add(row)
         Catch ex As Exception
+            MsgBox(ex.ToString())
         Finally
             ser.Cerrar(sqlc)
         End Try

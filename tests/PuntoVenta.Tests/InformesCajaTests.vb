@@ -46,6 +46,8 @@ Friend Class DiaCaja
     Friend Const EnRango As String = " BETWEEN CONVERT(DATETIME, '01/11/2026', 103) AND CONVERT(DATETIME, '15/11/2026', 103) "
     Friend ReadOnly emp As New Empresa
     Friend Turno, Dolar, Efe, Che, Tar, Concepto, Gasto, Cliente, Factura, Banco, Estado, Visa As Long
+    ' The currency and rate of the register's payments (Cobrar): guaraníes at 1 unless a test sets them.
+    Friend MonedaCobro As Long, CotizacionCobro As String = "1"
 
     Sub New()
         Ejecutar("UPDATE MONEDA SET NUMMONEDA = 'GS', DECIMALES = 0 WHERE CODMONEDA = @p0", emp.Moneda)
@@ -101,7 +103,7 @@ Friend Class DiaCaja
         Return codigo
     End Function
 
-    ' Takes payment of a sale at the register (CobroFacturas), in guaraníes with the given change. Each forma is
+    ' Takes payment of a sale at the register (CobroFacturas), in MonedaCobro with the given change. Each forma is
     ' {CodForCobro, CodMoneda, Cotizacion, Importe} and, for a cheque, {.., Numero, Vencimiento}. Returns CODINGRESO.
     Function Cobrar(ByVal numCaja As Long, ByVal fecha As String, ByVal venta As Long, ByVal vuelto As String, ByVal ParamArray formas()() As Object) As Long
         Dim facturas As New DataTable, forma As New DataTable, cheque As New DataTable, tarjeta As New DataTable, nota As New DataTable
@@ -126,7 +128,7 @@ Friend Class DiaCaja
             If CLng(f(0)) = Che Then cheque.Rows.Add(i + 1, Banco, Estado, f(4), f(5), "JUAN LIBRADOR")
             If CLng(f(0)) = Tar Then tarjeta.Rows.Add(i + 1, Visa, "4111")
         Next
-        Assert.True(New SentCobroFacturas.CobroFacturas().Insertar(fecha, emp.Moneda, "1", "1", vuelto, facturas, forma, cheque, tarjeta, nota, numCaja, emp.Sucursal, emp.Usuario, emp.Codigo, Turno))
+        Assert.True(New SentCobroFacturas.CobroFacturas().Insertar(fecha, If(MonedaCobro = 0, emp.Moneda, MonedaCobro), CotizacionCobro, CotizacionCobro, vuelto, facturas, forma, cheque, tarjeta, nota, numCaja, emp.Sucursal, emp.Usuario, emp.Codigo, Turno))
         Return CLng(Ejecutar("SELECT MAX(CODINGRESO) FROM CAJAINGRESOS WHERE NUMCAJA = @p0", numCaja))
     End Function
 
@@ -185,6 +187,17 @@ Public Class InformesCajaTests
         Assert.Equal("ANAPEREZ", ds.Tables("Detalle").Rows(0)("Campo10"))    ' RTRIM drops the space the SQL adds after NOMBRE
         Dim cab As DataRow = ds.Tables("Cabecera").Rows(0)
         Assert.Equal({"01/11/2026", "15/11/2026", "1", "2", "GUARANIES"}, {cab("Campo2"), cab("Campo3"), cab("Campo4"), cab("Campo5"), cab("Campo6")})
+    End Sub
+
+    ' A payment in dollars taken in dollars keeps its cents, as the invoice does.
+    <Fact>
+    Public Sub InfControlCargaMovimientosCaja_FormaEnLaMonedaDelIngresoConDecimales()
+        Dim c1 As Long = NuevaCaja(d.emp, "1")
+        d.MonedaCobro = d.Dolar
+        d.CotizacionCobro = "7.000"
+        d.Cobrar(c1, Dia, d.Vender(c1, Dia, 10.75D, moneda:=d.Dolar, cotizacion:=7000), "0", {d.Efe, d.Dolar, "7.000", "10,75"})
+        Dim ds As DataSet = inf.infControlCargaMovimientosCaja("1", "1", Dia, Dia, d.emp.Moneda, "GUARANIES", "1", 0, 2, " AND C.NUMEROCAJA = '1'", 0, 0, "", "", "")
+        Assert.Equal({10.75D, 10.75D}, Numeros(ds, "Numero3"))
     End Sub
 
     <Fact>
@@ -395,6 +408,17 @@ Public Class InformesCajaTests
         Assert.Equal({150000D, 300000D, 10000D, 50000D, 20000D, 100000D, 35000D, 210000D}, Enumerable.Range(1, 8).Select(Function(n) CDec(ds.Tables("Detalle").Rows(0)("Numero" & n))))
         Dim cab As DataRow = ds.Tables("Cabecera").Rows(0)
         Assert.Equal({"EMPRESA " & d.emp.Codigo, Dia, "1", "GUARANIES", CStr(apertura), "1"}, {cab("Campo1"), cab("Campo2"), cab("Campo4"), cab("Campo6"), cab("Campo7"), cab("Campo8")})
+    End Sub
+
+    ' Expenses on two days of the range add up to one total.
+    <Fact>
+    Public Sub InfArqueoCajaShop_GastosDeVariosDias()
+        Dim c1 As Long = NuevaCaja(d.emp, "1")
+        d.Egresar(c1, Dia, "30000")
+        d.Egresar(c1, "12/11/2026", "5000")
+        Dim ds As DataSet = inf.infArqueoCajaShop("1", "1", "01/11/2026", "15/11/2026", d.emp.Moneda, "GUARANIES", "1", 0, 0,
+            " AND C.CODEMPRESA = " & d.emp.Codigo & " AND C.NUMEROCAJA = '1' AND FECHAVENTA" & EnRango, "1", "1", "0")
+        Assert.Equal(35000D, CDec(ds.Tables("Detalle").Rows(0)("Numero7")))
     End Sub
 
     <Fact>
