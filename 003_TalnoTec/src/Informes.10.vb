@@ -130,8 +130,8 @@ Partial Public Class Informes
                     row("Campo11") = "CHE_ANTERIOR"
                     row("Campo12") = "Recibo " & funcion.ConsultarDato("select top(1) isnull(numcomprobante, '') " & _
                                 " as nroRecibo from cobranzas where CODFORCOBRO = 2 and CODCLIENTE = " & _
-                                dt.Rows(i).Item("CODCLIENTE") & " and FECHACOBRO = '" & _
-                                dt.Rows(i).Item("FECHACOBRO") & "' order by FECGRA desc")
+                                dt.Rows(i).Item("CODCLIENTE") & " and FECHACOBRO = CONVERT(DATETIME, '" & _
+                                dt.Rows(i).Item("FECHACOBRO") & "', 103) order by FECGRA desc")
                     row("Campo13") = ""
                 Else
                     row("Campo11") = dt.Rows(i).Item("CHEQUE")
@@ -217,8 +217,16 @@ Partial Public Class Informes
                 End If
             Else
                 ' Invoices are written onto the detail rows already created, one per row. They
-                ' share rows with the payment lines rather than adding new ones.
+                ' share rows with the payment lines; an invoice past the last row gets a blank one.
                 For i = 0 To dt1.Rows.Count - 1
+                    If i = ds.Tables("Detalle").Rows.Count Then
+                        row = ds.Tables("Detalle").NewRow
+                        row("Campo1") = 1
+                        row("Campo11") = ""
+                        row("Campo12") = ""
+                        row("Campo13") = ""
+                        ds.Tables("Detalle").Rows.Add(row)
+                    End If
                     row = ds.Tables("Detalle").Rows(i)
                     row("Campo14") = dt1.Rows(i).Item("FECHAVENTA")
                     row("Campo15") = dt1.Rows(i).Item("NUMERO")

@@ -376,23 +376,22 @@ Partial Public Class Informes
                         TotalImporteDif = importeF - saldoInicialF - cantPurgaTot
                         cantidadG = cantidadG + TotalImporteDif
 
+
+                        ds.Tables("Detalle").Rows.Add(row)
+
+
+                        Dim n As Integer = dtGasoil.Rows.Count + 1
+                        Dim nrf1 As DataRow
+                        nrf1 = dtGasoil.NewRow
+                        nrf1("Lin") = n
+
+                        dtGasoil.Rows.Add(nrf1)
+                        dtGasoil.Rows(n - 1)("Codproducto") = dr1("CODPRODUCTO")
+                        dtGasoil.Rows(n - 1)("Cantidad") = TotalImporteDif
+                        dtGasoil.Rows(n - 1)("TotalImporte") = Math.Round(TotalImporteDif * precioVentaGasoleoDet, 0)
+
                     End If
                 End If
-
-
-                ds.Tables("Detalle").Rows.Add(row)
-
-
-                Dim n As Integer = dtGasoil.Rows.Count + 1
-                Dim nrf1 As DataRow
-                nrf1 = dtGasoil.NewRow
-                nrf1("Lin") = n
-
-                dtGasoil.Rows.Add(nrf1)
-                dtGasoil.Rows(n - 1)("Codproducto") = dr1("CODPRODUCTO")
-                dtGasoil.Rows(n - 1)("Cantidad") = TotalImporteDif
-                dtGasoil.Rows(n - 1)("TotalImporte") = Math.Round(TotalImporteDif * precioVentaGasoleoDet, 0)
-
 
             Loop
             '============================gasoleo diferencias======================================
@@ -1476,6 +1475,7 @@ Partial Public Class Informes
             ds.Tables("Cabecera").Rows.Add(row)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             cmd1.Parameters.Clear()
             ser.Cerrar(sqlc)

@@ -70,22 +70,25 @@ Public Class InformesVentasTests
             New DataTable, New DataTable, New DataTable, New DataTable, New DataTable, turno, "0", "0", 0, "001", "002", "", 0, 0, 0, "0")
     End Function
 
-    ' The collector's receipt 001-0000001 for the credit sale: 20.000 cash, a 10.000 cheque and
-    ' 10.000 in two vouchers, applied to its instalment.
-    Private Function Cobro(ByVal codVenta As Long, Optional ByVal dia As String = Dia) As Long
+    ' The collector's receipt 001-0000001 for the credit sale (and the others given): 20.000 cash (in
+    ' the banknotes given), a 10.000 cheque and 10.000 in two vouchers, applied to its instalment.
+    Private Function Cobro(ByVal codVenta As Long, Optional ByVal dia As String = Dia, Optional ByVal billetes As DataTable = Nothing,
+                           Optional ByVal cobrador As Long = 0, Optional ByVal otras As Long() = Nothing) As Long
         Dim formas As DataTable = Tabla("importe,CodMoneda,CODTIPOCOBRO,cotizacion1,cotizacion2,DecimalMonedaPrincipal")
         formas.Rows.Add("20.000", emp.Moneda, efe, "1", "1", "0")
         formas.Rows.Add("10.000", emp.Moneda, che, "1", "1", "0")
         formas.Rows.Add("10.000", emp.Moneda, vale, "1", "1", "0")
         Dim facturas As DataTable = Tabla("impRecibo,CODMONEDA,COTIZACIONDEBITO,Importe,SALDOMONEDAPRINCIPAL,CUOTA,CotizacionDia,CantidadDecimales,CodPagare,Codventa")
-        If codVenta <> 0 Then facturas.Rows.Add("40000", emp.Moneda, "1", "40000", "40000", "1", "1", "0", "0", codVenta)
+        For Each v As Long In {codVenta}.Concat(If(otras, New Long() {})).Where(Function(c) c <> 0)
+            facturas.Rows.Add("40000", emp.Moneda, "1", "40000", "40000", "1", "1", "0", "0", v)
+        Next
         Dim cheques As DataTable = Tabla("importe,cotizacion1,cotizacion2,codmoneda,codTipoFP,codbanco,Vencimiento,numerocheque,librador")
         cheques.Rows.Add("10.000", "1", "1", emp.Moneda, che, banco, "20/11/2026", "000123", "ACME S.A.")
         Dim definidos As DataTable = Tabla("importe,cotizacion1,cotizacion2,codmoneda,codTipoFP,DesDefinido")
         definidos.Rows.Add("6.000", "1", "1", emp.Moneda, vale, "Vale a")
         definidos.Rows.Add("4.000", "1", "1", emp.Moneda, vale, "Vale b")
         Return New ZalroRex.Cobranzas().Insertar_Recibo(emp.Usuario, emp.Sucursal, emp.Codigo, recibo, "001-0000001", "1", dia, 0D, emp.Moneda, "1", "1", _
-            cliente, emp.Cobrador, formas, facturas, cheques, Tabla("importe"), Tabla("importe"), definidos, 0, 0D, dia, "40.000", Tabla("LINEACOBRO"))
+            cliente, If(cobrador = 0, emp.Cobrador, cobrador), formas, facturas, cheques, Tabla("importe"), Tabla("importe"), definidos, 0, 0D, dia, "40.000", If(billetes, Tabla("LINEACOBRO")))
     End Function
 
     ' The one row of t that filtro selects.
@@ -277,6 +280,39 @@ Public Class InformesVentasTests
         Assert.Equal(1D, CDec(ds.Tables("Cabecera").Rows(0)("Numero1")))
     End Sub
 
+    ' Cash counted in the same banknote on two receipts of the collector, and a receipt of another
+    ' collector that day, which the conditions leave out.
+    <Fact>
+    Public Sub InfResumenValores_BilletesDeVariosRecibosYSoloLosCobrosPedidos()
+        Dim billete As Long = Nuevo("BILLETES", "CODBILLETE")
+        Ejecutar("INSERT INTO BILLETES (CODBILLETE, NUMBILLETE, DESBILLETE) VALUES (@p0, 'B10', 'DIEZ MIL')", billete)
+        Dim billetes As DataTable = Tabla("LINEACOBRO,VALOR,CODBILLETE,CANTIDAD")
+        billetes.Rows.Add("0", "10.000", billete, "2")
+        Cobro(Credito(), billetes:=billetes)
+        Cobro(Credito(), billetes:=billetes)
+        Dim otro As Long = Nuevo("COBRADOR", "CODCOBRADOR")
+        Ejecutar("INSERT INTO COBRADOR (CODCOBRADOR, NUMCOBRADOR, DESCOBRADOR, CODEMPRESA) VALUES (@p0, @p1, 'OTRO', @p2)", otro, CStr(otro), emp.Codigo)
+        Cobro(Credito(), cobrador:=otro)
+        Dim ds As DataSet = Informe().InfResumenValores(Dia, Dia, "", "", "", "", CInt(emp.Moneda), "GUARANIES", 1D, "", _
+            " AND C.FECHACOBRO = '" & Dia & "' AND CO.CODCOBRADOR = " & emp.Cobrador, 1)
+        Dim efectivo As DataRow = Una(ds.Tables("Detalle"), "Campo4 = 'EFE - EFECTIVO'")
+        Assert.Equal("B10", efectivo("Campo5"))
+        Assert.Equal({40000D, 4D, 10000D, 40000D}, {1, 2, 3, 4}.Select(Function(n) CDec(efectivo("Numero" & n))))
+        Assert.Equal(20000D, CDec(Una(ds.Tables("Detalle"), "Campo4 = 'CHE - CHEQUE'")("Numero1")))
+    End Sub
+
+    ' Fourteen invoices paid by one receipt of four payment lines: one detail line each.
+    <Fact>
+    Public Sub Recibos_MasFacturasQueLineas()
+        Dim ventas As Long() = Enumerable.Range(1, 14).Select(Function(i) Credito()).ToArray()
+        Dim ds As DataSet = Informe().impRecibo2(Cobro(ventas(0), otras:=ventas.Skip(1).ToArray()))
+        Dim d As DataRowCollection = ds.Tables("Detalle").Rows
+        Assert.Equal(14, d.Count)
+        Assert.Equal(Ejecutar("SELECT NUMVENTA FROM VENTAS WHERE CODVENTA = @p0", ventas(13)), d(13)("Campo15"))
+        Assert.Equal(40000D, CDec(d(13)("Numero7")))
+        Assert.Equal(1, ds.Tables("Cabecera").Rows.Count)
+    End Sub
+
     <Fact>
     Public Sub Recibos_DatosDelReciboConSuImporteEnLetrasYLasFacturasQuePago()
         Dim cod As Long = Cobro(Credito())
@@ -375,7 +411,8 @@ Public Class InformesVentasTests
     ' day before's closing and 1.100 now; 30 l sold cash (5 of them returned) and 20 l on credit at
     ' 5.000; 2 cans of oil paid by cheque, the last 10 l of petrol and 3 soft drinks in cash; a
     ' 15.000 expense; 150.000 cash counted at the closing. The count for that day.
-    Private Function Arqueo(ByVal dia As Date) As DataSet
+    ' With sinLectura, a second pump (for the petrol) has no reading at that closing.
+    Private Function Arqueo(ByVal dia As Date, Optional ByVal sinLectura As Boolean = False) As DataSet
         Dim diesel As Long = NuevoProducto("001", "DIESEL", 1000D)
         Dim aceite As Long = NuevoProducto("002", "ACEITE", 50D)
         Dim nafta As Long = NuevoProducto("001", "NAFTA", 10D)
@@ -401,6 +438,13 @@ Public Class InformesVentasTests
         Ejecutar("INSERT INTO TIPOEGRESO (CODTIPOEGRESO, CODEMPRESA, NUMTIPOEGRESO, DESTIPOEGRESO) VALUES (@p0, @p1, 'G1', 'LIMPIEZA')", tipoEgreso, emp.Codigo)
         Assert.True(New SentEgresos.Egresos().Insertar(tipoEgreso, 0, 0, caja, "15000", emp.Moneda, "1", "1", dia.ToShortDateString(), "BALDES", emp.Usuario, emp.Codigo, efe, turno))
         CierreMedidor(dia, medidor, "1.100")
+        If sinLectura Then
+            Dim pico As Long = Nuevo("MEDIDORES", "CODMEDIDOR")
+            Ejecutar("INSERT INTO MEDIDORES (CODMEDIDOR, NUMMEDIDOR, DESMEDIDOR, CODPRODUCTO, ACTIVO) VALUES (@p0, 'M2', 'PICO NAFTA', @p1, 1)", pico, nafta)
+            Ejecutar("INSERT INTO MEDIDORESDETALLE (CODMEDIDOR, NUMMEDIDOR, DESMEDIDOR, CODPRODUCTO, FECHADESDE) VALUES (@p0, 'M2', 'PICO NAFTA', @p1, '1/1/2026')", pico, nafta)
+            Ejecutar("INSERT INTO CAJASALDOMEDIDOR (NUMCIERRE, CODMEDIDOR, CODMONEDA, COTIZACION1, COTIZACION2, SALDOINICIAL, SALDOCIERRE, CANTIDADPURGA) " & _
+                "SELECT MAX(NUMCIERRE), @p0, @p1, 1, 1, 0, NULL, 0 FROM CAJACIERREMEDIDOR WHERE NUMCAJA = @p2", pico, emp.Moneda, caja)
+        End If
         Dim saldo As DataTable = Tabla("CodForCobro,CodMoneda,Cotizacion1,Cotizacion2,Importe")
         saldo.Rows.Add(efe, emp.Moneda, "1", "1", "150.000")
         Assert.True(New SentCierreCaja.CierreCaja().RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, dia.ToShortDateString(), saldo, emp.Sucursal, turno, apertura))
@@ -478,6 +522,15 @@ Public Class InformesVentasTests
         Assert.Equal(150000D, CDec(cab("Numero17")))
         Assert.Equal("MAÑANA", cab("Campo8"))
         Assert.Equal("1", cab("Campo11"))
+    End Sub
+
+    ' A pump with no reading is left out of the count; the rest of it comes out whole.
+    <Fact>
+    Public Sub InfArqueoCaja_PicoSinLectura()
+        Dim ds As DataSet = Arqueo(fecha, sinLectura:=True)
+        Assert.Equal("M1-PICO 2026", Una(ds.Tables("Detalle"), "Campo3 = '0'")("Campo1"))
+        Assert.Equal(12, ds.Tables("Detalle").Rows.Count)
+        Assert.Equal(375000D, CDec(ds.Tables("Cabecera").Rows(0)("Numero5")))
     End Sub
 
     ' On the day itself the pumps come from MEDIDORES (the other branch of the batch).
