@@ -105,7 +105,7 @@ Partial Public Class Informes
                 row = ds.Tables("Detalle").NewRow
                 row("Campo1") = 1
                 row("Campo2") = dt.Rows(i).Item("NUMERO")
-                row("Campo16") = funcion.ConsultarDato("select isnull(RUCCONTRIBUYENTE, '') as RUC from EMPRESA where CODEMPRESA = 1 ")
+                row("Campo16") = funcion.ConsultarDato("select isnull(RUCCONTRIBUYENTE, '') as RUC from EMPRESA where CODEMPRESA = " & empCodigo)
                 row("Campo10") = "(OP: " & dt.Rows(i).Item("USUARIO") & ")"
 
                 ' FECHACOBRO arrives as dd/mm/yyyy text (style 103) and is converted back to a

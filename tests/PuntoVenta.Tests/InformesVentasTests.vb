@@ -333,9 +333,11 @@ Public Class InformesVentasTests
             Assert.Equal(40000D, CDec(f("Numero9")))
         Next
 
+        Ejecutar("UPDATE EMPRESA SET RUCCONTRIBUYENTE = '80012345-6' WHERE CODEMPRESA = @p0", emp.Codigo)
         Dim ds2 As DataSet = Informe().impRecibo2(cod)
         Dim d2 As DataRowCollection = ds2.Tables("Detalle").Rows
         Assert.Equal(13, d2.Count)
+        Assert.Equal("80012345-6", d2(0)("Campo16"))    ' the RUC of the report's company
         Assert.Equal({"000123", "EFECTIVO", "VALE A", "VALE B", ""}, d2.Cast(Of DataRow).Take(5).Select(Function(r) CStr(r("Campo11"))).ToArray())
         Assert.Equal("001-0000001", d2(0)("Campo2"))
         Assert.Equal("10 DE NOVIEMBRE DE 2026", d2(0)("Campo5"))
