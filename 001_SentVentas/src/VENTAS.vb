@@ -148,7 +148,7 @@ Public Class Ventas
             "IMPUTAIVA," & vbTab & "IMPUTAIRE," & vbTab & "IMPUTAIRP_RSP," & vbTab & "NOIMPUTA) " & vbCrLf & _
             "VALUES (@CODIGO," & codMoneda & ", " & codUsuario & ", " & vbCrLf & _
             codEmpresa & ", " & codSucursal & ", " & codCliente & ", " & vbCrLf & _
-            codComprobante & ", @NUMEROCOMPROBANTE1, @NUMORDEN, '" & fechaVenta & "', " & vbCrLf & _
+            codComprobante & ", @NUMEROCOMPROBANTE1, @NUMORDEN, @PFECHAVENTA, " & vbCrLf & _
             porcendescuento & ", " & codvendedor & ", " & tipoVenta & ", " & vbCrLf & _
             cotizacion1 & ", " & cotizacion2 & ", @PMODALIDAD, " & vbCrLf & _
             total_exenta & ", " & total_gravada & ", " & total_iva & ", " & vbCrLf & _
@@ -165,6 +165,7 @@ Public Class Ventas
             cmd.Parameters.AddWithValue("@PEXPEDICION", If(expedicion, ""))
             cmd.Parameters.AddWithValue("@PMODALIDAD", If(modalidad, ""))
             cmd.Parameters.AddWithValue("@PDIRENVIO", If(DirEnvio, ""))
+            cmd.Parameters.AddWithValue("@PFECHAVENTA", fechaVenta)
             cmd.CommandText = sql
             dr = cmd.ExecuteReader
             If dr.HasRows Then
@@ -247,9 +248,10 @@ Public Class Ventas
                     "ELSE BEGIN  " & _
                               "  INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD,  " & _
                               "  STOCKINICIAL, ULTIMOINVENTARIO,FECGRA)  " & _
-                              "  VALUES(@CODPRODUCTO,@CODSUCURSAL,- " & cantidad & ", 0, '" & fechaVenta & "', GETDATE()) END " & vbCrLf
+                              "  VALUES(@CODPRODUCTO,@CODSUCURSAL,- " & cantidad & ", 0, @PFECHAVENTA, GETDATE()) END " & vbCrLf
 
             Next
+            cmd.Parameters.AddWithValue("@PFECHAVENTA", fechaVenta)
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
@@ -261,9 +263,11 @@ Public Class Ventas
             "INSERT INTO CAJAINGRESOS(CODINGRESO, TIPOINGRESO, CODUSUARIO, CODEMPRESA, NUMCAJA, CODMONEDA, " & _
             "COTIZACION1, COTIZACION2, VUELTO, FECINGRESO, FECGRA, OBSERVACION, CODTURNO,NUMAPERTURA) " & _
             "VALUES(@CODIGO, 0, " & codUsuario & ", " & codEmpresa & ", " & numCaja & ", " & codMoneda & ", " & _
-            cotizacion1 & ", " & cotizacion2 & ", " & vuelto & ", '" & fechaVenta & "', GETDATE(), '', " & codTurno & "," & NUMAPERTURA & ") " & vbCrLf & _
+            cotizacion1 & ", " & cotizacion2 & ", " & vuelto & ", @PFECHAVENTA, GETDATE(), '', " & codTurno & "," & NUMAPERTURA & ") " & vbCrLf & _
             "INSERT INTO CAJAFACTURASCOBRADAS(CODINGRESO, CODVENTA) VALUES(@CODIGO, " & codVenta & ") " & _
             "SELECT @CODIGO AS CODIGO "
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@PFECHAVENTA", fechaVenta)
             cmd.CommandText = sql
             dr = cmd.ExecuteReader
             If dr.HasRows Then
@@ -281,7 +285,7 @@ Public Class Ventas
 
             cot1 = cotizacion1
             cot2 = cotizacion2
-            impor = total_exenta
+            impor = CDec(total_exenta) + CDec(total_gravada) + CDec(total_iva) - CDec(total_descuento)
             cot1 = cot1.Replace(".", "")
             cot1 = cot1.Replace(",", ".")
             cot2 = cot2.Replace(".", "")
@@ -448,7 +452,7 @@ Public Class Ventas
             "CODCHOFER, CODORDENCOMPRA, IMPORTEFLETE) " & vbCrLf & _
             "VALUES (@CODIGO," & codMoneda & ", " & codUsuario & ", " & vbCrLf & _
             codEmpresa & ", " & codSucursal & ", " & codCliente & ", " & vbCrLf & _
-            codComprobante & ", @NUMEROCOMPROBANTE1, @NUMORDEN, '" & fechaVenta & "', " & vbCrLf & _
+            codComprobante & ", @NUMEROCOMPROBANTE1, @NUMORDEN, @PFECHAVENTA, " & vbCrLf & _
             porcendescuento & ", " & codvendedor & ", " & tipoVenta & ", " & vbCrLf & _
             cotizacion1 & ", " & cotizacion2 & ", @PMODALIDAD, " & vbCrLf & _
             total_exenta & ", " & total_gravada & ", " & total_iva & ", " & vbCrLf & _
@@ -466,6 +470,7 @@ Public Class Ventas
             cmd.Parameters.AddWithValue("@PEXPEDICION", If(expedicion, ""))
             cmd.Parameters.AddWithValue("@PMODALIDAD", If(modalidad, ""))
             cmd.Parameters.AddWithValue("@PDIRENVIO", If(DirEnvio, ""))
+            cmd.Parameters.AddWithValue("@PFECHAVENTA", fechaVenta)
             cmd.CommandText = sql
             dr = cmd.ExecuteReader
             If dr.HasRows Then
@@ -541,9 +546,10 @@ Public Class Ventas
                     "ELSE BEGIN  " & _
                               "  INSERT INTO PRODUCTOSUCURSAL(CODPRODUCTO, CODSUCURSAL, CANTIDAD,  " & _
                               "  STOCKINICIAL, ULTIMOINVENTARIO,FECGRA)  " & _
-                              "  VALUES(@CODPRODUCTO,@CODSUCURSAL,- " & cantidad & ", 0, '" & fechaVenta & "', GETDATE()) END " & vbCrLf
+                              "  VALUES(@CODPRODUCTO,@CODSUCURSAL,- " & cantidad & ", 0, @PFECHAVENTA, GETDATE()) END " & vbCrLf
 
             Next
+            cmd.Parameters.AddWithValue("@PFECHAVENTA", fechaVenta)
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
@@ -571,9 +577,11 @@ Public Class Ventas
                 "INSERT INTO CAJAINGRESOS(CODINGRESO, TIPOINGRESO, CODUSUARIO, CODEMPRESA, NUMCAJA, CODMONEDA, " & _
                 "COTIZACION1, COTIZACION2, VUELTO, FECINGRESO, FECGRA, OBSERVACION, CODTURNO,NUMAPERTURA) " & _
                 "VALUES(@CODIGO, 0, " & codUsuario & ", " & codEmpresa & ", " & numCaja & ", " & codMoneda & ", " & _
-                cotizacion1 & ", " & cotizacion2 & ", " & vuelto & ", '" & fechaVenta & "', GETDATE(), '', " & codTurno & "," & NUMAPERTURA & ") " & vbCrLf & _
+                cotizacion1 & ", " & cotizacion2 & ", " & vuelto & ", @PFECHAVENTA, GETDATE(), '', " & codTurno & "," & NUMAPERTURA & ") " & vbCrLf & _
                 "INSERT INTO CAJAFACTURASCOBRADAS(CODINGRESO, CODVENTA) VALUES(@CODIGO, " & codVenta & ") " & _
                 "SELECT @CODIGO AS CODIGO "
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@PFECHAVENTA", fechaVenta)
                 cmd.CommandText = sql
 
                 dr = cmd.ExecuteReader
@@ -659,10 +667,13 @@ Public Class Ventas
                     sql = " "
                     sql = "INSERT CAJATARJETAS(CODFORMACOBRO, CODINGRESO, CODTARJETA, NUMTARJETA, " & _
                           "IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(" & linea & ", " & _
-                          codCobranza & ", " & dtTarjeta.Rows(i).Item("CODTARJETA") & ", " & dtTarjeta.Rows(i).Item("NUMERO") & ", " & _
+                          codCobranza & ", " & dtTarjeta.Rows(i).Item("CODTARJETA") & ", @PNUMTARJETA, " & _
                           importe & ", 0, " & rowFC.Item("CODMONEDA") & ", " & cot1 & ", " & cot2 & ") "
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@PNUMTARJETA", dtTarjeta.Rows(i).Item("NUMERO").ToString)
                     cmd.CommandText = sql
                     cmd.ExecuteNonQuery()
+                    cmd.Parameters.Clear()
                     Dim codigoVentaTarjeta As Long
 
                     sql = "SELECT MAX(CODVENTA) AS maximo " & _
@@ -711,10 +722,11 @@ Public Class Ventas
                           "CODVENDEDOR, TIPOVENTA, COTIZACION1, COTIZACION2, MODALIDADPAGO, " & _
                           "TOTALEXENTA, TOTALGRAVADA, TOTALIVA, TOTALDESCUENTO, ESTADO, FECGRA, DIRENVIO, " & _
                           "CODVENTAPERTENECE) " & _
-                          " VALUES (" & codigoVentaTarjeta & ", " & rowFC.Item("CODMONEDA") & ", " & codUsuario & ", " & codEmpresa & ", " & codSucursal & ", " & codigoCliente & ", " & codigoComprobante & ", '" & numeroventatarjeta & "', '" & fechaVenta & "', " & porcendescuento & ", " & codvendedor & ", " & tipoVenta & ", " & cot1 & ", " & cot2 & _
+                          " VALUES (" & codigoVentaTarjeta & ", " & rowFC.Item("CODMONEDA") & ", " & codUsuario & ", " & codEmpresa & ", " & codSucursal & ", " & codigoCliente & ", " & codigoComprobante & ", '" & numeroventatarjeta & "', @PFECHAVENTA, " & porcendescuento & ", " & codvendedor & ", " & tipoVenta & ", " & cot1 & ", " & cot2 & _
                           ", 1, 0, " & strImportegravada & ", " & striva & ", 0, 5, GETDATE(), @PDIRENVIO, " & codVenta & ") "
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@PDIRENVIO", If(DirEnvio, ""))
+                    cmd.Parameters.AddWithValue("@PFECHAVENTA", fechaVenta)
                     cmd.CommandText = sql
                     cmd.ExecuteNonQuery()
                     cmd.Parameters.Clear()
@@ -797,10 +809,13 @@ Public Class Ventas
                     sql = ""
                     sql = "INSERT CAJANOTACREDITO(CODFORMACOBRO, CODINGRESO, CODCOMPROBANTE, NUMNOTACREDITO, " & _
                           "IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(" & linea & ", " & codCobranza & ", " & _
-                          codNCredito & ", " & dtNotaCredito.Rows(i).Item("NUMERO") & ", " & _
+                          codNCredito & ", @PNUMNOTACREDITO, " & _
                           importe & ", 0, " & rowFC.Item("CODMONEDA") & ", " & cot1 & ", " & cot2 & ") "
+                    cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@PNUMNOTACREDITO", dtNotaCredito.Rows(i).Item("NUMERO").ToString)
                     cmd.CommandText = sql
                     cmd.ExecuteNonQuery()
+                    cmd.Parameters.Clear()
 
                 Next
             End If

@@ -40,12 +40,13 @@ Public Class VentasTests
 
     ' A counter sale as the POS screen records it: 2 x A at 12.500 and 1,5 x B at 4.000, cash 31.000.
     ' Header totals and exchange rates go into the SQL text as given, so they come without separators.
-    Private Function VentaContado() As Long
+    Private Function VentaContado(Optional ByVal exenta As String = "31000", Optional ByVal gravada As String = "0", _
+            Optional ByVal totalIva As String = "0", Optional ByVal totalDescuento As String = "0") As Long
         Dim detalles As DataTable = Tabla("CODIGO,Cantidad_AFacturar,Precio,Cantidad")
         detalles.Rows.Add("779" & prodA, "2", "12.500", "2")
         detalles.Rows.Add("779" & prodB, "1,5", "4.000", "1,5")
         Return venta.Insertar(emp.Moneda, emp.Usuario, emp.Codigo, CInt(emp.Sucursal), "001", cliente, CInt(comprobante), "", "", fecha, _
-            "1", "1", "31000", "0", "0", "0", "0", CInt(vendedor), 0, "1", detalles, New DataTable, "0", "", Ip, 7, "0", _
+            "1", "1", exenta, gravada, totalIva, totalDescuento, "0", CInt(vendedor), 0, "1", detalles, New DataTable, "0", "", Ip, 7, "0", _
             New DataTable, New DataTable, New DataTable, New DataTable, New DataTable, 3, "0", "0", 9, "001", "002", "", "1", "0", "0", "0")
     End Function
 
@@ -88,6 +89,34 @@ Public Class VentasTests
         Assert.Equal("0010020000042", au("NUMERO"))
         Assert.Equal("CLIENTE : PEREZ JUAN", au("OBSERVACION"))
         Assert.Equal("2", au("CANTIDAD"))
+    End Sub
+
+    ' The same sale with A taxed (22.727 plus 2.273 of VAT), B exempt (6.000) and 1.000 off: the cash taken is its total.
+    <Fact>
+    Public Sub Insertar_ConProductosGravados_CobraElTotalDeLaVenta()
+        Dim cod As Long = VentaContado("6000", "22727", "2273", "1000")
+        Dim ingreso As Long = CLng(Ejecutar("SELECT CODINGRESO FROM CAJAFACTURASCOBRADAS WHERE CODVENTA = @p0", cod))
+        Assert.Equal(30000D, CDec(Ejecutar("SELECT IMPORTE FROM CAJAFORMACOBRO WHERE CODINGRESO = @p0", ingreso)))
+    End Sub
+
+    ' A till whose regional settings put the month first records its sales on their own date.
+    <Fact>
+    Public Sub Insertar_ConFechasMesPrimero_GuardaLaFechaDeLaVenta()
+        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Dim mesPrimero As Globalization.CultureInfo = CType(cultura.Clone(), Globalization.CultureInfo)
+        mesPrimero.DateTimeFormat.ShortDatePattern = "M/d/yyyy"
+        Dim cod, codMayorista As Long
+        Threading.Thread.CurrentThread.CurrentCulture = mesPrimero
+        Try
+            cod = VentaContado()
+            codMayorista = Mayorista("1", New DataTable, New DataTable, New DataTable, New DataTable, New DataTable, New DataTable, "")
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+        Assert.Equal(fecha, CDate(Ejecutar("SELECT FECHAVENTA FROM VENTAS WHERE CODVENTA = @p0", cod)))
+        Assert.Equal(fecha, CDate(Ejecutar("SELECT I.FECINGRESO FROM CAJAINGRESOS I INNER JOIN CAJAFACTURASCOBRADAS F ON F.CODINGRESO = I.CODINGRESO WHERE F.CODVENTA = @p0", cod)))
+        Assert.Equal(fecha, CDate(Ejecutar("SELECT ULTIMOINVENTARIO FROM PRODUCTOSUCURSAL WHERE CODPRODUCTO = @p0", prodB)))
+        Assert.Equal(fecha.AddHours(15.5), CDate(Ejecutar("SELECT FECHAVENTA FROM VENTAS WHERE CODVENTA = @p0", codMayorista)))
     End Sub
 
     <Fact>
@@ -284,6 +313,20 @@ Public Class VentasTests
         Assert.Equal("PEREZ, JUAN", d.Rows(0)("NOMBRECLIENTE"))
         Assert.Equal("GOMEZ", d.Rows(0)("DESVENDEDOR"))
     End Sub
+    ' Card and credit note numbers as printed on them, with spaces or dashes, are kept as given.
+    <Fact>
+    Public Sub InsertarMayorista_NumerosDeTarjetaYNotaCredito_SeGuardanComoVienen()
+        Dim formas, cheques, tarjetas, notas As DataTable
+        CobroCompleto(formas, cheques, tarjetas, notas)
+        tarjetas.Rows(0)("NUMERO") = "4111 1111 1111 1111"
+        notas.Rows(0)("NUMERO") = "001-001-0000555"
+        Dim cod As Long = Mayorista("0", New DataTable, formas, cheques, tarjetas, notas, New DataTable, "")
+        Assert.NotEqual(0L, cod)
+        Dim ingreso As Long = CLng(Ejecutar("SELECT CODINGRESO FROM CAJAFACTURASCOBRADAS WHERE CODVENTA = @p0", cod))
+        Assert.Equal("4111 1111 1111 1111", venta.DsRecorrerTarjeta(ingreso).Rows(0)("NUMTARJETA"))
+        Assert.Equal("001-001-0000555", venta.DsRecorrerNotaCredito(ingreso).Rows(0)("NUMNOTACREDITO"))
+    End Sub
+
     <Fact>
     Public Sub Eliminar_BorraVentaCobroYTarjeta_YDevuelveElStock()
         Dim formas, cheques, tarjetas, notas As DataTable
