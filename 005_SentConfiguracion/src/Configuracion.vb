@@ -21,7 +21,7 @@ Public Class Configuracion
     Dim codPlanes As Long
     Dim strFecha As String
     ''' <summary>
-    ''' es-PY with user overrides enabled; it is used only to parse the save time.
+    ''' es-PY with user overrides enabled.
     ''' </summary>
     Dim formato As New System.Globalization.CultureInfo("es-PY", True)
     Dim fecha As DateTime
@@ -66,11 +66,8 @@ Public Class Configuracion
         ' failed.
         If codConfiguracion = 0 Then codConfiguracion = 1
 
-        b = DateTime.Parse(Now, formato)
-        ' strFecha comes from the implicit Date-to-String conversion, which uses the current
-        ' culture, not formato. It is sent as a quoted literal that SQL Server converts using its
-        ' own date settings.
-        strFecha = b
+        ' The save time is sent as a typed parameter, so no regional date format is involved.
+        b = Now
 
         Try
             ' Val reads leading digits, ignores blanks and stops at the first other character:
@@ -140,6 +137,8 @@ Public Class Configuracion
             Else
                 CalcDesc = Str(Val(CalcDesc))
             End If
+            ' es-PY writes the percentage with a decimal comma, and Val reads only a period.
+            PorcenDesc = Replace(PorcenDesc, ",", ".")
             If Val(PorcenDesc) = 0 Then
                 PorcenDesc = "NULL"
             Else
@@ -341,12 +340,13 @@ Public Class Configuracion
                     ", " & ConCostopp & ", " & Costuc & ", " & Color1 & ", " & Color2 & ", " & Color3 & ", " & Color4 & _
                     ", " & Color5 & ", " & Color6 & ", " & Color7 & ", " & Color8 & ", " & Color9 & ", " & Color10 & _
                     ", " & Tamano1 & ", " & Tamano2 & ", " & Tamano3 & ", " & Tamano4 & ", " & Tamano5 & ", " & Tamano6 & _
-                    ", " & FormatoFecha & ",'" & strFecha & "', " & ConCompras & ", " & ConVentas & _
+                    ", " & FormatoFecha & ", @FECGRA, " & ConCompras & ", " & ConVentas & _
                     ", " & ConCaja & ", " & ConCobros & ", " & ConPagos & ", " & ConBancos & ", " & ConDevo & ", " & ConTransfer & _
                      ", " & ConAjuste & ", " & ConTarje & ", " & ConDebito & ", " & ConCredito & _
                      ", " & ConRetenPro & ", " & ConRetenCli & ", " & CueDifCamPago & ", " & CueDifCamCobro & ")"
 
             cmd = New SqlCommand(sql, cnn)
+            cmd.Parameters.AddWithValue("@FECGRA", b)
             cmd.ExecuteNonQuery()
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -407,29 +407,26 @@ Public Class Configuracion
         ' inside the Try is reported only as False.
         cnn = New SqlConnection
         cnn = ser.Abrir()
-        b = DateTime.Parse(Now, formato)
-        strFecha = b
+        b = Now
         Try
-            ' Here a String is compared with the number 0, so the text is converted to a number
-            ' before the test. An empty or non-numeric value raises an error that the Catch turns
-            ' into False, whereas Insertar stores NULL for the same input. This holds for every "=
-            ' 0" test on a String in this method.
-            If canDecimalesImporte = 0 Then
+            ' As in Insertar, Val reads each number, so zero, empty and non-numeric input are
+            ' stored as NULL.
+            If Val(canDecimalesImporte) = 0 Then
                 canDecimalesImporte = "NULL"
             Else
                 canDecimalesImporte = Str(Val(canDecimalesImporte))
             End If
-            If canDecimalesCantidad = 0 Then
+            If Val(canDecimalesCantidad) = 0 Then
                 canDecimalesCantidad = "NULL"
             Else
                 canDecimalesCantidad = Str(Val(canDecimalesCantidad))
             End If
-            If Moneda1 = 0 Then
+            If Val(Moneda1) = 0 Then
                 Moneda1 = "NULL"
             Else
                 Moneda1 = Str(Val(Moneda1))
             End If
-            If Moneda2 = 0 Then
+            If Val(Moneda2) = 0 Then
                 Moneda2 = "NULL"
             Else
                 Moneda2 = Str(Val(Moneda2))
@@ -459,27 +456,29 @@ Public Class Configuracion
             Else
                 Producto5 = "'" & Replace(Producto5, "'", "''") & "'"
             End If
-            If CalcIva = 0 Then
+            If Val(CalcIva) = 0 Then
                 CalcIva = "NULL"
             Else
                 CalcIva = Str(Val(CalcIva))
             End If
-            If CalcDesc = 0 Then
+            If Val(CalcDesc) = 0 Then
                 CalcDesc = "NULL"
             Else
                 CalcDesc = Str(Val(CalcDesc))
             End If
-            If PorcenDesc = 0 Then
+            ' es-PY writes the percentage with a decimal comma, and Val reads only a period.
+            PorcenDesc = Replace(PorcenDesc, ",", ".")
+            If Val(PorcenDesc) = 0 Then
                 PorcenDesc = "NULL"
             Else
                 PorcenDesc = Str(Val(PorcenDesc))
             End If
-            If ConCostopp = 0 Then
+            If Val(ConCostopp) = 0 Then
                 ConCostopp = "NULL"
             Else
                 ConCostopp = Str(Val(ConCostopp))
             End If
-            If Costuc = 0 Then
+            If Val(Costuc) = 0 Then
                 Costuc = "NULL"
             Else
                 Costuc = Str(Val(Costuc))
@@ -534,32 +533,32 @@ Public Class Configuracion
             Else
                 Color10 = "'" & Replace(Color10, "'", "''") & "'"
             End If
-            If Tamano1 = 0 Then
+            If Val(Tamano1) = 0 Then
                 Tamano1 = "NULL"
             Else
                 Tamano1 = Str(Val(Tamano1))
             End If
-            If Tamano2 = 0 Then
+            If Val(Tamano2) = 0 Then
                 Tamano2 = "NULL"
             Else
                 Tamano2 = Str(Val(Tamano2))
             End If
-            If Tamano3 = 0 Then
+            If Val(Tamano3) = 0 Then
                 Tamano3 = "NULL"
             Else
                 Tamano3 = Str(Val(Tamano3))
             End If
-            If Tamano4 = 0 Then
+            If Val(Tamano4) = 0 Then
                 Tamano4 = "NULL"
             Else
                 Tamano4 = Str(Val(Tamano4))
             End If
-            If Tamano5 = 0 Then
+            If Val(Tamano5) = 0 Then
                 Tamano5 = "NULL"
             Else
                 Tamano5 = Str(Val(Tamano5))
             End If
-            If Tamano6 = 0 Then
+            If Val(Tamano6) = 0 Then
                 Tamano6 = "NULL"
             Else
                 Tamano6 = Str(Val(Tamano6))
@@ -569,82 +568,82 @@ Public Class Configuracion
             Else
                 FormatoFecha = "'" & Replace(FormatoFecha, "'", "''") & "'"
             End If
-            If ConCompras = 0 Then
+            If Val(ConCompras) = 0 Then
                 ConCompras = "NULL"
             Else
                 ConCompras = Str(Val(ConCompras))
             End If
-            If ConVentas = 0 Then
+            If Val(ConVentas) = 0 Then
                 ConVentas = "NULL"
             Else
                 ConVentas = Str(Val(ConVentas))
             End If
-            If ConCaja = 0 Then
+            If Val(ConCaja) = 0 Then
                 ConCaja = "NULL"
             Else
                 ConCaja = Str(Val(ConCaja))
             End If
-            If ConCobros = 0 Then
+            If Val(ConCobros) = 0 Then
                 ConCobros = "NULL"
             Else
                 ConCobros = Str(Val(ConCobros))
             End If
-            If ConPagos = 0 Then
+            If Val(ConPagos) = 0 Then
                 ConPagos = "NULL"
             Else
                 ConPagos = Str(Val(ConPagos))
             End If
-            If ConBancos = 0 Then
+            If Val(ConBancos) = 0 Then
                 ConBancos = "NULL"
             Else
                 ConBancos = Str(Val(ConBancos))
             End If
-            If ConDevo = 0 Then
+            If Val(ConDevo) = 0 Then
                 ConDevo = "NULL"
             Else
                 ConDevo = Str(Val(ConDevo))
             End If
-            If ConTransfer = 0 Then
+            If Val(ConTransfer) = 0 Then
                 ConTransfer = "NULL"
             Else
                 ConTransfer = Str(Val(ConTransfer))
             End If
-            If ConAjuste = 0 Then
+            If Val(ConAjuste) = 0 Then
                 ConAjuste = "NULL"
             Else
                 ConAjuste = Str(Val(ConAjuste))
             End If
-            If ConTarje = 0 Then
+            If Val(ConTarje) = 0 Then
                 ConTarje = "NULL"
             Else
                 ConTarje = Str(Val(ConTarje))
             End If
-            If ConDebito = 0 Then
+            If Val(ConDebito) = 0 Then
                 ConDebito = "NULL"
             Else
                 ConDebito = Str(Val(ConDebito))
             End If
-            If ConCredito = 0 Then
+            If Val(ConCredito) = 0 Then
                 ConCredito = "NULL"
             Else
                 ConCredito = Str(Val(ConCredito))
             End If
-            If ConRetenPro = 0 Then
+            If Val(ConRetenPro) = 0 Then
                 ConRetenPro = "NULL"
             Else
                 ConRetenPro = Str(Val(ConRetenPro))
             End If
-            If ConRetenCli = 0 Then
+            If Val(ConRetenCli) = 0 Then
                 ConRetenCli = "NULL"
             Else
                 ConRetenCli = Str(Val(ConRetenCli))
             End If
-            If CueDifCamPago = 0 Then
+            If Val(CueDifCamPago) = 0 Then
                 CueDifCamPago = "NULL"
             Else
                 CueDifCamPago = Str(Val(CueDifCamPago))
             End If
-            If CueDifCamCobro = 0 Then
+            If Val(CueDifCamCobro) = 0 Then
                 CueDifCamCobro = "NULL"
             Else
                 CueDifCamCobro = Str(Val(CueDifCamCobro))
@@ -662,7 +661,7 @@ Public Class Configuracion
                     ", COSTOUC = " & Costuc & " , COLOR1 = " & Color1 & ", COLOR2 = " & Color2 & ", COLOR3 = " & Color3 & ", COLOR4 = " & Color4 & _
                      ", COLOR5 = " & Color5 & ", COLOR6 = " & Color6 & ", COLOR7 = " & Color7 & ", COLOR8 = " & Color8 & ", COLOR9 = " & Color9 & _
                     ", COLOR10 = " & Color10 & " , TAMANO1 = " & Tamano1 & ", TAMANO2 = " & Tamano2 & ", TAMANO3 = " & Tamano3 & ", TAMANO4 = " & Tamano4 & _
-                     ", TAMANO5 = " & Tamano5 & ", TAMANO6 =" & Tamano6 & ", FORMATOFECHA = " & FormatoFecha & ", FECGRA = '" & strFecha & "', CUEDIFCAMPAGO = " & _
+                     ", TAMANO5 = " & Tamano5 & ", TAMANO6 =" & Tamano6 & ", FORMATOFECHA = " & FormatoFecha & ", FECGRA = @FECGRA, CUEDIFCAMPAGO = " & _
                      CueDifCamPago & ", CUEDIFCAMCOBRO = " & CueDifCamCobro & ", CONCOMPRAS = " & ConCompras & " , CONVENTAS = " & ConVentas & ", CONCAJA = " & _
                      ConCaja & ", CONCOBROS = " & ConCobros & ", CONPAGOS = " & ConPagos & ", CONBANCOS = " & ConBancos & ", CONDEVO = " & ConDevo & _
                      ", CONTRANSFER = " & ConTransfer & " , CONAJUSTE = " & ConAjuste & ", CONTARJE = " & ConTarje & ", CONNDEBITO = " & ConDebito & _
@@ -670,6 +669,7 @@ Public Class Configuracion
                         " WHERE CODCONFIGURACION = " & codConfiguracion & ""
 
             cmd = New SqlCommand(sql, cnn)
+            cmd.Parameters.AddWithValue("@FECGRA", b)
             cmd.ExecuteNonQuery()
         Catch
             Return False

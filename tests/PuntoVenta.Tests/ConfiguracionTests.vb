@@ -118,10 +118,9 @@ Public Class ConfiguracionTests
         End Try
     End Sub
 
-    ' An empty or non-numeric number is stored as NULL by Insertar and reads back as "0";
-    ' Modificar, given the same empty value, answers False and changes nothing.
+    ' An empty or non-numeric number is stored as NULL, by Insertar and Modificar alike, and reads back as "0".
     <Fact>
-    Public Sub ValorVacioONoNumerico_InsertarGuardaNull_ModificarDevuelveFalse()
+    Public Sub ValorVacioONoNumerico_InsertarYModificarGuardanNull()
         Dim v() As String = Valores()
         v(0) = "" : v(45) = "abc" : v(4) = "NAFTA"
         Dim cod As Long = Insertar(v)
@@ -130,8 +129,38 @@ Public Class ConfiguracionTests
         Assert.Equal("0", fila("CANDECIMALESIMPORTE"))
         Assert.Equal("0", fila("CUEDIFCAMPAGO"))
         Assert.Equal("", fila("DesDIFCAMPAGO"))
-        v(45) = "0" : v(4) = "DIESEL"
-        Assert.False(Modificar(cod, v))
-        Assert.Equal("NAFTA", Ejecutar("SELECT PRODUCTO1 FROM CONFIGURACION WHERE CODCONFIGURACION = @p0", cod))
+        v(1) = "abc" : v(4) = "DIESEL"
+        Assert.True(Modificar(cod, v))
+        Assert.Equal("DIESEL", Ejecutar("SELECT PRODUCTO1 FROM CONFIGURACION WHERE CODCONFIGURACION = @p0", cod))
+        Assert.Equal(1, CInt(Ejecutar("SELECT COUNT(*) FROM CONFIGURACION WHERE CODCONFIGURACION = @p0 AND CANDECIMALESIMPORTE IS NULL AND CANDECIMALESCANTIDAD IS NULL AND CUEDIFCAMPAGO IS NULL", cod)))
+    End Sub
+
+    ' A discount percentage with a decimal comma, as es-PY users write it, keeps its decimals.
+    <Fact>
+    Public Sub PorcentajeDeDescuentoConComa_GuardaSusDecimales()
+        Dim v() As String = Valores()
+        v(11) = "5,5"
+        Dim cod As Long = Insertar(v)
+        Assert.Equal("5.50", conf.DsRecorrerDescripcion(cod, emp.Codigo).Tables(0).Rows(0)("PORCENDESC"))
+        v(11) = "2,25"
+        Assert.True(Modificar(cod, v))
+        Assert.Equal("2.25", conf.DsRecorrerDescripcion(cod, emp.Codigo).Tables(0).Rows(0)("PORCENDESC"))
+    End Sub
+
+    ' On a machine with English (United States) regional settings the record is saved and stamped today.
+    <Fact>
+    Public Sub InsertarYModificar_ConFormatoDeFechaIngles_GuardanLaFechaDeHoy()
+        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Dim cod As Long
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            cod = Insertar(Valores())
+            Assert.Equal(Today, CDate(Ejecutar("SELECT FECGRA FROM CONFIGURACION WHERE CODCONFIGURACION = @p0", cod)).Date)
+            Ejecutar("UPDATE CONFIGURACION SET FECGRA = NULL WHERE CODCONFIGURACION = @p0", cod)
+            Assert.True(Modificar(cod, Valores()))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+        Assert.Equal(Today, CDate(Ejecutar("SELECT FECGRA FROM CONFIGURACION WHERE CODCONFIGURACION = @p0", cod)).Date)
     End Sub
 End Class
