@@ -28,9 +28,9 @@ Public Class TipoComprobante
 
         ser.Abrir(sqlc)
 
-        ' A set code of 0 becomes "NULL", which ValorNumerico sends as DBNull, so the column is
-        ' stored as NULL rather than 0.
-        If codComprobanteSet = 0 Then codComprobanteSet = "NULL"
+        ' A set code of 0, empty or not a number becomes "NULL", which ValorNumerico sends as
+        ' DBNull, so the column is stored as NULL rather than 0.
+        If Val(codComprobanteSet) = 0 Then codComprobanteSet = "NULL"
 
         ' Snapshot isolation needs ALLOW_SNAPSHOT_ISOLATION enabled on the database, or
         ' BeginTransaction fails. The name given here is the one Rollback uses.
@@ -44,14 +44,14 @@ Public Class TipoComprobante
         If Val(codplancuenta) = 0 Then codplancuenta = "NULL"
         ' Flags that arrive as -1 (the Visual Basic value of True) are stored as 1. conventa and
         ' concompra are passed through as given.
-        If compras = -1 Then compras = 1
-        If ventas = -1 Then ventas = 1
-        If cobros = -1 Then cobros = 1
-        If pagos = -1 Then pagos = 1
-        If inventario = -1 Then inventario = 1
-        If NCredito = -1 Then NCredito = 1
-        If NDebito = -1 Then NDebito = 1
-        If otros = -1 Then otros = 1
+        If Val(compras) = -1 Then compras = 1
+        If Val(ventas) = -1 Then ventas = 1
+        If Val(cobros) = -1 Then cobros = 1
+        If Val(pagos) = -1 Then pagos = 1
+        If Val(inventario) = -1 Then inventario = 1
+        If Val(NCredito) = -1 Then NCredito = 1
+        If Val(NDebito) = -1 Then NDebito = 1
+        If Val(otros) = -1 Then otros = 1
 
         Try
             sql = ""
@@ -129,17 +129,17 @@ Public Class TipoComprobante
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
 
-        If codComprobanteSet = 0 Then codComprobanteSet = "NULL"
+        If Val(codComprobanteSet) = 0 Then codComprobanteSet = "NULL"
 
         If Val(codplancuenta) = 0 Then codplancuenta = "NULL"
-        If compras = -1 Then compras = 1
-        If ventas = -1 Then ventas = 1
-        If cobros = -1 Then cobros = 1
-        If pagos = -1 Then pagos = 1
-        If inventario = -1 Then inventario = 1
-        If NCredito = -1 Then NCredito = 1
-        If NDebito = -1 Then NDebito = 1
-        If otros = -1 Then otros = 1
+        If Val(compras) = -1 Then compras = 1
+        If Val(ventas) = -1 Then ventas = 1
+        If Val(cobros) = -1 Then cobros = 1
+        If Val(pagos) = -1 Then pagos = 1
+        If Val(inventario) = -1 Then inventario = 1
+        If Val(NCredito) = -1 Then NCredito = 1
+        If Val(NDebito) = -1 Then NDebito = 1
+        If Val(otros) = -1 Then otros = 1
 
         Try
             sql = ""
