@@ -13,10 +13,13 @@ Public Class CobranzaCobrador
     Private max As New Funcion.Funcion
     Private myTrans As SqlTransaction
     Private sql, sql1 As String
+    ' Numbers are written as es-PY text (decimal comma, no grouping) whatever the machine's culture.
+    Private formato As New Globalization.CultureInfo("es-PY", False)
 
     ''' <summary>
     ''' Returns a reader that is still open on the connection from ser.Abrir, so the caller must
-    ''' read it and close it. On an error the message is shown and Nothing is returned.
+    ''' read it and close it; closing it closes that connection. On an error the message is shown
+    ''' and Nothing is returned.
     ''' </summary>
     Public Function RecorrerCobranzas(ByVal codEmpresa As Long, ByVal fecha As String) As SqlDataReader
         cnn = New SqlClient.SqlConnection
@@ -47,7 +50,7 @@ Public Class CobranzaCobrador
             cmd.Connection = cnn
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@fecha", If(fecha, ""))
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             RecorrerCobranzas = dr
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -71,15 +74,17 @@ Public Class CobranzaCobrador
         Dim cotizacion2 As String
         Dim importe As String
         Dim observacion As String
+        Dim inicioFila As Integer
         cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
         Try
-            ' The first code is taken before the transaction starts and is then advanced locally
-            ' for each confirmed row.
-            codIngreso = max.MaximoMas1("CODINGRESO", "CAJAINGRESOS", cnn)
             myTrans = cnn.BeginTransaction(IsolationLevel.ReadUncommitted, "InsertarIngreso")
             cmd.Connection = cnn
             cmd.Transaction = myTrans
+            ' The first code is read inside the transaction, locking CAJAINGRESOS until the commit so
+            ' that another till waits for it, and is then advanced locally for each confirmed row.
+            cmd.CommandText = "SELECT ISNULL(MAX(CODINGRESO), 0) + 1 FROM CAJAINGRESOS WITH (UPDLOCK, HOLDLOCK)"
+            codIngreso = cmd.ExecuteScalar()
             cmd.Parameters.AddWithValue("@fechaIngreso", If(fechaIngreso, ""))
             ' The register's opening of that shift and day, which CierreCaja closes by.
             cmd.Parameters.AddWithValue("@codTurno", CodTurno)
@@ -94,16 +99,17 @@ Public Class CobranzaCobrador
                     codTipoEgreso = CLng(dtCobranza.Rows(i).Item("CODTIPOEGRESO"))
                     codMoneda = CLng(dtCobranza.Rows(i).Item("CODMONEDA"))
                     codFormaCobro = CStr(dtCobranza.Rows(i).Item("CODFORCOBRO"))
-                    cotizacion1 = CStr(dtCobranza.Rows(i).Item("COTIZACION1"))
+                    cotizacion1 = Convert.ToString(dtCobranza.Rows(i).Item("COTIZACION1"), formato)
                     ' Turns a display value such as "1.234,56" into "1234.56". The thousands dots
                     ' are removed before the decimal comma becomes a dot; doing the steps the
-                    ' other way round would also remove the decimal point.
+                    ' other way round would also remove the decimal point. A number, as
+                    ' RecorrerCobranzas returns it, is first written in es-PY, e.g. "1234,56".
                     cotizacion1 = cotizacion1.Replace(".", "")
                     cotizacion1 = cotizacion1.Replace(",", ".")
-                    cotizacion2 = CStr(dtCobranza.Rows(i).Item("COTIZACION2"))
+                    cotizacion2 = Convert.ToString(dtCobranza.Rows(i).Item("COTIZACION2"), formato)
                     cotizacion2 = cotizacion2.Replace(".", "")
                     cotizacion2 = cotizacion2.Replace(",", ".")
-                    importe = CStr(dtCobranza.Rows(i).Item("TOTALCOBRADO"))
+                    importe = Convert.ToString(dtCobranza.Rows(i).Item("TOTALCOBRADO"), formato)
                     importe = importe.Replace(".", "")
                     importe = importe.Replace(",", ".")
 
@@ -119,6 +125,7 @@ Public Class CobranzaCobrador
 
                     'Ahora la cabecera tiene los codigo de forma de cobro numerico
 
+                    inicioFila = sql.Length
                     sql = sql & _
                     "INSERT INTO CAJAINGRESOS(CODINGRESO, TIPOINGRESO, CODTIPOEGRESO, " & _
                     "CODUSUARIO, CODEMPRESA, NUMCAJA, " & _
@@ -133,33 +140,37 @@ Public Class CobranzaCobrador
                     "(SELECT NUMAPERTURA FROM CAJAAPERTURA WHERE CODTURNO = @codTurno AND NUMCAJA = @numCaja AND FECAPERTURA = @fechaIngreso))" & ControlChars.NewLine
 
                     sql1 = ""
-                    sql1 = "SELECT MAX(CB.CODCOBRANZA) AS CODCOBRANZA, MAX(CB.CODMONEDA) AS CODMONEDA, " & _
+                    sql1 = "SELECT MAX(CB.CODCOBRANZA) AS CODCOBRANZA, MAX(CB.MON_CODMONEDA) AS MON_CODMONEDA, " & _
                             "MAX(CB.CODFORCOBRO) AS CODFORCOBRO " & _
                              "FROM CAJAFACTURASCREDITO CFC INNER JOIN COBRANZAS CB ON CFC.CODCOBRANZA = CB.CODCOBRANZA " & _
                              "AND CFC.MON_CODMONEDA = CB.MON_CODMONEDA " & _
                              "AND CFC.CODFORCOBRO = CB.CODFORCOBRO " & _
                              "WHERE CFC.CODINGRESO IS NULL " & _
                              "AND CB.CODCOBRADOR = @codCobrador" & i & " " & _
-                             "AND CB.MON_CODMONEDA = @codMoneda" & i & " " & _
+                             "AND CB.CODMONEDA = @codMoneda" & i & " " & _
                              "AND CB.CODFORCOBRO = @codForCobro" & i & " " & _
                              "AND CB.FECHAPROCESO = CAST(@fechaIngreso AS DATETIME)" & _
-                             "GROUP BY CB.CODCOBRANZA, CB.CODMONEDA, CB.CODFORCOBRO"
+                             "GROUP BY CB.CODCOBRANZA, CB.MON_CODMONEDA, CB.CODFORCOBRO"
                     Try
                         cmd.CommandText = sql1
                         dr = cmd.ExecuteReader
+                        ' With no pending collections left for the row, only its own INSERT is
+                        ' dropped; the statements of the rows before it stay in the batch.
                         If Not dr.HasRows Then
-                            sql = ""
+                            sql = sql.Remove(inicioFila)
                         End If
                         Do While dr.Read()
                             ' Setting CODINGRESO removes these collections from the pending list
                             ' returned by RecorrerCobranzas.
                             sql = sql & _
                             "UPDATE CAJAFACTURASCREDITO SET CODINGRESO = " & codIngreso & _
-                            " WHERE CODCOBRANZA = " & dr("CODCOBRANZA") & " AND MON_CODMONEDA = " & dr("CODMONEDA") & _
+                            " WHERE CODCOBRANZA = " & dr("CODCOBRANZA") & " AND MON_CODMONEDA = " & dr("MON_CODMONEDA") & _
                             " AND CODFORCOBRO = " & dr("CODFORCOBRO") & " "
                         Loop
                     Catch ex As Exception
-                        MsgBox(ex.ToString)
+                        ' A failed lookup ends the whole confirmation: the outer handler shows it,
+                        ' rolls back and returns False.
+                        Throw
                     Finally
                         ' The reader is closed in every case, so the command and connection are
                         ' free for the next group's query and for the final batch.

@@ -67,6 +67,41 @@ Friend Module Datos
             .Count(Function(f) f(2).EndsWith(puerto) AndAlso f(3) = "01")
     End Function
 
+    ' Another till mid-save: sql (with @p0, @p1...) runs in a transaction of its own, committed a second after accion
+    ' has started here; a job that reads its next code inside its own transaction waits for that commit.
+    Friend Sub MientrasOtraCajaGuarda(ByVal accion As Action, ByVal sql As String, ByVal ParamArray valores() As Object)
+        Dim ser As New BD.ABD
+        Dim cnn As SqlClient.SqlConnection = ser.Abrir()
+        Dim tr As SqlClient.SqlTransaction = cnn.BeginTransaction()
+        Dim cmd As New SqlClient.SqlCommand(sql, cnn, tr)
+        For i As Integer = 0 To valores.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, valores(i))
+        Next
+        cmd.ExecuteNonQuery()
+        Dim hilo As New Threading.Thread(Sub()
+                                             Threading.Thread.Sleep(1000)
+                                             tr.Commit()
+                                         End Sub)
+        hilo.Start()
+        Try
+            accion()
+        Finally
+            hilo.Join()
+            ser.Cerrar(cnn)
+        End Try
+    End Sub
+
+    ' Runs accion under the named culture and gives the test back its own (the users' es-PY).
+    Friend Sub EnCultura(ByVal nombre As String, ByVal accion As Action)
+        Dim antes As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(nombre)
+        Try
+            accion()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = antes
+        End Try
+    End Sub
+
     ' The next free code of a table, so every test makes rows of its own.
     Friend Function Nuevo(ByVal tabla As String, ByVal campo As String) As Long
         Return CLng(Ejecutar("SELECT ISNULL(MAX(" & campo & "), 0) + 1 FROM " & tabla))
