@@ -151,6 +151,7 @@ public sealed class Runner
     void Assign(string name, string op, List<Tok> expr)
     {
         var v = Target(name);
+        Lock(expr, true);                                   // SET @v = (SELECT ... FROM T WITH (UPDLOCK, ...))
         var q = new List<Tok> { new Tok(K.Word, "SELECT") };
         q.AddRange(Cast(Compound(name, op, expr), v.PgType));
         v.Value = Guard(() => Scalar(Rewriter.ToPg(q, VarText)));
@@ -213,9 +214,7 @@ public sealed class Runner
 
     void Sql(List<Tok> toks)
     {
-        foreach (var table in Hints(toks, toks[0].U is "SELECT" or "INSERT" or "UPDATE" or "DELETE"))
-            if (session.InTransaction)
-                Guard(() => { NonQuery(Rewriter.ToPg(new List<Tok> { new(K.Word, "LOCK"), new(K.Word, "TABLE"), table, new(K.Raw, "IN SHARE ROW EXCLUSIVE MODE") }, VarText)); return 0; });
+        Lock(toks, toks[0].U is "SELECT" or "INSERT" or "UPDATE" or "DELETE");
         var sql = Rewriter.ToPg(toks, VarText);
         var first = toks[0].U;
         if (first == "WITH") first = toks.FirstOrDefault(t => t.Kind == K.Word && t.U is "SELECT" or "INSERT" or "UPDATE" or "DELETE")?.U ?? first;
@@ -230,6 +229,14 @@ public sealed class Runner
         rowCount = n;
         if (rs != null) sink.Rows(rs);
         else sink.Done(first is "INSERT" or "UPDATE" or "DELETE" ? n : null);
+    }
+
+    /// <summary>Drops the table hints of toks (see Hints) and, inside a transaction, locks the tables they lock.</summary>
+    void Lock(List<Tok> toks, bool dml)
+    {
+        foreach (var table in Hints(toks, dml))
+            if (session.InTransaction)
+                Guard(() => { NonQuery(Rewriter.ToPg(new List<Tok> { new(K.Word, "LOCK"), new(K.Word, "TABLE"), table, new(K.Raw, "IN SHARE ROW EXCLUSIVE MODE") }, VarText)); return 0; });
     }
 
     /// <summary>Table hints: WITH (...) after a table of a SELECT/INSERT/UPDATE/DELETE is dropped; the tables
