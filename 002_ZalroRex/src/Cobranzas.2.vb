@@ -30,12 +30,8 @@ Partial Public Class Cobranzas
         ' command's Transaction property is set.
         comando.Transaction = tr
 
-        ' The new receipt number is the current maximum plus one. A result of 0 is turned into 1
-        ' because 0 is what this function returns on failure.
-        Dim NroCobro As Long = sentfuncion.Maximo("CODCOBRANZA", "COBRANZAS") + 1
-        If NroCobro = 0 Then
-            NroCobro = 1
-        End If
+        ' The new receipt number is the current maximum plus one, read at the start of the Try below.
+        Dim NroCobro As Long
         Dim CodCobranza As Long
         Dim x As Integer
         Dim codmoneda As Long
@@ -71,6 +67,14 @@ Partial Public Class Cobranzas
         Dim CotizacionMR1 As String
         Dim CotizacionMR2 As String
         Try
+            ' Read inside the transaction, locking COBRANZAS until the commit, so a receipt saved at
+            ' the same time waits and takes the following number. A result of 0 is turned into 1
+            ' because 0 is what this function returns on failure.
+            comando.CommandText = "SELECT ISNULL(MAX(CODCOBRANZA), 0) + 1 FROM COBRANZAS WITH (UPDLOCK, HOLDLOCK)"
+            NroCobro = comando.ExecuteScalar()
+            If NroCobro = 0 Then
+                NroCobro = 1
+            End If
 
             'inserta formas de cobro
 
@@ -256,12 +260,11 @@ Partial Public Class Cobranzas
 
                                     Dim canimp1 As String
                                     Dim canimp2 As String
-                                    ' Converting a Decimal to String uses the current culture. The
-                                    ' two replacements assume that culture writes a "," decimal
-                                    ' mark, so 60,5 becomes "60.5". Under a culture with a "."
-                                    ' decimal mark the point would be stripped.
-                                    canimp1 = canimporM1
-                                    canimp2 = canimporM
+                                    ' The Decimal is written in es-PY (formato), with a "," decimal
+                                    ' mark and no grouping, whatever the current culture; the two
+                                    ' replacements then turn 60,5 into "60.5".
+                                    canimp1 = canimporM1.ToString(formato)
+                                    canimp2 = canimporM.ToString(formato)
                                     canimp1 = canimp1.Replace(".", "")
                                     canimp1 = canimp1.Replace(",", ".")
                                     canimp2 = canimp2.Replace(".", "")

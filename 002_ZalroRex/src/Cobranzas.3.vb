@@ -20,16 +20,12 @@ Partial Public Class Cobranzas
             If DetFactura.Rows.Count > 0 Then
                 ' recorremos cada fila
                 For i = 0 To DetFactura.Rows.Count - 1
-                    Dim cad_importe As String
                     Importe = DetFactura.Rows(i).Item("Importe")
-                    cad_importe = Importe
-                    ' The amount is built into the SQL text, so the comma decimal separator is
-                    ' turned into a dot. For example, "1234,50" becomes "1234.50".
-                    cad_importe = cad_importe.Replace(".", "")
-                    cad_importe = cad_importe.Replace(",", ".")  'cambiamos las comas por punto
                     ' The same command is reused for every row, so the parameters from the
-                    ' previous row are cleared first.
+                    ' previous row are cleared first. The amount goes as a parameter, so its
+                    ' decimals do not depend on the culture.
                     cmd.Parameters.Clear()
+                    cmd.Parameters.AddWithValue("@IMPORTE", Importe)
                     cmd.Parameters.AddWithValue("@CODVENTA", DetFactura.Rows(i).Item("Codventa"))
                     cmd.Parameters.AddWithValue("@CODPAGARE", DetFactura.Rows(i).Item("CodPagare"))
                     cmd.Parameters.AddWithValue("@CUOTA", DetFactura.Rows(i).Item("Cuota"))
@@ -38,7 +34,7 @@ Partial Public Class Cobranzas
                     ' get the amount back.
                     If DetFactura.Rows.Item(i).Item("CodPagare") = 0 Then
 
-                        sql = "UPDATE FACTURACOBRAR SET SALDOCUOTA = SALDOCUOTA+ " & cad_importe & _
+                        sql = "UPDATE FACTURACOBRAR SET SALDOCUOTA = SALDOCUOTA+ @IMPORTE" & _
                      " WHERE CODVENTA = @CODVENTA AND CODNUMEROCUOTA = @CUOTA"
                         cmd.CommandText = sql
                         cmd.ExecuteNonQuery()
@@ -47,14 +43,14 @@ Partial Public Class Cobranzas
 
 
                         sql = ""
-                        sql = "UPDATE PAGARECUOTAS SET SALDO = SALDO+ " & cad_importe & _
+                        sql = "UPDATE PAGARECUOTAS SET SALDO = SALDO+ @IMPORTE" & _
                     " WHERE CODPAGARE = @CODPAGARE" & _
                     " AND NUMEROCUOTA = @CUOTA"
                         cmd.CommandText = sql
                         cmd.ExecuteNonQuery()
 
                         sql = ""
-                        sql = "UPDATE PAGARE SET SALDOPAGARE = SALDOPAGARE+ " & cad_importe & _
+                        sql = "UPDATE PAGARE SET SALDOPAGARE = SALDOPAGARE+ @IMPORTE" & _
                           " WHERE CODPAGARE = @CODPAGARE"
                         cmd.CommandText = sql
                         cmd.ExecuteNonQuery()
@@ -88,6 +84,12 @@ Partial Public Class Cobranzas
             cmd.ExecuteNonQuery()
             sql = ""
             sql = "DELETE FROM FACTURAAFECTADA2 WHERE CODCOBRANZA = @CODCOBRANZA"
+            cmd.CommandText = sql
+            cmd.ExecuteNonQuery()
+            ' The receipt's applications go with the allocations they point to, so none is left on an
+            ' allocation code that a later receipt takes.
+            sql = ""
+            sql = "DELETE FROM APLICACIONRECIBO WHERE CODCOBRANZA = @CODCOBRANZA"
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 

@@ -38,13 +38,16 @@ Partial Public Class Cobranzas
         cmd.Transaction = trans
         ' One application number is computed once and shared by every APLICACIONRECIBO row written
         ' in this call. It groups them as a single application.
-        Dim CodAplicacion As Long = sentfuncion.Maximo("CODAPLICACION", "APLICACIONRECIBO") + 1
-
-        If CodAplicacion = 0 Then
-            CodAplicacion = 1
-        End If
+        Dim CodAplicacion As Long
         
         Try
+            ' Read inside the transaction, locking APLICACIONRECIBO until the commit, so an application
+            ' saved at the same time waits and takes the following number.
+            cmd.CommandText = "SELECT ISNULL(MAX(CODAPLICACION), 0) + 1 FROM APLICACIONRECIBO WITH (UPDLOCK, HOLDLOCK)"
+            CodAplicacion = cmd.ExecuteScalar()
+            If CodAplicacion = 0 Then
+                CodAplicacion = 1
+            End If
 
             Dim Constraint As Integer
             Dim defCodMonedaFactura As Long
@@ -197,13 +200,13 @@ Partial Public Class Cobranzas
                                         End If
                                     End If
 
-                                    Dim strImportefCobrar As String = CStr(ImporteOriginal)
-                                    Dim strImporteMon As String = CStr(ImporteMoneda)
-                                    Dim strImpMonPaux As String = CStr(ImpMonPaux)
-                                    ' CStr formats in the current culture and writes no group
-                                    ' separators. Under a culture whose decimal mark is a comma,
-                                    ' 1234,5 becomes 1234.5, which is the form SQL Server reads.
-                                    ' That culture is a precondition for these literals.
+                                    Dim strImportefCobrar As String = ImporteOriginal.ToString(formato)
+                                    Dim strImporteMon As String = ImporteMoneda.ToString(formato)
+                                    Dim strImpMonPaux As String = ImpMonPaux.ToString(formato)
+                                    ' The amounts are written in es-PY (formato), with a comma
+                                    ' decimal mark and no group separators, whatever the current
+                                    ' culture; 1234,5 then becomes 1234.5, which is the form SQL
+                                    ' Server reads.
                                     strImportefCobrar = strImportefCobrar.Replace(".", "")
                                     strImportefCobrar = strImportefCobrar.Replace(",", ".")
                                     strImporteMon = strImporteMon.Replace(".", "")

@@ -268,8 +268,8 @@ Partial Public Class Cobranzas
         cmd.Parameters.Add(New SqlParameter("@CODEMPRESA", CodEmpresa))
         cmd.Parameters.Add(New SqlParameter("@CODCOBRANZA", CodCobranza))
         ' The reader is returned open. The caller must read it and close it, and the connection
-        ' stays open until then.
-        dr = cmd.ExecuteReader
+        ' stays open until then; closing the reader closes it.
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return (dr)
     End Function
 #End Region

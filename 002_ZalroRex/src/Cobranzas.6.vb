@@ -60,8 +60,8 @@ Partial Public Class Cobranzas
         cmd.Parameters.AddWithValue("@PEMPRE", CodEmpresa)
         cmd.Parameters.AddWithValue("@PCODCOBRANZA", CodCobranza)
         ' The reader is returned while cnn is still open, since it reads from that connection.
-        ' Nothing in this method closes it.
-        dr = cmd.ExecuteReader
+        ' Closing the reader closes it.
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
 
     End Function
@@ -117,7 +117,7 @@ Partial Public Class Cobranzas
         cmd = New SqlCommand(sql, cnn)
         cmd.Parameters.AddWithValue("@PEMPRE", CodEmpresa)
         cmd.Parameters.AddWithValue("@PCODCOBRANZA", CodCobranza)
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
 
     End Function
@@ -166,7 +166,7 @@ Partial Public Class Cobranzas
         cmd = New SqlCommand(sql, cnn)
         cmd.Parameters.AddWithValue("@PEMPRE", CodEmpresa)
         cmd.Parameters.AddWithValue("@PCODCOBRANZA", CodCobranza)
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
 
     End Function
@@ -216,7 +216,7 @@ Partial Public Class Cobranzas
         cmd = New SqlCommand(sql, cnn)
         cmd.Parameters.AddWithValue("@PEMPRE", CodEmpresa)
         cmd.Parameters.AddWithValue("@PCODCOBRANZA", CodCobranza)
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
 
     End Function

@@ -140,7 +140,7 @@ Partial Public Class Cobranzas
             "ORDER BY FECHA"
 
         cmd = New SqlCommand(sql, cnn)
-        dr = cmd.ExecuteReader
+        dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return dr
     End Function
 

@@ -16,13 +16,6 @@ Partial Public Class Cobranzas
         cms.Connection = cnn
         cms.Transaction = trn
 
-        sql = "UPDATE NUMERORECIBO SET ULTIMO = @ULTIMO WHERE CODCOMPROBANTE = " & CodComprobante & " AND CODCOBRADOR = " & CodCobrador & " AND CODEMPRESA = " & CodEmpresa & ""
-        cms.CommandText = sql
-        cms.Parameters.Clear()
-        cms.Parameters.Add(New SqlParameter("@ULTIMO", NumComprobante))
-        cms.ExecuteNonQuery()
-        cms.Parameters.Clear()
-
         Dim codMonedaVenta As Long
         Dim codigo As Long = 0
         Dim codMonedaCobranza As Integer
@@ -40,6 +33,12 @@ Partial Public Class Cobranzas
         Dim codDesglose As Long
         Dim cuotaCompleta As Integer
         Try
+            sql = "UPDATE NUMERORECIBO SET ULTIMO = @ULTIMO WHERE CODCOMPROBANTE = " & CodComprobante & " AND CODCOBRADOR = " & CodCobrador & " AND CODEMPRESA = " & CodEmpresa & ""
+            cms.CommandText = sql
+            cms.Parameters.Clear()
+            cms.Parameters.Add(New SqlParameter("@ULTIMO", NumComprobante))
+            cms.ExecuteNonQuery()
+            cms.Parameters.Clear()
             Dim vuelto1 As Decimal
             Dim importeCobro As String
             total = ImporteRecibo
@@ -96,14 +95,14 @@ Partial Public Class Cobranzas
                         "SET @CODIGO = " & codigo & " " & vbCrLf & _
                         "IF @CODIGO = 0 " & vbCrLf & _
                         "   BEGIN " & vbCrLf & _
-                        "       SET @CODIGO = (SELECT ISNULL(MAX(CODCOBRANZA), 0) + 1 FROM COBRANZAS) " & vbCrLf & _
+                        "       SET @CODIGO = (SELECT ISNULL(MAX(CODCOBRANZA), 0) + 1 FROM COBRANZAS WITH (UPDLOCK, HOLDLOCK)) " & vbCrLf & _
                         "   END " & vbCrLf & _
                         "INSERT INTO COBRANZAS(CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO, CODCOMPROBANTE, NUMCOMPROBANTE, TIPCOBRO, IMPORTECOBRO, SALDOCOBRO," & _
                         "FECHACOBRO, TOTALDESCUENTO, COTIZACION1, COTIZACION2, COTIZACION1MR, COTIZACION2MR, CODCLIENTE, CODCOBRADOR, MONEDARECIBO, CODUSUARIO, " & _
                         "CODEMPRESA, CODSUCURSAL, CODMONEDA, FECGRA, VUELTOMR, FECHAPROCESO, IMPORTERECIBO, SALDORECIBO)" & _
                         "VALUES(@CODIGO, " & detFormaCobro.Rows(i).Item("CODMONEDA") & "," & detFormaCobro.Rows(i).Item("CODTIPOCOBRO") & ", " & _
                         " " & CodComprobante & ", @NUMCOMPROBANTE, @TIPCOBRO, @IMPORTEFP, @IMPORTEFP, @FECHACOBRO, " & _
-                        " " & TotalDescuento & ", @COTIZACION1, @COTIZACION2, @COTIZACION1MR , @COTIZACION2MR ,  " & CodCliente & ", " & CodCobrador & ", " & CodMonedaCobro & ", " & CodUsuario & ", " & CodEmpresa & ", " & CodSucursal & ",  " & detFormaCobro.Rows(i).Item("CODMONEDA") & ", GETDATE(), " & Vuelto & ", @FECHAPROCESO, @IMPORTERECIBO, @SALDORECIBO) " & vbCrLf & _
+                        " @TOTALDESCUENTO, @COTIZACION1, @COTIZACION2, @COTIZACION1MR , @COTIZACION2MR ,  " & CodCliente & ", " & CodCobrador & ", " & CodMonedaCobro & ", " & CodUsuario & ", " & CodEmpresa & ", " & CodSucursal & ",  " & detFormaCobro.Rows(i).Item("CODMONEDA") & ", GETDATE(), @VUELTO, @FECHAPROCESO, @IMPORTERECIBO, @SALDORECIBO) " & vbCrLf & _
                         " SELECT @CODIGO AS CODIGO "
 
                         cms.CommandText = sql
@@ -119,6 +118,8 @@ Partial Public Class Cobranzas
                         cms.Parameters.Add(New SqlParameter("@FECHAPROCESO", FechaProceso))
                         cms.Parameters.Add(New SqlParameter("@IMPORTERECIBO", ImporteRecibo))
                         cms.Parameters.Add(New SqlParameter("@SALDORECIBO", importeCobro))
+                        cms.Parameters.Add(New SqlParameter("@TOTALDESCUENTO", TotalDescuento))
+                        cms.Parameters.Add(New SqlParameter("@VUELTO", Vuelto))
                         dr = cms.ExecuteReader
                         If dr.HasRows Then
                             dr.Read()
@@ -247,8 +248,10 @@ Partial Public Class Cobranzas
                                 ImporteSP = DetFactura.Rows(j).Item("CodMoneda")
                                 ImporteP = FaltanteMRPrincipal
                                 ImporteMR = ImportePagado
-                                ImporteMP = FaltanteMRPrincipal
-                                ImportePR = ImportePagado
+                                ' Written in es-PY (formato) whatever the current culture, then
+                                ' turned into the form SQL Server reads: 1234,5 becomes 1234.5.
+                                ImporteMP = FaltanteMRPrincipal.ToString(formato)
+                                ImportePR = ImportePagado.ToString(formato)
                                 ImporteMP = ImporteMP.Replace(".", "")
                                 ImporteMP = ImporteMP.Replace(",", ".")
                                 ImportePR = ImportePR.Replace(".", "")

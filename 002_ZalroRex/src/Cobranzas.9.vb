@@ -22,11 +22,8 @@ Partial Public Class Cobranzas
         com.Transaction = tran
         com.Parameters.AddWithValue("@FechaCobro", If(FechaCobro, ""))
         Dim Resultado As Boolean
-        ' A result of 0 after adding one is replaced with 1, so the application code is never 0.
-        Dim CodAplicacion As Long = sentfuncion.Maximo("CODAPLICACION", "APLICACIONRECIBO") + 1
-        If CodAplicacion = 0 Then
-            CodAplicacion = 1
-        End If
+        ' The application code is read at the start of the Try below.
+        Dim CodAplicacion As Long
         Dim Cotizacion1hoy As String
         Dim Cotizacion2hoy As String
         Dim Cotizacion1recibohoy As String
@@ -53,6 +50,14 @@ Partial Public Class Cobranzas
 
         Dim Recibo As Decimal
         Try
+            ' Read inside the transaction, locking APLICACIONRECIBO until the commit, so an application
+            ' saved at the same time waits and takes the following number. A result of 0 after
+            ' adding one is replaced with 1, so the application code is never 0.
+            com.CommandText = "SELECT ISNULL(MAX(CODAPLICACION), 0) + 1 FROM APLICACIONRECIBO WITH (UPDLOCK, HOLDLOCK)"
+            CodAplicacion = com.ExecuteScalar()
+            If CodAplicacion = 0 Then
+                CodAplicacion = 1
+            End If
             Dim Cotizacion1rec As String
             Dim Cotizacion2rec As String
 
@@ -86,6 +91,9 @@ Partial Public Class Cobranzas
             Dim CotizacionVenta As Decimal
             Dim cantidaddecimalmonedaprincipal As Integer
             Dim ImporteCobrar As Decimal
+            ' What earlier payment forms of the first pass already took of each instalment, in its
+            ' currency, so a later form only takes what is left of it.
+            Dim aplicado(DetFactura.Rows.Count - 1) As Decimal
             If detFormaCobro.Rows.Count > 0 Then
                 For Lc = 0 To detFormaCobro.Rows.Count - 1
                     Monto = detFormaCobro.Rows(Lc).Item("importe")
@@ -136,7 +144,7 @@ Partial Public Class Cobranzas
                                 dfila2 = 0
                                 codpagos = DetFactura.Rows(df).Item("CODMONEDA")
                                 cotdia = DetFactura.Rows(df).Item("COTIZACIONDEBITO")
-                                imp = DetFactura.Rows(df).Item("Importe")
+                                imp = DetFactura.Rows(df).Item("Importe") - aplicado(df)
                                 SaldoCobroobservacion = DetFactura.Rows(df).Item("SALDOMONEDAPRINCIPAL")
                                 Cuota = DetFactura.Rows(df).Item("CUOTA")
                                 Cotizacion = DetFactura.Rows(df).Item("CotizacionDia")
@@ -175,14 +183,13 @@ Partial Public Class Cobranzas
                                             imp1 = imp
                                         End If
                                     End If
-                                    cadena = imp1
-                                    cadena2 = imptot
-                                    cadena3 = impn
-                                    ' Decimal-to-text uses the current culture and is then cleaned
-                                    ' like the input strings, so this holds only where the culture
-                                    ' writes a comma as decimal separator: 1234,5 becomes 1234.5.
-                                    ' Under a dot-decimal culture the dot would be stripped and
-                                    ' 1234.5 would become 12345.
+                                    aplicado(df) = aplicado(df) + imp1
+                                    cadena = imp1.ToString(formato)
+                                    cadena2 = imptot.ToString(formato)
+                                    cadena3 = impn.ToString(formato)
+                                    ' Decimal-to-text is written in es-PY (formato), whatever the
+                                    ' current culture, and is then cleaned like the input strings:
+                                    ' 1234,5 becomes 1234.5.
                                     cadena = cadena.Replace(".", "")
                                     cadena = cadena.Replace(",", ".")
                                     cadena2 = cadena2.Replace(".", "")
@@ -258,8 +265,8 @@ Partial Public Class Cobranzas
                             AsignarParametro(com, "@Cotizacion2hoy", If(Cotizacion2hoy, ""))
                             AsignarParametro(com, "@Cotizacion1recibohoy", If(Cotizacion1recibohoy, ""))
                             AsignarParametro(com, "@Cotizacion2recibohoy", If(Cotizacion2recibohoy, ""))
-                            cadena = impMúltiple
-                            cadena2 = impn
+                            cadena = impMúltiple.ToString(formato)
+                            cadena2 = impn.ToString(formato)
                             cadena = cadena.Replace(".", "")
                             cadena = cadena.Replace(",", ".")
                             cadena2 = cadena2.Replace(".", "")

@@ -14,9 +14,10 @@ Partial Public Class Cobranzas
     Dim ser As New BD.ABD
     Dim strFecha As String
     ''' <summary>
-    ''' True lets this machine's regional settings override the es-PY date and number formats.
+    ''' The es-PY number format (decimal comma, no grouping when written plainly), kept apart from
+    ''' this machine's regional settings.
     ''' </summary>
-    Dim formato As New System.Globalization.CultureInfo("es-PY", True)
+    Dim formato As New System.Globalization.CultureInfo("es-PY", False)
     Dim fecha As DateTime
     Dim b As DateTime
     Dim dtBilletes As New DataTable("BILLETES")

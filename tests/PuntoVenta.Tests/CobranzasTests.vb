@@ -157,6 +157,53 @@ Public Class CobranzasTests
         Assert.Equal(100000D, CDec(leidos.Rows(0)("IMPORTE")))
     End Sub
 
+    <Fact>
+    Public Sub Insertar_Recibo_ConDescuentoYVueltoConDecimales()
+        Dim cod As Long = cob.Insertar_Recibo(emp.Usuario, emp.Sucursal, emp.Codigo, recibo, "0000011", "0", Fecha, 1.5D, emp.Moneda, "1", "1", cliente, emp.Cobrador,
+                                              Formas("10.000"), Cuotas(), Vacia(), Vacia(), Vacia(), Vacia(), 0, 2.5D, Fecha, "10.000", Billetes())
+        Assert.Equal(1, CInt(Ejecutar("SELECT COUNT(*) FROM COBRANZAS WHERE CODCOBRANZA = @p0 AND TOTALDESCUENTO = 1.5 AND VUELTOMR = 2.5", cod)))
+    End Sub
+
+    ' Another till saves a receipt or an application meanwhile: each job waits for it and takes the following number.
+    <Fact>
+    Public Sub ConOtraCajaGuardando_ReciboYAplicacionTomanElNumeroSiguiente()
+        Dim otro As Long = Nuevo("COBRANZAS", "CODCOBRANZA")
+        Dim cobranza As String = "INSERT INTO COBRANZAS (CODCOBRANZA, MON_CODMONEDA, CODFORCOBRO) VALUES (@p0, @p1, @p2)"
+        Dim cod As Long
+        MientrasOtraCajaGuarda(Sub() cod = Cobrar(Formas("10.000"), Cuotas()), cobranza, otro, emp.Moneda, forma)
+        Assert.Equal(otro + 1, cod)
+        MientrasOtraCajaGuarda(Sub() cod = CobrarRecibo("0000012", "10.000", Formas("10.000"), Cuotas(), Billetes()), cobranza, otro + 2, emp.Moneda, forma)
+        Assert.Equal(otro + 3, cod)
+        Dim venta As Long = NuevaVenta(10000D, 10000D)
+        Dim otra As Long = Nuevo("APLICACIONRECIBO", "CODAPLICACION")
+        Dim aplicacion As String = "INSERT INTO APLICACIONRECIBO (CODAPLICACION, CODCOBRANZA) VALUES (@p0, 0)"
+        MientrasOtraCajaGuarda(Sub() Assert.True(cob.Modificar(cod, emp.Usuario, emp.Sucursal, emp.Codigo, recibo, "0000012", "0", Fecha, 0D, emp.Moneda, "1", "1", cliente, emp.Cobrador,
+                                                               Formas("10.000"), Cuotas(New Object() {venta, 0, 1, 10000D, 0D}), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0D)), aplicacion, otra)
+        MientrasOtraCajaGuarda(Sub() Assert.True(cob.Modificar_Recibo(cod, emp.Usuario, emp.Sucursal, emp.Codigo, recibo, "0000012", "0", Fecha, 0D, emp.Moneda, "1", "1", cliente, emp.Cobrador,
+                                                                      Formas("10.000"), Cuotas(New Object() {venta, 0, 2, 10000D, 10000D}), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0D)), aplicacion, otra + 2)
+        Assert.Equal({otra + 1, otra + 3}, Tabla(cob.ReciboAplicado_Facturas(cod, emp.Codigo)).Rows.Cast(Of DataRow).Select(Function(r) CLng(r("CODAPLICADA"))).OrderBy(Function(c) c).ToArray())
+    End Sub
+
+    ' Under a culture with a decimal point (the users' es-PY writes a comma) the amounts keep their decimals.
+    <Fact>
+    Public Sub EnOtraCultura_LosImportesConDecimalesNoCambian()
+        Dim venta As Long = NuevaVenta(100.5D, 100.5D, 100.5D, 100.5D, 100.5D)
+        Dim cuota = Function(n As Integer) Tabla("Codventa,CodPagare,Cuota,CODMONEDA,COTIZACIONDEBITO,Importe,SALDOMONEDAPRINCIPAL,CotizacionDia,CantidadDecimales,impRecibo",
+                                                 New Object() {venta, 0L, n, emp.Moneda, 1D, 100.5D, 100.5D, 1D, 2, 100.5D})
+        Dim cod As Long = CobrarRecibo("0000013", "150", Formas("150"), Cuotas(), Billetes())
+        Ejecutar("UPDATE FACTURACOBRAR SET SALDOCUOTA = 0 WHERE CODVENTA = @p0 AND CODNUMEROCUOTA = 5", venta)
+        EnCultura("en-US", Sub()
+                               Assert.True(Cobrar(Formas("150"), cuota(1)) > 0)
+                               Assert.True(CobrarRecibo("0000014", "150", Formas("150"), cuota(2), Billetes()) > 0)
+                               Assert.True(cob.Modificar(cod, emp.Usuario, emp.Sucursal, emp.Codigo, recibo, "0000013", "0", Fecha, 0D, emp.Moneda, "1", "1", cliente, emp.Cobrador,
+                                                         Formas("150"), cuota(3), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0D))
+                               Assert.True(cob.Modificar_Recibo(cod, emp.Usuario, emp.Sucursal, emp.Codigo, recibo, "0000013", "0", Fecha, 0D, emp.Moneda, "1", "1", cliente, emp.Cobrador,
+                                                                Formas("150"), cuota(4), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0D))
+                               Assert.True(cob.Eliminar(CStr(cod), Tabla("Codventa,CodPagare,Cuota,Importe", New Object() {venta, 0L, 5, 100.5D})))
+                           End Sub)
+        Assert.Equal({0D, 0D, 0D, 0D, 100.5D}, Enumerable.Range(1, 5).Select(Function(n) SaldoCuota(venta, n)).ToArray())
+    End Sub
+
     ' Guaranies over a dollar instalment: the money goes to the instalment's currency at its rate.
     <Fact>
     Public Sub Insertar_EnGuaraniesSobreUnaCuotaEnDolares_ConvierteAlCambio()
@@ -235,6 +282,17 @@ Public Class CobranzasTests
         Assert.Equal(0, Cuenta("FACTURAAFECTADA", cod))
     End Sub
 
+    ' Two payment forms over one instalment: the second one only pays what the first one left of it.
+    <Fact>
+    Public Sub Modificar_Recibo_ConDosFormas_NoVuelveAAplicarLoQueCubrioLaPrimera()
+        Dim cod As Long = CobrarRecibo("0000031", "150.000", Formas("150.000"), Cuotas(), Billetes())
+        Dim venta As Long = NuevaVenta(100000D)
+        Assert.True(cob.Modificar_Recibo(cod, emp.Usuario, emp.Sucursal, emp.Codigo, recibo, "0000031", "0", Fecha, 0D, emp.Moneda, "1", "1", cliente, emp.Cobrador,
+                                         Formas("60.000", "90.000"), Cuotas(New Object() {venta, 0, 1, 100000D, 100000D}), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0D))
+        Assert.Equal(50000D, CDec(Ejecutar("SELECT SALDOCOBRO FROM COBRANZAS WHERE CODCOBRANZA = @p0", cod)))
+        Assert.Equal(0D, SaldoCuota(venta, 1))
+    End Sub
+
     ' ---- J3 delete a receipt, J5 cancel a sale
 
     <Fact>
@@ -256,6 +314,17 @@ Public Class CobranzasTests
             Assert.Equal(0, Cuenta(tabla, cod))
         Next
         Assert.Equal(0, CInt(Ejecutar("SELECT COUNT(*) FROM MOVISUELDO WHERE CODMOVI = @p0", movi)))
+    End Sub
+
+    ' An applied receipt is deleted: its applications go with it, so none is left on a code that a later one takes.
+    <Fact>
+    Public Sub Eliminar_UnReciboAplicado_BorraSusAplicaciones()
+        Dim venta As Long = NuevaVenta(100000D)
+        Dim cod As Long = CobrarRecibo("0000041", "100.000", Formas("100.000"), Cuotas(), Billetes())
+        Assert.True(cob.Modificar_Recibo(cod, emp.Usuario, emp.Sucursal, emp.Codigo, recibo, "0000041", "0", Fecha, 0D, emp.Moneda, "1", "1", cliente, emp.Cobrador,
+                                         Formas("100.000"), Cuotas(New Object() {venta, 0, 1, 100000D, 100000D}), Vacia(), Vacia(), Vacia(), Vacia(), 0, 0D))
+        Assert.True(cob.Eliminar(CStr(cod), Tabla("Codventa,CodPagare,Cuota,Importe", New Object() {venta, 0L, 1, 100000D})))
+        Assert.Equal(0, Cuenta("APLICACIONRECIBO", cod))
     End Sub
 
     <Fact>
@@ -311,6 +380,19 @@ Public Class CobranzasTests
         Assert.Equal("VISA", cob.DsCargarTarjeta(cod, emp.Moneda, forma, emp.Codigo).Tables(0).Rows(0)("DESTARJETA"))
         Assert.Equal("FACTURA CREDITO", cob.DsCargarNCredito(cod, emp.Moneda, forma, emp.Codigo).Tables(0).Rows(0)("DESCOMPROBANTE"))
         Assert.Equal("CANJE", cob.DsCargarDefinido(cod, emp.Moneda, forma, emp.Codigo).Tables(0).Rows(0)("DESDEFINIDO"))
+    End Sub
+
+    <Fact>
+    Public Sub LecturasDelRecibo_CierranSuConexionConElLector()
+        Dim cod As Long = Cobrar(Formas("10.000"), Cuotas())
+        Assert.InRange(ConexionesDejadas(Sub()
+                                             Tabla(cob.Cobranzas_FormaCobro(cod, emp.Codigo))
+                                             Tabla(cob.Cobranzas_FacturaAfectada(cod, emp.Codigo))
+                                             Tabla(cob.Cobranzas_PagareAfectado(cod, emp.Codigo))
+                                             Tabla(cob.ReciboAplicado_Facturas(cod, emp.Codigo))
+                                             Tabla(cob.ReciboAplicado_Pagare(cod, emp.Codigo))
+                                             Tabla(cob.Debitos_Cliente(cliente, emp.Codigo, emp.Moneda))
+                                         End Sub), 0, 2)
     End Sub
 
     ' ---- J8 withholdings
