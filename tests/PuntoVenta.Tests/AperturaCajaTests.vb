@@ -153,8 +153,8 @@ Public Class AperturaCajaTests
     Public Sub RealizarApertura_DosCajasALaVez_CadaAperturaConSuNumero()
         Dim caja As Long = NuevaCaja(emp, "A6")
         Dim otra As Long = CLng(Ejecutar("SELECT ULTIMO FROM DETPC WHERE CODEMPRESA = @p0", emp.Codigo)) + 1
-        Assert.True(AlMismoTiempo(Function() apertura.RealizarApertura(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "8/11/2026", Saldos(emp, efectivo, "100"), emp.Sucursal, turno), _
-            "UPDATE DETPC SET ULTIMO = @p0 WHERE CODEMPRESA = @p1 INSERT INTO CAJAAPERTURA (NUMAPERTURA) VALUES (@p0)", otra, emp.Codigo))
+        MientrasOtraCajaGuarda(Sub() Assert.True(apertura.RealizarApertura(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "8/11/2026", Saldos(emp, efectivo, "100"), emp.Sucursal, turno)), _
+            "UPDATE DETPC SET ULTIMO = @p0 WHERE CODEMPRESA = @p1 INSERT INTO CAJAAPERTURA (NUMAPERTURA) VALUES (@p0)", otra, emp.Codigo)
         Assert.Equal(otra + 1, CLng(Ejecutar("SELECT NUMAPERTURA FROM CAJAAPERTURA WHERE NUMCAJA = @p0", caja)))
     End Sub
 

@@ -117,8 +117,8 @@ Public Class CierreCajaTests
     Public Sub RealizarCierre_DosCajasALaVez_CadaCierreConSuNumero()
         Dim caja As Long = NuevaCaja(emp, "C6")
         Dim otro As Long = Nuevo("CAJACIERRE", "NUMCIERRE")
-        Assert.True(AlMismoTiempo(Function() cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "27/11/2026", Saldos(emp, efectivo, "10"), emp.Sucursal, turno, 0), _
-            "INSERT INTO CAJACIERRE (NUMCIERRE) VALUES (@p0)", otro))
+        MientrasOtraCajaGuarda(Sub() Assert.True(cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "27/11/2026", Saldos(emp, efectivo, "10"), emp.Sucursal, turno, 0)), _
+            "INSERT INTO CAJACIERRE (NUMCIERRE) VALUES (@p0)", otro)
         Assert.Equal(otro + 1, CLng(Ejecutar("SELECT NUMCIERRE FROM CAJACIERRE WHERE NUMCAJA = @p0", caja)))
     End Sub
 

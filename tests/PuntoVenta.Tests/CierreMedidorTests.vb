@@ -61,8 +61,8 @@ Public Class CierreMedidorTests
     <Fact>
     Public Sub RealizarCierre_DosCajasALaVez_CadaCierreConSuNumero()
         Dim otro As Long = Nuevo("CAJACIERREMEDIDOR", "NUMCIERRE")
-        Assert.True(AlMismoTiempo(Function() cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "4/11/2026", Lecturas(emp, picoA, "10", "0"), emp.Sucursal, turno), _
-            "INSERT INTO CAJACIERREMEDIDOR (NUMCIERRE) VALUES (@p0)", otro))
+        MientrasOtraCajaGuarda(Sub() Assert.True(cierre.RealizarCierre(caja, emp.Cobrador, emp.Usuario, emp.Codigo, "4/11/2026", Lecturas(emp, picoA, "10", "0"), emp.Sucursal, turno)), _
+            "INSERT INTO CAJACIERREMEDIDOR (NUMCIERRE) VALUES (@p0)", otro)
         Assert.Equal(otro + 1, CLng(Ejecutar("SELECT NUMCIERRE FROM CAJACIERREMEDIDOR WHERE NUMCAJA = @p0", caja)))
     End Sub
 

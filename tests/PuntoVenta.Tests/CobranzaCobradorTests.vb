@@ -110,7 +110,7 @@ Public Class CobranzaCobradorTests
     <Fact>
     Public Sub InsertarCobranzasIngresos_EnOtraCultura_GuardaLosDecimales()
         Cobranzas()
-        EnCultura("en-US", Sub() TomarCobranzas(emp, "10/11/2026", caja, cobros, 1))
+        EnCultura(New Globalization.CultureInfo("en-US"), Sub() TomarCobranzas(emp, "10/11/2026", caja, cobros, 1))
         Assert.Equal(1, CInt(Ejecutar("SELECT COUNT(*) FROM CAJAINGRESOS WHERE CODEMPRESA = @p0 AND IMPORTE = 150000.5 AND COTIZACION1 = 1", emp.Codigo)))
     End Sub
 

@@ -192,7 +192,7 @@ Public Class CobranzasTests
                                                  New Object() {venta, 0L, n, emp.Moneda, 1D, 100.5D, 100.5D, 1D, 2, 100.5D})
         Dim cod As Long = CobrarRecibo("0000013", "150", Formas("150"), Cuotas(), Billetes())
         Ejecutar("UPDATE FACTURACOBRAR SET SALDOCUOTA = 0 WHERE CODVENTA = @p0 AND CODNUMEROCUOTA = 5", venta)
-        EnCultura("en-US", Sub()
+        EnCultura(New Globalization.CultureInfo("en-US"), Sub()
                                Assert.True(Cobrar(Formas("150"), cuota(1)) > 0)
                                Assert.True(CobrarRecibo("0000014", "150", Formas("150"), cuota(2), Billetes()) > 0)
                                Assert.True(cob.Modificar(cod, emp.Usuario, emp.Sucursal, emp.Codigo, recibo, "0000013", "0", Fecha, 0D, emp.Moneda, "1", "1", cliente, emp.Cobrador,

@@ -145,7 +145,7 @@ Public Class CobroFacturasTests
     <Fact>
     Public Sub Insertar_DosCajasALaVez_CadaCobroConSuCodigo()
         Dim otro As Long = Nuevo("CAJAINGRESOS", "CODINGRESO")
-        Assert.True(AlMismoTiempo(Function() Cobrar(), "INSERT INTO CAJAINGRESOS (CODINGRESO, CODEMPRESA) VALUES (@p0, @p1)", otro, emp.Codigo))
+        MientrasOtraCajaGuarda(Sub() Assert.True(Cobrar()), "INSERT INTO CAJAINGRESOS (CODINGRESO, CODEMPRESA) VALUES (@p0, @p1)", otro, emp.Codigo)
         Assert.Equal(otro + 1, Ingreso())
         Assert.Equal(2, Filas("CAJAFACTURASCOBRADAS", otro + 1))
     End Sub

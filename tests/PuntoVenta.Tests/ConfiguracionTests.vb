@@ -150,17 +150,13 @@ Public Class ConfiguracionTests
     ' On a machine with English (United States) regional settings the record is saved and stamped today.
     <Fact>
     Public Sub InsertarYModificar_ConFormatoDeFechaIngles_GuardanLaFechaDeHoy()
-        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Dim cod As Long
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
-        Try
-            cod = Insertar(Valores())
-            Assert.Equal(Today, CDate(Ejecutar("SELECT FECGRA FROM CONFIGURACION WHERE CODCONFIGURACION = @p0", cod)).Date)
-            Ejecutar("UPDATE CONFIGURACION SET FECGRA = NULL WHERE CODCONFIGURACION = @p0", cod)
-            Assert.True(Modificar(cod, Valores()))
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = cultura
-        End Try
+        EnCultura(New Globalization.CultureInfo("en-US"), Sub()
+                                                             cod = Insertar(Valores())
+                                                             Assert.Equal(Today, CDate(Ejecutar("SELECT FECGRA FROM CONFIGURACION WHERE CODCONFIGURACION = @p0", cod)).Date)
+                                                             Ejecutar("UPDATE CONFIGURACION SET FECGRA = NULL WHERE CODCONFIGURACION = @p0", cod)
+                                                             Assert.True(Modificar(cod, Valores()))
+                                                         End Sub)
         Assert.Equal(Today, CDate(Ejecutar("SELECT FECGRA FROM CONFIGURACION WHERE CODCONFIGURACION = @p0", cod)).Date)
     End Sub
 End Class

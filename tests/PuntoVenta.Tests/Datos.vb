@@ -47,13 +47,14 @@ Friend Module Datos
         Return If(f Is Nothing, Nothing, f(0))
     End Function
 
-    ' Runs accion three times on emptied connection pools and gives how many more connections to the database
-    ' this process holds open after it: three or more when a job leaves its connection open, no more than the
-    ' pool keeps (one, two for a job that has two open at once) when it closes it.
+    ' Runs accion five times on emptied connection pools and gives how many more connections to the database
+    ' this process holds open after it: five (less any that a garbage collection hands back to the pool) when a
+    ' job leaves its connection open, no more than the pool keeps (one, two for a job that has two open at
+    ' once) when it closes it.
     Friend Function ConexionesDejadas(ByVal accion As Action) As Integer
         SqlClient.SqlConnection.ClearAllPools()
         Dim antes As Integer = ConexionesAbiertas()
-        For i As Integer = 1 To 3
+        For i As Integer = 1 To 5
             accion()
         Next
         Return ConexionesAbiertas() - antes
@@ -91,10 +92,10 @@ Friend Module Datos
         End Try
     End Sub
 
-    ' Runs accion under the named culture and gives the test back its own (the users' es-PY).
-    Friend Sub EnCultura(ByVal nombre As String, ByVal accion As Action)
+    ' Runs accion under another culture and gives the test back its own (the users' es-PY).
+    Friend Sub EnCultura(ByVal cultura As Globalization.CultureInfo, ByVal accion As Action)
         Dim antes As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(nombre)
+        Threading.Thread.CurrentThread.CurrentCulture = cultura
         Try
             accion()
         Finally

@@ -88,8 +88,8 @@ Public Class EgresosTests
     <Fact>
     Public Sub Insertar_DosCajasALaVez_CadaEgresoConSuCodigo()
         Dim otro As Long = Nuevo("CAJAEGRESOS", "CODEGRESO")
-        Assert.True(AlMismoTiempo(Function() egresos.Insertar(luz, 0, 0, caja, "150000", emp.Moneda, "1", "1", "10/11/2026", "", emp.Usuario, emp.Codigo, efectivo, 1), _
-            "INSERT INTO CAJAEGRESOS (CODEGRESO, CODEMPRESA) VALUES (@p0, @p1)", otro, emp.Codigo))
+        MientrasOtraCajaGuarda(Sub() Assert.True(egresos.Insertar(luz, 0, 0, caja, "150000", emp.Moneda, "1", "1", "10/11/2026", "", emp.Usuario, emp.Codigo, efectivo, 1)), _
+            "INSERT INTO CAJAEGRESOS (CODEGRESO, CODEMPRESA) VALUES (@p0, @p1)", otro, emp.Codigo)
         Assert.Equal(otro + 1, CLng(Ejecutar("SELECT CODEGRESO FROM CAJAEGRESOS WHERE NUMCAJA = @p0", caja)))
     End Sub
 

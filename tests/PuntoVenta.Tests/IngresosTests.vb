@@ -60,8 +60,8 @@ Public Class IngresosTests
     <Fact>
     Public Sub Insertar_DosCajasALaVez_CadaIngresoConSuCodigo()
         Dim otro As Long = Nuevo("CAJAINGRESOS", "CODINGRESO")
-        Assert.True(AlMismoTiempo(Function() ingresos.Insertar(alquiler, "10/11/2026", emp.Moneda, "1", "1", "300000", caja, emp.Sucursal, "", emp.Usuario, emp.Codigo, efectivo, 1), _
-            "INSERT INTO CAJAINGRESOS (CODINGRESO, CODEMPRESA) VALUES (@p0, @p1)", otro, emp.Codigo))
+        MientrasOtraCajaGuarda(Sub() Assert.True(ingresos.Insertar(alquiler, "10/11/2026", emp.Moneda, "1", "1", "300000", caja, emp.Sucursal, "", emp.Usuario, emp.Codigo, efectivo, 1)), _
+            "INSERT INTO CAJAINGRESOS (CODINGRESO, CODEMPRESA) VALUES (@p0, @p1)", otro, emp.Codigo)
         Assert.Equal(otro + 1, CLng(Ejecutar("SELECT CODINGRESO FROM CAJAINGRESOS WHERE NUMCAJA = @p0", caja)))
     End Sub
 

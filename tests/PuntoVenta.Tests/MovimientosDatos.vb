@@ -87,26 +87,6 @@ Friend Module MovimientosDatos
         Return t
     End Function
 
-    ' A second till saving at the same time: sql (@p0, @p1... bound to valores) runs in a transaction of its own,
-    ' committed a second after accion has started on another thread. Gives accion's result.
-    Friend Function AlMismoTiempo(ByVal accion As Func(Of Boolean), ByVal sql As String, ByVal ParamArray valores() As Object) As Boolean
-        Dim ser As New BD.ABD
-        Dim cnn As SqlClient.SqlConnection = ser.Abrir()
-        Try
-            Dim cmd As New SqlClient.SqlCommand(sql, cnn, cnn.BeginTransaction())
-            For i As Integer = 0 To valores.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, valores(i))
-            Next
-            cmd.ExecuteNonQuery()
-            Dim tarea As Threading.Tasks.Task(Of Boolean) = Threading.Tasks.Task.Run(accion)
-            Threading.Thread.Sleep(1000)
-            cmd.Transaction.Commit()
-            Return tarea.Result
-        Finally
-            ser.Cerrar(cnn)
-        End Try
-    End Function
-
     ' Rows of an open reader as a table, the reader closed.
     Friend Function Tabla(ByVal dr As SqlClient.SqlDataReader) As DataTable
         Dim dt As New DataTable

@@ -102,17 +102,13 @@ Public Class VentasTests
     ' A till whose regional settings put the month first records its sales on their own date.
     <Fact>
     Public Sub Insertar_ConFechasMesPrimero_GuardaLaFechaDeLaVenta()
-        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-        Dim mesPrimero As Globalization.CultureInfo = CType(cultura.Clone(), Globalization.CultureInfo)
+        Dim mesPrimero As Globalization.CultureInfo = CType(Threading.Thread.CurrentThread.CurrentCulture.Clone(), Globalization.CultureInfo)
         mesPrimero.DateTimeFormat.ShortDatePattern = "M/d/yyyy"
         Dim cod, codMayorista As Long
-        Threading.Thread.CurrentThread.CurrentCulture = mesPrimero
-        Try
-            cod = VentaContado()
-            codMayorista = Mayorista("1", New DataTable, New DataTable, New DataTable, New DataTable, New DataTable, New DataTable, "")
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = cultura
-        End Try
+        EnCultura(mesPrimero, Sub()
+                                  cod = VentaContado()
+                                  codMayorista = Mayorista("1", New DataTable, New DataTable, New DataTable, New DataTable, New DataTable, New DataTable, "")
+                              End Sub)
         Assert.Equal(fecha, CDate(Ejecutar("SELECT FECHAVENTA FROM VENTAS WHERE CODVENTA = @p0", cod)))
         Assert.Equal(fecha, CDate(Ejecutar("SELECT I.FECINGRESO FROM CAJAINGRESOS I INNER JOIN CAJAFACTURASCOBRADAS F ON F.CODINGRESO = I.CODINGRESO WHERE F.CODVENTA = @p0", cod)))
         Assert.Equal(fecha, CDate(Ejecutar("SELECT ULTIMOINVENTARIO FROM PRODUCTOSUCURSAL WHERE CODPRODUCTO = @p0", prodB)))
