@@ -28,7 +28,7 @@ namespace Funcion
 			try {
 				cmd = new SqlCommand(sql, cnn);
 				cmd.Parameters.AddWithValue("@empresa", codigo_empresa ?? "");
-				dr = cmd.ExecuteReader();
+				dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
 				return dr;
 			} finally {
 			}
@@ -269,7 +269,7 @@ namespace Funcion
 			}
 			try {
 				cmd = new SqlCommand(sql, cnn);
-				dr = cmd.ExecuteReader();
+				dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
 				return dr;
 			} finally {
 			}

@@ -349,7 +349,7 @@ namespace Funcion
 
 	        try {
 	            cmd = new SqlCommand(sql, cnn);
-	            dr = cmd.ExecuteReader();
+	            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
 	            return dr;
 	        } finally {
 	        }
@@ -385,7 +385,7 @@ namespace Funcion
 
 	        try {
 	            cmd = new SqlCommand(sql, cnn);
-	            dr = cmd.ExecuteReader();
+	            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
 	            return dr;
 	        } finally {
 	        }
@@ -422,7 +422,7 @@ namespace Funcion
 
 	        try {
 	            cmd = new SqlCommand(sql, cnn);
-	            dr = cmd.ExecuteReader();
+	            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
 	            return dr;
 	        } finally {
 	        }

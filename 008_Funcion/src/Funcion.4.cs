@@ -30,7 +30,7 @@ namespace Funcion
 			try
 			{
 				cmd = new SqlCommand(sql, conexion);
-				dr = cmd.ExecuteReader();
+				dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
 				return dr;
 			}
 			finally
@@ -229,7 +229,7 @@ namespace Funcion
 			try
 			{
 				cmd = new SqlCommand(sql, cnn);
-				dr = cmd.ExecuteReader();
+				dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
 
 				retorno = dr;
                 
@@ -238,6 +238,7 @@ namespace Funcion
 			{
 				SqlException err = ex;
 				Interaction.MsgBox(err.Message);
+				ser.Cerrar(ref cnn);
 			}
 			finally
 			{

@@ -180,7 +180,7 @@ namespace Funcion
             try
             {
                 cmd = new SqlCommand(sql, cnn);
-                dr = cmd.ExecuteReader();
+                dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
 
                 return dr;
             }
@@ -200,7 +200,7 @@ namespace Funcion
             try
             {
                 cmd = new SqlCommand(sql, cnn);
-                dr = cmd.ExecuteReader();
+                dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
 
                 return dr;
             }
@@ -364,6 +364,10 @@ namespace Funcion
             catch (Exception ex)
             {
                 return Sueldo;
+            }
+            finally
+            {
+                ser.Cerrar(ref cnn);
             }
         }
     }

@@ -66,6 +66,10 @@ namespace Funcion
                 Exception error = ex;
                 Interaction.MsgBox(error.ToString());
             }
+            finally
+            {
+                ser.Cerrar(ref cnn);
+            }
             return default;
         }
 
@@ -549,7 +553,7 @@ namespace Funcion
                     " S.CODSISTEMAS = " + Conversions.ToString(Codigo_De_Sistemas) + " ";
                 cmd.Connection = cnn;
                 cmd.CommandText = sql;
-                dr = cmd.ExecuteReader();
+                dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
             }
             catch (Exception ex)
             {

@@ -220,7 +220,6 @@ namespace Funcion
         {
             long resultado = 1;
             ser = new BD.ABD();
-            cnn = ser.Abrir();
 
             sql = "";
             sql = "SELECT MAX(" + nombre_campo + ") AS maximo FROM " + nombre_tabla + "";
@@ -324,7 +323,7 @@ namespace Funcion
             cmd.Parameters.AddWithValue("@usuario", nombre_usuario ?? "");
             cmd.Parameters.AddWithValue("@password", password ?? "");
 
-            dr = cmd.ExecuteReader();
+            dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
             return dr;
         }
         //esta funcion es parecida a la de arriba pero a diferencia de esta muestra el valor maximo de un campo de una tabla
@@ -646,7 +645,7 @@ namespace Funcion
             //Carga en memoria la tabla indicada de la Base de Datos
             cmd = new System.Data.SqlClient.SqlCommand(sql, cnn);
 
-            dr = cmd.ExecuteReader();
+            dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
 
             return dr;
         }
@@ -677,7 +676,7 @@ namespace Funcion
             //Carga en memoria la tabla indicada de la Base de Datos
             cmd = new System.Data.SqlClient.SqlCommand(sql, cnn);
 
-            dr = cmd.ExecuteReader();
+            dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
 
             return dr;
         }
@@ -715,7 +714,7 @@ namespace Funcion
             cmd = new System.Data.SqlClient.SqlCommand(sql, cnn);
             cmd.Parameters.AddWithValue("@empresa", cod_empresa ?? "");
 
-            dr = cmd.ExecuteReader();
+            dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
 
             return dr;
         }

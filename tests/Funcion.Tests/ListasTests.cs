@@ -169,5 +169,37 @@ namespace Funcion.Tests
             Assert.Equal(new[] { "GUARANIES", "DOLARES" }, Leer(fn.lista_moneda(emp.Codigo), "DESMONEDA"));
             Assert.Equal(new[] { "ALFA", "BETA" }, Leer(fn.lista_TipoCliente(emp.Codigo), "TIPOCLIENTE").OrderBy(x => x));
         }
+
+        // Each job three times, its reader closed as a caller does: the connection goes back with it.
+        [Fact]
+        public void Lecturas_NoDejanLaConexionAbierta()
+        {
+            string e = emp.Codigo.ToString(), c = "CODTIPOCLIENTE", n = "NUMTIPOCLIENTE", d = "DESTIPOCLIENTE";
+            long l = emp.Codigo;
+            Datos.Ejecutar("INSERT INTO CONPARAMETRO (CODEMPRESA, INICIO, FIN) VALUES (@p0, CONVERT(DATETIME, '01/01/2026', 103), CONVERT(DATETIME, '31/12/2026', 103))", l);
+            var ser = new BD.ABD();
+            var trabajos = new Dictionary<string, Action>
+            {
+                ["usuario"] = () => fn.usuario("NADIE", "clave", l).Close(),
+                ["BuscarMovimiento"] = () => fn.BuscarMovimiento(l, 1).Close(),
+                ["ConBuscar"] = () => fn.ConBuscar(c, d, "TIPOCLIENTE").Close(),
+                ["Buscar"] = () => fn.Buscar(c, n, d, "TIPOCLIENTE", e).Close(),
+                ["BuscarCuenta"] = () => fn.BuscarCuenta(e, 1).Close(),
+                ["Buscar_Tabla"] = () => fn.Buscar_Tabla(c, n, d, "TIPOCLIENTE", "CODEMPRESA =", l).Close(),
+                ["BuscarMovimientoCompra"] = () => fn.BuscarMovimientoCompra(l, 1).Close(),
+                ["BuscarMovimientoVenta"] = () => fn.BuscarMovimientoVenta(l, 1).Close(),
+                ["BuscarComprobanteVenta"] = () => fn.BuscarComprobanteVenta(l, 1).Close(),
+                ["BuscarComprobanteCompra"] = () => fn.BuscarComprobanteCompra(l, 1).Close(),
+                ["Buscar_Where"] = () => fn.Buscar_Where(c, n, d, "TIPOCLIENTE", "", l).Close(),
+                ["Buscar_Where con error"] = () => fn.Buscar_Where(c, n, "NO_EXISTE", "TIPOCLIENTE", "", l, 1),
+                ["lista_moneda"] = () => fn.lista_moneda(l).Close(),
+                ["lista_TipoCliente"] = () => fn.lista_TipoCliente(l).Close(),
+                ["FechaSistema"] = () => fn.FechaSistema(0, l).Close(),
+                ["CargarBuscadorGrilla"] = () => fn.CargarBuscadorGrilla("TIPOCLIENTE", c, n, d, e, 0),
+                ["Sueldo"] = () => fn.Sueldo(ref l),
+                ["MaximoMas1"] = () => { var cnn = ser.Abrir(); fn.MaximoMas1(c, "TIPOCLIENTE", cnn); ser.Cerrar(ref cnn); },
+            };
+            foreach (var t in trabajos) Assert.True(Datos.ConexionesDejadas(t.Value) <= 2, t.Key + " deja su conexión abierta");
+        }
     }
 }
