@@ -91,6 +91,16 @@ namespace Funcion.Tests
         }
 
         [Fact]
+        public void CostoPromedio_SinCotizacionDeLaMonedaDelProducto()
+        {
+            Movimientos();
+            Datos.Ejecutar("DELETE FROM COTIZACION WHERE CODEMPRESA = @p0", emp.Codigo);
+            int antes = Datos.Mensajes;
+            Assert.Equal(1171m, fn.CostoPromedio(emp.Codigo, "20/1/2026", producto, 0));
+            Assert.Equal(antes, Datos.Mensajes);
+        }
+
+        [Fact]
         public void CalcularPrecio_ConvierteConLaUltimaCotizacion()
         {
             long dolar = Dolar();
