@@ -288,6 +288,8 @@ namespace Funcion
                     else
                         vtxt = Conversions.ToString(ObjectType.AddObj(vtxt, vTiraLetras[checked((int)vMil)]));
                 }
+                else if (vMil == 3 & Conversion.Val(vC) != 0) // Grupo de millones en cero detras de los miles de millones
+                    vtxt += "MILLONES ";
             }
 
             // Si la parte decimal diferente 0 la concatena en la cadena de salida.

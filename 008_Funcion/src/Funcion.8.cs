@@ -216,6 +216,8 @@ namespace Funcion
 							Resultado += t6[(int)i];
 					}
 				}
+				else if(i == 3 && Conversion.Val(s) != 0)
+					Resultado += t6[3];
 			}
 
 			if(_num != Conversion.Int(_num))

@@ -17,6 +17,13 @@ namespace Funcion.Tests
         }
 
         [Fact]
+        public void NumeroaLetras_MilesDeMillonesConLosMillonesEnCero()
+        {
+            Assert.Equal("DOS MIL MILLONES QUINIENTOS MIL CON 25/100", Funcion.NumeroaLetras(2000500000.25m));
+            Assert.Equal("UN MIL MILLONES CON 50/100", Funcion.NumeroaLetras2(1000000000.50m));
+        }
+
+        [Fact]
         public void Ponerpuntos_SeparaMiles()
         {
             Assert.Equal("1.234.567", new Funcion().Ponerpuntos("1234567"));
