@@ -305,7 +305,7 @@ namespace Funcion
 			int s, i, mod, d, l, v, c, p;
 			try
 			{
-				sql = "SELECT M.CODMODULO, S.CODSISTEMAS, MU.CODUSUARIO, (MU.[SELECT])AS S, (MU.[INSERT])AS I , (MU.[UPDATE])AS U, (MU.[DELETE]) AS D, (MU.[PRINT])AS P, (MU.VENCIDAS)AS V, (MU.LIMITECREDITO)AS L, (MU.[DESC])AS D,(MU.ANULAR)AS A FROM MODULOS M, SISTEMAS S, MODULOUSUARIO MU WHERE S.NUMSISTEMAS = @NUMSISTEMAS AND MU.CODUSUARIO = " + StringType.FromLong(Codigo_De_Usuario) + " " + "AND " + "M.DESMODULO = @DESMODULO " + "AND M.CODMODULO = MU.CODMODULO AND M.CODSISTEMAS = S.CODSISTEMAS ";
+				sql = "SELECT M.CODMODULO, S.CODSISTEMAS, MU.CODUSUARIO, (MU.[SELECT])AS S, (MU.[INSERT])AS I , (MU.[UPDATE])AS U, (MU.[DELETE]) AS D, (MU.[PRINT])AS P, (MU.VENCIDAS)AS V, (MU.LIMITECREDITO)AS L, (MU.[DESC])AS DC,(MU.ANULAR)AS A FROM MODULOS M, SISTEMAS S, MODULOUSUARIO MU WHERE S.NUMSISTEMAS = @NUMSISTEMAS AND MU.CODUSUARIO = " + StringType.FromLong(Codigo_De_Usuario) + " " + "AND " + "M.DESMODULO = @DESMODULO " + "AND M.CODMODULO = MU.CODMODULO AND M.CODSISTEMAS = S.CODSISTEMAS ";
 				comando.CommandText = sql;
 				comando.Parameters.AddWithValue("@NUMSISTEMAS", Num_De_Sistemas ?? "");
 				comando.Parameters.AddWithValue("@DESMODULO", Descripcion_De_Modulo ?? "");
@@ -334,7 +334,7 @@ namespace Funcion
 				c = Conversions.ToInteger(dr["P"]);
 				p = Conversions.ToInteger(dr["V"]);
 				v = Conversions.ToInteger(dr["L"]);
-				l = Conversions.ToInteger(dr["D"]);
+				l = Conversions.ToInteger(dr["DC"]);
 				BandAnular = Conversions.ToInteger(dr["A"]);
 			}
 			try

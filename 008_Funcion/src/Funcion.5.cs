@@ -18,7 +18,7 @@ namespace Funcion
 
             try
             {
-                sql = "SELECT M.CODMODULO, S.CODSISTEMAS, MU.CODUSUARIO, (MU.[SELECT])AS S, (MU.[INSERT])AS I , (MU.[UPDATE])AS U, (MU.[DELETE]) AS D, (MU.[PRINT])AS P, (MU.VENCIDAS)AS V, (MU.LIMITECREDITO)AS L, (MU.[DESC])AS D,(MU.ANULAR)AS A FROM MODULOS M, SISTEMAS S, MODULOUSUARIO MU WHERE S.NUMSISTEMAS = @NumSistemas AND MU.CODUSUARIO = " + Codigo_De_Usuario + " AND M.DESMODULO = @DesModulo AND M.CODMODULO = MU.CODMODULO AND M.CODSISTEMAS = S.CODSISTEMAS ";
+                sql = "SELECT M.CODMODULO, S.CODSISTEMAS, MU.CODUSUARIO, (MU.[SELECT])AS S, (MU.[INSERT])AS I , (MU.[UPDATE])AS U, (MU.[DELETE]) AS D, (MU.[PRINT])AS P, (MU.VENCIDAS)AS V, (MU.LIMITECREDITO)AS L, (MU.[DESC])AS DC,(MU.ANULAR)AS A FROM MODULOS M, SISTEMAS S, MODULOUSUARIO MU WHERE S.NUMSISTEMAS = @NumSistemas AND MU.CODUSUARIO = " + Codigo_De_Usuario + " AND M.DESMODULO = @DesModulo AND M.CODMODULO = MU.CODMODULO AND M.CODSISTEMAS = S.CODSISTEMAS ";
                 CN.CommandText = sql;
                 CN.Parameters.AddWithValue("@NumSistemas", Num_De_Sistemas ?? "");
                 CN.Parameters.AddWithValue("@DesModulo", Descripcion_De_Modulo ?? "");
@@ -48,7 +48,7 @@ namespace Funcion
                 Imprimir = Convert.ToInt32(dr["P"]);
                 Vencidas = Convert.ToInt32(dr["V"]);
                 LimiteCredtio = Convert.ToInt32(dr["L"]);
-                Descuento = Convert.ToInt32(dr["D"]);
+                Descuento = Convert.ToInt32(dr["DC"]);
                 Anular = Convert.ToInt32(dr["A"]);
                 MostrarBotones = Convert.ToInt32(dr["S"]);
             }
@@ -94,7 +94,7 @@ namespace Funcion
 
             try
             {
-                sql = "SELECT M.CODMODULO, S.CODSISTEMAS, MU.CODUSUARIO, (MU.[SELECT])AS S, (MU.[INSERT])AS I , (MU.[UPDATE])AS U, (MU.[DELETE]) AS D, (MU.[PRINT])AS P, (MU.VENCIDAS)AS V, (MU.LIMITECREDITO)AS L, (MU.[DESC])AS D,(MU.ANULAR)AS A FROM MODULOS M, SISTEMAS S, MODULOUSUARIO MU WHERE S.NUMSISTEMAS = @NumSistemas AND MU.CODUSUARIO = " + Codigo_De_Usuario + " AND M.DESMODULO = @DesModulo AND M.CODMODULO = MU.CODMODULO AND M.CODSISTEMAS = S.CODSISTEMAS ";
+                sql = "SELECT M.CODMODULO, S.CODSISTEMAS, MU.CODUSUARIO, (MU.[SELECT])AS S, (MU.[INSERT])AS I , (MU.[UPDATE])AS U, (MU.[DELETE]) AS D, (MU.[PRINT])AS P, (MU.VENCIDAS)AS V, (MU.LIMITECREDITO)AS L, (MU.[DESC])AS DC,(MU.ANULAR)AS A FROM MODULOS M, SISTEMAS S, MODULOUSUARIO MU WHERE S.NUMSISTEMAS = @NumSistemas AND MU.CODUSUARIO = " + Codigo_De_Usuario + " AND M.DESMODULO = @DesModulo AND M.CODMODULO = MU.CODMODULO AND M.CODSISTEMAS = S.CODSISTEMAS ";
                 CN.CommandText = sql;
                 CN.Parameters.AddWithValue("@NumSistemas", Num_De_Sistemas ?? "");
                 CN.Parameters.AddWithValue("@DesModulo", Descripcion_De_Modulo ?? "");
@@ -124,7 +124,7 @@ namespace Funcion
                 Imprimir = Convert.ToInt32(dr["P"]);
                 Vencidas = Convert.ToInt32(dr["V"]);
                 LimiteCredtio = Convert.ToInt32(dr["L"]);
-                Descuento = Convert.ToInt32(dr["D"]);
+                Descuento = Convert.ToInt32(dr["DC"]);
                 Anular = Convert.ToInt32(dr["A"]);
                 MostrarBotones = Convert.ToInt32(dr["S"]);
             }
@@ -189,7 +189,7 @@ namespace Funcion
             ser = new BD.ABD();
             cnn = ser.Abrir();
             sql = "";
-            sql = "declare @CodUsuario as numeric(18), @CodEmpresa as numeric(18), @CodModulo as CHAR(40) set @CodUsuario = " + CodUsuario + " set @codempresa = " + CodEmpresa + " set @codmodulo  = @ParamModulo select isnull(MU.codmodulo,0) as modulo, (MU.[SELECT]) AS S, (MU.[INSERT]) AS I , (MU.[UPDATE]) AS U, (MU.[DELETE]) AS D, (MU.[PRINT]) AS P, (MU.VENCIDAS) AS V, (MU.LIMITECREDITO) AS L, (MU.[DESC]) AS D,(MU.ANULAR) AS A from MODULOUSUARIO MU, MODULOS M, SISTEMAS S WHERE MU.CODUSUARIO = @CODUSUARIO AND MU.CODMODULO = M.CODMODULO AND S.NUMSISTEMAS = @ParamSistema AND M.CODSISTEMAS = S.CODSISTEMAS AND MU.CODEMPRESA = @CODEMPRESA AND M.DESMODULO = @CODMODULO ";
+            sql = "declare @CodUsuario as numeric(18), @CodEmpresa as numeric(18), @CodModulo as CHAR(40) set @CodUsuario = " + CodUsuario + " set @codempresa = " + CodEmpresa + " set @codmodulo  = @ParamModulo select isnull(MU.codmodulo,0) as modulo, (MU.[SELECT]) AS S, (MU.[INSERT]) AS I , (MU.[UPDATE]) AS U, (MU.[DELETE]) AS D, (MU.[PRINT]) AS P, (MU.VENCIDAS) AS V, (MU.LIMITECREDITO) AS L, (MU.[DESC]) AS DC,(MU.ANULAR) AS A from MODULOUSUARIO MU, MODULOS M, SISTEMAS S WHERE MU.CODUSUARIO = @CODUSUARIO AND MU.CODMODULO = M.CODMODULO AND S.NUMSISTEMAS = @ParamSistema AND M.CODSISTEMAS = S.CODSISTEMAS AND MU.CODEMPRESA = @CODEMPRESA AND M.DESMODULO = @CODMODULO ";
 
             cmd = new System.Data.SqlClient.SqlCommand(sql, cnn);
             cmd.Parameters.AddWithValue("@ParamModulo", CodModulo ?? "");
@@ -201,7 +201,7 @@ namespace Funcion
             {
                 dr.Read();
 
-                if ((Convert.ToDecimal(dr["S"]) == 0) & (Convert.ToDecimal(dr["I"]) == 0) & (Convert.ToDecimal(dr["U"]) == 0) & (Convert.ToDecimal(dr["D"]) == 0) & (Convert.ToDecimal(dr["P"]) == 0) & (Convert.ToDecimal(dr["V"]) == 0) & (Convert.ToDecimal(dr["L"]) == 0) & (Convert.ToDecimal(dr["D"]) == 0) & (Convert.ToDecimal(dr["A"]) == 0))
+                if ((Convert.ToDecimal(dr["S"]) == 0) & (Convert.ToDecimal(dr["I"]) == 0) & (Convert.ToDecimal(dr["U"]) == 0) & (Convert.ToDecimal(dr["D"]) == 0) & (Convert.ToDecimal(dr["P"]) == 0) & (Convert.ToDecimal(dr["V"]) == 0) & (Convert.ToDecimal(dr["L"]) == 0) & (Convert.ToDecimal(dr["DC"]) == 0) & (Convert.ToDecimal(dr["A"]) == 0))
                 {
                     return 0;
                 }
@@ -233,7 +233,7 @@ namespace Funcion
 
             try
             {
-                sql = "SELECT M.CODMODULO, S.CODSISTEMAS, MU.CODUSUARIO, (MU.[SELECT])AS S, (MU.[INSERT])AS I , (MU.[UPDATE])AS U, (MU.[DELETE]) AS D, (MU.[PRINT])AS P, (MU.VENCIDAS)AS V, (MU.LIMITECREDITO)AS L, (MU.[DESC])AS D,(MU.ANULAR)AS A FROM MODULOS M, SISTEMAS S, MODULOUSUARIO MU WHERE S.NUMSISTEMAS = @NumSistemas AND MU.CODUSUARIO = " + Codigo_De_Usuario + " AND M.DESMODULO = @DesModulo AND M.CODMODULO = MU.CODMODULO AND M.CODSISTEMAS = S.CODSISTEMAS ";
+                sql = "SELECT M.CODMODULO, S.CODSISTEMAS, MU.CODUSUARIO, (MU.[SELECT])AS S, (MU.[INSERT])AS I , (MU.[UPDATE])AS U, (MU.[DELETE]) AS D, (MU.[PRINT])AS P, (MU.VENCIDAS)AS V, (MU.LIMITECREDITO)AS L, (MU.[DESC])AS DC,(MU.ANULAR)AS A FROM MODULOS M, SISTEMAS S, MODULOUSUARIO MU WHERE S.NUMSISTEMAS = @NumSistemas AND MU.CODUSUARIO = " + Codigo_De_Usuario + " AND M.DESMODULO = @DesModulo AND M.CODMODULO = MU.CODMODULO AND M.CODSISTEMAS = S.CODSISTEMAS ";
                 CN.CommandText = sql;
                 CN.Parameters.AddWithValue("@NumSistemas", Num_De_Sistemas ?? "");
                 CN.Parameters.AddWithValue("@DesModulo", Descripcion_De_Modulo ?? "");
@@ -263,7 +263,7 @@ namespace Funcion
                 Imprimir = Convert.ToInt32(dr["P"]);
                 Vencidas = Convert.ToInt32(dr["V"]);
                 LimiteCredtio = Convert.ToInt32(dr["L"]);
-                Descuento = Convert.ToInt32(dr["D"]);
+                Descuento = Convert.ToInt32(dr["DC"]);
                 Anular = Convert.ToInt32(dr["A"]);
                 MostrarBotones = Convert.ToInt32(dr["S"]);
             }

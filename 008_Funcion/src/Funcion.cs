@@ -262,7 +262,7 @@ namespace Funcion
 
                     dr.Read();
                     aux = Conversions.ToString(dr["Resultado"]);
-                    if (!(aux.CompareTo("") == 0) | !(Conversions.ToDouble(aux) == 0d))
+                    if (!(aux.CompareTo("") == 0) && !(Conversions.ToDouble(aux) == 0d))
                     {
                         resultado = " Compras";
                         return resultado;
@@ -273,6 +273,7 @@ namespace Funcion
                     Exception e = ex;
                     dr.Close();
                 }
+                dr.Close();
 
                 sql = "";
                 sql = "select isnull(CON.CODCONVENTA, 0) AS Resultado from CONVENTAS CON where  CON.CODEMPRESA = " + Conversions.ToString(Codigo_De_Empresa) + " AND CON.CODASIENTO = " + Conversions.ToString(Codigo_De_Asiento) + "";
@@ -284,7 +285,7 @@ namespace Funcion
 
                     dr.Read();
                     aux = Conversions.ToString(dr["Resultado"]);
-                    if (!(aux.CompareTo("") == 0) | !(Conversions.ToDouble(aux) == 0d))
+                    if (!(aux.CompareTo("") == 0) && !(Conversions.ToDouble(aux) == 0d))
                     {
                         resultado = " Ventas";
                         return resultado;
