@@ -66,6 +66,10 @@ namespace Funcion
                 Exception error = ex;
                 Interaction.MsgBox(error.ToString());
             }
+            finally
+            {
+                ser.Cerrar(ref cnn);
+            }
             return default;
         }
 
@@ -284,6 +288,8 @@ namespace Funcion
                     else
                         vtxt = Conversions.ToString(ObjectType.AddObj(vtxt, vTiraLetras[checked((int)vMil)]));
                 }
+                else if (vMil == 3 & Conversion.Val(vC) != 0) // Grupo de millones en cero detras de los miles de millones
+                    vtxt += "MILLONES ";
             }
 
             // Si la parte decimal diferente 0 la concatena en la cadena de salida.
@@ -549,7 +555,7 @@ namespace Funcion
                     " S.CODSISTEMAS = " + Conversions.ToString(Codigo_De_Sistemas) + " ";
                 cmd.Connection = cnn;
                 cmd.CommandText = sql;
-                dr = cmd.ExecuteReader();
+                dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
             }
             catch (Exception ex)
             {

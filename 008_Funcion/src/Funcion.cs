@@ -220,7 +220,6 @@ namespace Funcion
         {
             long resultado = 1;
             ser = new BD.ABD();
-            cnn = ser.Abrir();
 
             sql = "";
             sql = "SELECT MAX(" + nombre_campo + ") AS maximo FROM " + nombre_tabla + "";
@@ -263,7 +262,7 @@ namespace Funcion
 
                     dr.Read();
                     aux = Conversions.ToString(dr["Resultado"]);
-                    if (!(aux.CompareTo("") == 0) | !(Conversions.ToDouble(aux) == 0d))
+                    if (!(aux.CompareTo("") == 0) && !(Conversions.ToDouble(aux) == 0d))
                     {
                         resultado = " Compras";
                         return resultado;
@@ -274,6 +273,7 @@ namespace Funcion
                     Exception e = ex;
                     dr.Close();
                 }
+                dr.Close();
 
                 sql = "";
                 sql = "select isnull(CON.CODCONVENTA, 0) AS Resultado from CONVENTAS CON where  CON.CODEMPRESA = " + Conversions.ToString(Codigo_De_Empresa) + " AND CON.CODASIENTO = " + Conversions.ToString(Codigo_De_Asiento) + "";
@@ -285,7 +285,7 @@ namespace Funcion
 
                     dr.Read();
                     aux = Conversions.ToString(dr["Resultado"]);
-                    if (!(aux.CompareTo("") == 0) | !(Conversions.ToDouble(aux) == 0d))
+                    if (!(aux.CompareTo("") == 0) && !(Conversions.ToDouble(aux) == 0d))
                     {
                         resultado = " Ventas";
                         return resultado;
@@ -324,7 +324,7 @@ namespace Funcion
             cmd.Parameters.AddWithValue("@usuario", nombre_usuario ?? "");
             cmd.Parameters.AddWithValue("@password", password ?? "");
 
-            dr = cmd.ExecuteReader();
+            dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
             return dr;
         }
         //esta funcion es parecida a la de arriba pero a diferencia de esta muestra el valor maximo de un campo de una tabla
@@ -646,7 +646,7 @@ namespace Funcion
             //Carga en memoria la tabla indicada de la Base de Datos
             cmd = new System.Data.SqlClient.SqlCommand(sql, cnn);
 
-            dr = cmd.ExecuteReader();
+            dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
 
             return dr;
         }
@@ -677,7 +677,7 @@ namespace Funcion
             //Carga en memoria la tabla indicada de la Base de Datos
             cmd = new System.Data.SqlClient.SqlCommand(sql, cnn);
 
-            dr = cmd.ExecuteReader();
+            dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
 
             return dr;
         }
@@ -715,7 +715,7 @@ namespace Funcion
             cmd = new System.Data.SqlClient.SqlCommand(sql, cnn);
             cmd.Parameters.AddWithValue("@empresa", cod_empresa ?? "");
 
-            dr = cmd.ExecuteReader();
+            dr = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection);
 
             return dr;
         }
