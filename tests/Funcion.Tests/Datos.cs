@@ -57,14 +57,15 @@ namespace Funcion.Tests
 
         public static int Contar(string sql, params object[] valores) => Convert.ToInt32(Ejecutar(sql, valores));
 
-        // Runs accion three times on emptied connection pools and gives how many more connections to the database
-        // this process holds open after it: three or more when a job leaves its connection open, no more than the
-        // pool keeps (one, two for a job that has two open at once) when it closes it.
+        // Runs accion five times on emptied connection pools and gives how many more connections to the database
+        // this process holds open after it: five (less any that a garbage collection hands back to the pool) when a
+        // job leaves its connection open, no more than the pool keeps (one, two for a job that has two open at
+        // once) when it closes it.
         public static int ConexionesDejadas(Action accion)
         {
             SqlConnection.ClearAllPools();
             int antes = ConexionesAbiertas();
-            for (int i = 0; i < 3; i++) accion();
+            for (int i = 0; i < 5; i++) accion();
             return ConexionesAbiertas() - antes;
         }
 

@@ -170,7 +170,7 @@ namespace Funcion.Tests
             Assert.Equal(new[] { "ALFA", "BETA" }, Leer(fn.lista_TipoCliente(emp.Codigo), "TIPOCLIENTE").OrderBy(x => x));
         }
 
-        // Each job three times, its reader closed as a caller does: the connection goes back with it.
+        // Each job five times, its reader closed as a caller does: the connection goes back with it.
         [Fact]
         public void Lecturas_NoDejanLaConexionAbierta()
         {
