@@ -10,7 +10,6 @@ Public Class CobranzaCobrador
     Private ds As DataSet
     Private dr As SqlDataReader
     Private da As SqlDataAdapter
-    Private max As New Funcion.Funcion
     Private myTrans As SqlTransaction
     Private sql, sql1 As String
     ' Numbers are written as es-PY text (decimal comma, no grouping) whatever the machine's culture.

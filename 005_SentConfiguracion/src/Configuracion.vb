@@ -19,11 +19,6 @@ Public Class Configuracion
 
     'generación de codigo
     Dim codPlanes As Long
-    Dim strFecha As String
-    ''' <summary>
-    ''' es-PY with user overrides enabled.
-    ''' </summary>
-    Dim formato As New System.Globalization.CultureInfo("es-PY", True)
     Dim fecha As DateTime
     Dim b As DateTime
 

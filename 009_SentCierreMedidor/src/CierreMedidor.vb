@@ -9,7 +9,6 @@ Public Class CierreMedidor
     ''' at the same time.
     ''' </summary>
     Dim ser As New BD.ABD
-    Dim max As New Funcion.Funcion 'creo objeto para buscar Maximo
     Dim sentFuncion As New Funcion.Funcion
     Dim auditoria As New SentAuditoria.Auditoria
     Dim sql As String

@@ -3,7 +3,6 @@ Public Class CierreCaja
 
 
     Dim ser As New BD.ABD
-    Dim max As New Funcion.Funcion
     Dim sentFuncion As New Funcion.Funcion
     Dim auditoria As New Auditoria
     Dim sql As String

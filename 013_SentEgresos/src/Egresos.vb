@@ -12,7 +12,6 @@ Imports SentAuditoria.Auditoria
 Public Class Egresos
 
     Dim ser As New BD.ABD
-    Dim max As New Funcion.Funcion
     Dim sentfuncion As New Funcion.Funcion
     Dim auditoria As New SentAuditoria.Auditoria
     Dim sql As String
