@@ -30,6 +30,9 @@ namespace Funcion
 				cmd.Parameters.AddWithValue("@empresa", codigo_empresa ?? "");
 				dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
 				return dr;
+			} catch {
+				ser.Cerrar(ref cnn);
+				throw;
 			} finally {
 			}
 		}

@@ -185,6 +185,7 @@ namespace Funcion.Tests
                 ["ConBuscar"] = () => fn.ConBuscar(c, d, "TIPOCLIENTE").Close(),
                 ["Buscar"] = () => fn.Buscar(c, n, d, "TIPOCLIENTE", e).Close(),
                 ["BuscarCuenta"] = () => fn.BuscarCuenta(e, 1).Close(),
+                ["BuscarCuenta con un orden fuera de 1 a 3"] = () => Assert.Throws<InvalidOperationException>(() => fn.BuscarCuenta(e, 4)),
                 ["Buscar_Tabla"] = () => fn.Buscar_Tabla(c, n, d, "TIPOCLIENTE", "CODEMPRESA =", l).Close(),
                 ["BuscarMovimientoCompra"] = () => fn.BuscarMovimientoCompra(l, 1).Close(),
                 ["BuscarMovimientoVenta"] = () => fn.BuscarMovimientoVenta(l, 1).Close(),
