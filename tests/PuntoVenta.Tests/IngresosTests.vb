@@ -62,7 +62,7 @@ Public Class IngresosTests
         Dim otro As Long = Nuevo("CAJAINGRESOS", "CODINGRESO")
         MientrasOtraCajaGuarda(Sub() Assert.True(ingresos.Insertar(alquiler, "10/11/2026", emp.Moneda, "1", "1", "300000", caja, emp.Sucursal, "", emp.Usuario, emp.Codigo, efectivo, 1)), _
             "INSERT INTO CAJAINGRESOS (CODINGRESO, CODEMPRESA) VALUES (@p0, @p1)", otro, emp.Codigo)
-        Assert.Equal(otro + 1, CLng(Ejecutar("SELECT CODINGRESO FROM CAJAINGRESOS WHERE NUMCAJA = @p0", caja)))
+        Assert.Equal(otro + 1, CLng(Ejecutar("SELECT CODINGRESO FROM CAJAINGRESOS WHERE NUMCAJA = @p0 AND CODEMPRESA = @p1", caja, emp.Codigo)))
     End Sub
 
     <Fact>
