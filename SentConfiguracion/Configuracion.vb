@@ -20,7 +20,7 @@ Public Class Configuracion
     'generación de codigo
     Dim codPlanes As Long
     Dim fecha As DateTime
-    Dim b As DateTime
+    Dim fechaGrabacion As DateTime
 
 
     ''' <summary>
@@ -62,7 +62,7 @@ Public Class Configuracion
         If codConfiguracion = 0 Then codConfiguracion = 1
 
         ' The save time is sent as a typed parameter, so no regional date format is involved.
-        b = Now
+        fechaGrabacion = Now
 
         Try
             ' Val reads leading digits, ignores blanks and stops at the first other character:
@@ -341,7 +341,7 @@ Public Class Configuracion
                      ", " & ConRetenPro & ", " & ConRetenCli & ", " & CueDifCamPago & ", " & CueDifCamCobro & ")"
 
             cmd = New SqlCommand(sql, cnn)
-            cmd.Parameters.AddWithValue("@FECGRA", b)
+            cmd.Parameters.AddWithValue("@FECGRA", fechaGrabacion)
             cmd.ExecuteNonQuery()
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -402,7 +402,7 @@ Public Class Configuracion
         ' inside the Try is reported only as False.
         cnn = New SqlConnection
         cnn = ser.Abrir()
-        b = Now
+        fechaGrabacion = Now
         Try
             ' As in Insertar, Val reads each number, so zero, empty and non-numeric input are
             ' stored as NULL.
@@ -664,7 +664,7 @@ Public Class Configuracion
                         " WHERE CODCONFIGURACION = " & codConfiguracion & ""
 
             cmd = New SqlCommand(sql, cnn)
-            cmd.Parameters.AddWithValue("@FECGRA", b)
+            cmd.Parameters.AddWithValue("@FECGRA", fechaGrabacion)
             cmd.ExecuteNonQuery()
         Catch
             Return False
