@@ -735,16 +735,16 @@ Public Class Ventas
                     Dim pagare As Decimal = 0
                     Dim totalCuotas As Decimal = 0
                     Dim cantidades As Decimal = 0
-                    Dim x As Integer = 0
+                    Dim cantidadCuotas As Integer = 0
 
-                    x = dtTarjeta.Rows(i).Item("cuotas")
+                    cantidadCuotas = dtTarjeta.Rows(i).Item("cuotas")
                     pagare = CDec(rowFC.Item("ImporteFormaCobro"))
-                    cantidades = Math.Round(pagare / x, 0)
+                    cantidades = Math.Round(pagare / cantidadCuotas, 0)
                     strImporte = cantidades
                     strImporte = strImporte.Replace(".", "")
                     strImporte = strImporte.Replace(",", ".")
                     Dim vencimien As String = dtTarjeta.Rows(i).Item("vencimiento")
-                    For tar As Integer = 1 To x
+                    For tar As Integer = 1 To cantidadCuotas
                         sql = ""
                         sql = "INSERT INTO FACTURACOBRAR(CODVENTA, CODNUMEROCUOTA, CODUSUARIO, CODEMPRESA, " & _
                         "FECHAVCTO, IMPORTECUOTA, SALDOCUOTA, FECGRA) VALUES (" & codigoVentaTarjeta & ", " & tar & _
@@ -771,7 +771,7 @@ Public Class Ventas
                             sql = ""
                             sql = "UPDATE FACTURACOBRAR SET IMPORTECUOTA = IMPORTECUOTA - " & strImporte & ", " & _
                                   "SALDOCUOTA = SALDOCUOTA - " & strImporte & " WHERE CODVENTA = " & codigoVentaTarjeta & _
-                                  " AND CODNUMEROCUOTA = " & x & " "
+                                  " AND CODNUMEROCUOTA = " & cantidadCuotas & " "
                             cmd.CommandText = sql
                             cmd.ExecuteNonQuery()
                         Else
