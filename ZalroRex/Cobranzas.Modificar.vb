@@ -49,14 +49,14 @@ Partial Public Class Cobranzas
                 CodAplicacion = 1
             End If
 
-            Dim Constraint As Integer
+            Dim cuotaCompleta As Integer
             Dim defCodMonedaFactura As Long
             Dim CotizacionDebito As Decimal
             Dim IMP As Decimal
             Dim Cotizacion1 As Decimal
             Dim Cotizacion2 As Decimal
-            Dim Cotizacion1Rec As String
-            Dim Cotizacion2Rec As String
+            Dim Cotizacion1hoy As String
+            Dim Cotizacion2hoy As String
             Dim codApli As Integer
             Dim ImporteFCobrar As Decimal
             Dim CotizacionDia As Decimal
@@ -69,8 +69,8 @@ Partial Public Class Cobranzas
             Dim ImporteMoneda As Decimal
             Dim ImpMonPaux As Decimal
             Dim StrImporte As String
-            Dim Cotizacion1Aux As String
-            Dim Cotizacion2Aux As String
+            Dim Cotizacion1recibohoy As String
+            Dim Cotizacion2recibohoy As String
             Dim CuotaPagare As Long
             Dim CanDecimal As Integer
             Dim CanDecimalFactura As Integer
@@ -102,19 +102,19 @@ Partial Public Class Cobranzas
                     StrImporte = StrImporte.Replace(",", ".")
                     Cotizacion1 = detFormaCobro.Rows(k).Item("cotizacion1")
                     Cotizacion2 = detFormaCobro.Rows(k).Item("cotizacion2")
-                    Cotizacion1Rec = detFormaCobro.Rows(k).Item("cotizacion1hoy")
-                    Cotizacion2Rec = detFormaCobro.Rows(k).Item("cotizacion2hoy")
-                    Cotizacion1Aux = detFormaCobro.Rows(k).Item("cotizacion1recibohoy")
-                    Cotizacion2Aux = detFormaCobro.Rows(k).Item("cotizacion2recibohoy")
+                    Cotizacion1hoy = detFormaCobro.Rows(k).Item("cotizacion1hoy")
+                    Cotizacion2hoy = detFormaCobro.Rows(k).Item("cotizacion2hoy")
+                    Cotizacion1recibohoy = detFormaCobro.Rows(k).Item("cotizacion1recibohoy")
+                    Cotizacion2recibohoy = detFormaCobro.Rows(k).Item("cotizacion2recibohoy")
                     CanDecimal = detFormaCobro.Rows(k).Item("CantidadDecimales")
-                    Cotizacion1Rec = Cotizacion1Rec.Replace(".", "")
-                    Cotizacion1Rec = Cotizacion1Rec.Replace(",", ".")
-                    Cotizacion2Rec = Cotizacion2Rec.Replace(".", "")
-                    Cotizacion2Rec = Cotizacion2Rec.Replace(",", ".")
-                    Cotizacion1Aux = Cotizacion1Aux.Replace(".", "")
-                    Cotizacion1Aux = Cotizacion1Aux.Replace(",", ".")
-                    Cotizacion2Aux = Cotizacion2Aux.Replace(".", "")
-                    Cotizacion2Aux = Cotizacion2Aux.Replace(",", ".")
+                    Cotizacion1hoy = Cotizacion1hoy.Replace(".", "")
+                    Cotizacion1hoy = Cotizacion1hoy.Replace(",", ".")
+                    Cotizacion2hoy = Cotizacion2hoy.Replace(".", "")
+                    Cotizacion2hoy = Cotizacion2hoy.Replace(",", ".")
+                    Cotizacion1recibohoy = Cotizacion1recibohoy.Replace(".", "")
+                    Cotizacion1recibohoy = Cotizacion1recibohoy.Replace(",", ".")
+                    Cotizacion2recibohoy = Cotizacion2recibohoy.Replace(".", "")
+                    Cotizacion2recibohoy = Cotizacion2recibohoy.Replace(",", ".")
                     '########################################################################
 
                     sql = ""
@@ -174,7 +174,7 @@ Partial Public Class Cobranzas
                                     Else
                                         If ImporteOriginal <= ImporteFC Then
                                             ImporteFC = ImporteFC - ImporteOriginal
-                                            Constraint = 1
+                                            cuotaCompleta = 1
                                         End If
                                     End If
                                     ImpDesc = ImporteOriginal
@@ -188,7 +188,7 @@ Partial Public Class Cobranzas
                                     ' recorded IMPORTE, so both start equal.
                                     ImporteMoneda = Math.Round(ImporteOriginal / CotizacionDebito, CanDecimalFactura)
                                     ImporteOriginal = Math.Round(ImporteOriginal / CotizacionDebito, CanDecimalFactura)
-                                    If Constraint = 1 Then
+                                    If cuotaCompleta = 1 Then
                                         ' This keeps rounding from pushing the amount above what
                                         ' the invoice still owes. For example, with Impaux 1.01,
                                         ' CotizacionDebito 0.5 and CanDecimalFactura 0,
@@ -278,10 +278,10 @@ Partial Public Class Cobranzas
                                         ' The normalized strings parse with a point decimal.
                                         ' COTIZACION1/2 take the cotizacion1hoy/2hoy values, and
                                         ' COTIZACION1REC/2REC take the recibohoy ones.
-                                        cmd.Parameters.AddWithValue("@Cotizacion1", ValorNumerico(Cotizacion1Rec))
-                                        cmd.Parameters.AddWithValue("@Cotizacion2", ValorNumerico(Cotizacion2Rec))
-                                        cmd.Parameters.AddWithValue("@Cotizacion1Rec", ValorNumerico(Cotizacion1Aux))
-                                        cmd.Parameters.AddWithValue("@Cotizacion2Rec", ValorNumerico(Cotizacion2Aux))
+                                        cmd.Parameters.AddWithValue("@Cotizacion1", ValorNumerico(Cotizacion1hoy))
+                                        cmd.Parameters.AddWithValue("@Cotizacion2", ValorNumerico(Cotizacion2hoy))
+                                        cmd.Parameters.AddWithValue("@Cotizacion1Rec", ValorNumerico(Cotizacion1recibohoy))
+                                        cmd.Parameters.AddWithValue("@Cotizacion2Rec", ValorNumerico(Cotizacion2recibohoy))
                                         cmd.Parameters.AddWithValue("@CodVenta", DetFactura.Rows(i).Item("Codventa"))
                                         cmd.Parameters.AddWithValue("@CodNumCuota", DetFactura.Rows(i).Item("Cuota"))
                                         cmd.CommandText = sql
@@ -340,10 +340,10 @@ Partial Public Class Cobranzas
                                         cmd.Parameters.AddWithValue("@CodForCobro", detFormaCobro.Rows(k).Item("CodTipoCobro"))
                                         cmd.Parameters.AddWithValue("@FechaCobro", FechaCobro)
                                         cmd.Parameters.AddWithValue("@TipoAfectado", DetFactura.Rows(i).Item("CodPagare"))
-                                        cmd.Parameters.AddWithValue("@Cotizacion1", ValorNumerico(Cotizacion1Rec))
-                                        cmd.Parameters.AddWithValue("@Cotizacion2", ValorNumerico(Cotizacion2Rec))
-                                        cmd.Parameters.AddWithValue("@Cotizacion1Rec", ValorNumerico(Cotizacion1Aux))
-                                        cmd.Parameters.AddWithValue("@Cotizacion2Rec", ValorNumerico(Cotizacion2Aux))
+                                        cmd.Parameters.AddWithValue("@Cotizacion1", ValorNumerico(Cotizacion1hoy))
+                                        cmd.Parameters.AddWithValue("@Cotizacion2", ValorNumerico(Cotizacion2hoy))
+                                        cmd.Parameters.AddWithValue("@Cotizacion1Rec", ValorNumerico(Cotizacion1recibohoy))
+                                        cmd.Parameters.AddWithValue("@Cotizacion2Rec", ValorNumerico(Cotizacion2recibohoy))
                                         cmd.Parameters.AddWithValue("@CodVenta", DetFactura.Rows(i).Item("Codventa"))
                                         cmd.Parameters.AddWithValue("@CodNumCuota", DetFactura.Rows(i).Item("Cuota"))
                                         cmd.CommandText = sql
