@@ -52,11 +52,11 @@ Partial Public Class Cobranzas
         Dim Cotizacion1 As String
         Dim Cotizacion2 As String
         Dim Importe3 As String
-        Dim CodMonedaTar As Long
+        Dim estadoTarjeta As Long
         Dim importe4 As String
         Dim Cotizacion3 As String
         Dim Cotizacion4 As String
-        Dim codMonedaNC As Long
+        Dim estadoNota As Long
         Dim count4 As Integer
         Dim importe5 As String
         Dim Cotizacion5 As String
@@ -470,7 +470,7 @@ Partial Public Class Cobranzas
                 'inserta tarjetas
                 If DetTarjeta.Rows.Count > 0 Then
                     ' Passed as ESTADO, so every card row is stored with ESTADO 0.
-                    CodMonedaTar = 0
+                    estadoTarjeta = 0
                     For count2 = 0 To DetTarjeta.Rows.Count - 1
                         importe4 = DetTarjeta.Rows(count2).Item("importe")
                         importe4 = importe4.Replace(".", "")
@@ -487,7 +487,7 @@ Partial Public Class Cobranzas
                         comando.CommandText = sql
                         comando.Parameters.Clear()
                         comando.Parameters.AddWithValue("@CodCobranza", NroCobro)
-                        comando.Parameters.AddWithValue("@Estado", CodMonedaTar)
+                        comando.Parameters.AddWithValue("@Estado", estadoTarjeta)
                         comando.Parameters.AddWithValue("@CodMoneda", DetTarjeta.Rows(count2).Item("codmoneda"))
                         comando.Parameters.AddWithValue("@CodForCobro", DetTarjeta.Rows(count2).Item("codTipoFP"))
                         comando.Parameters.AddWithValue("@CodTarjeta", DetTarjeta.Rows(count2).Item("codTarjeta"))
@@ -504,7 +504,7 @@ Partial Public Class Cobranzas
                 'inserta notas de credito
                 If DetNCredito.Rows.Count > 0 Then
                     ' Passed as ESTADO, so every credit-note row is stored with ESTADO 0.
-                    codMonedaNC = 0
+                    estadoNota = 0
                     For count4 = 0 To DetNCredito.Rows.Count - 1
                         importe5 = DetNCredito.Rows(count4).Item("importe")
                         importe5 = importe5.Replace(".", "")
@@ -521,7 +521,7 @@ Partial Public Class Cobranzas
                         comando.CommandText = sql
                         comando.Parameters.Clear()
                         comando.Parameters.AddWithValue("@CodCobranza", NroCobro)
-                        comando.Parameters.AddWithValue("@Estado", codMonedaNC)
+                        comando.Parameters.AddWithValue("@Estado", estadoNota)
                         comando.Parameters.AddWithValue("@CodMoneda", DetNCredito.Rows(count4).Item("codmoneda"))
                         comando.Parameters.AddWithValue("@CodForCobro", DetNCredito.Rows(count4).Item("codTipoFP"))
                         comando.Parameters.AddWithValue("@CodComprobante", DetNCredito.Rows(count4).Item("codTipCom"))
