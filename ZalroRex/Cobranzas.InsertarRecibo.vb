@@ -26,7 +26,7 @@ Partial Public Class Cobranzas
         Dim FaltanteMRPrincipal As Decimal
         Dim ImportePagado As Decimal
         Dim estado As Integer
-        Dim codPagare As Long
+        Dim cuota As Long
         Dim Cotizacion1, Cotizacion2 As String
         Dim codAfectada As Long
         Dim existeRecibo As Integer
@@ -57,7 +57,7 @@ Partial Public Class Cobranzas
             Dim existeMPCobranza As Integer = 0
             Dim i As Integer
             Dim ImporteRFP As String
-            Dim ImporteRForm As Long
+            Dim codFormaCobro As Long
             If detFormaCobro.Rows.Count > 0 Then
                 For i = 0 To detFormaCobro.Rows.Count - 1
                     ImporteRFP = detFormaCobro.Rows(i).Item("importe")
@@ -80,7 +80,7 @@ Partial Public Class Cobranzas
                     Finally
                         dr.Close()
                     End Try
-                    ImporteRForm = detFormaCobro.Rows(i).Item("CodTipoCobro")
+                    codFormaCobro = detFormaCobro.Rows(i).Item("CodTipoCobro")
 
                     Cotizacion1 = CStr(detFormaCobro.Rows(i).Item("cotizacion1"))
                     Cotizacion2 = CStr(detFormaCobro.Rows(i).Item("cotizacion2"))
@@ -174,17 +174,17 @@ Partial Public Class Cobranzas
                             cms.Parameters.Clear()
 
 
-                            Dim CantBill As String
+                            Dim valorBillete As String
                             Dim kk As Integer
                             For kk = 0 To dtBilletes.Rows.Count - 1
                                 If dtBilletes.Rows(kk).Item("LINEACOBRO") = i Then
-                                    CantBill = dtBilletes.Rows(kk).Item("VALOR")
-                                    CantBill = CantBill.Replace(".", "")
-                                    CantBill = CantBill.Replace(",", ".")
+                                    valorBillete = dtBilletes.Rows(kk).Item("VALOR")
+                                    valorBillete = valorBillete.Replace(".", "")
+                                    valorBillete = valorBillete.Replace(",", ".")
 
                                     sql = sql & "INSERT INTO DESGLOSEBILLETEDET(CODDESGLOSE, CODMONEDA, CODBILLETE, CANTIDAD, IMPORTE) " & _
                                     " VALUES (" & codDesglose & ", " & detFormaCobro.Rows(i).Item("CodMoneda") & ", " & dtBilletes.Rows(kk).Item("CODBILLETE") & ",  " & dtBilletes.Rows(kk).Item("CANTIDAD") & ", @VALOR" & kk & "  )"
-                                    cms.Parameters.Add(New SqlParameter("@VALOR" & kk, CantBill))
+                                    cms.Parameters.Add(New SqlParameter("@VALOR" & kk, valorBillete))
                                 End If
                             Next
                             dr.Close()
@@ -218,7 +218,7 @@ Partial Public Class Cobranzas
 
                             importeCuota = DetFactura.Rows(j).Item("Importe")
                             total = DetFactura.Rows(j).Item("SALDOMONEDAPRINCIPAL")
-                            codPagare = DetFactura.Rows(j).Item("CUOTA")
+                            cuota = DetFactura.Rows(j).Item("CUOTA")
                             cotizacion = DetFactura.Rows(j).Item("CotizacionDia")
                             canDecimalMoneda = DetFactura.Rows(j).Item("CantidadDecimales")
 
@@ -242,10 +242,10 @@ Partial Public Class Cobranzas
                                 End If
                                 Dim ImporteP As String
                                 Dim ImporteMR As String
-                                Dim ImporteSP As String
+                                Dim strCodMoneda As String
                                 Dim ImporteMP As String
                                 Dim ImportePR As String
-                                ImporteSP = DetFactura.Rows(j).Item("CodMoneda")
+                                strCodMoneda = DetFactura.Rows(j).Item("CodMoneda")
                                 ImporteP = FaltanteMRPrincipal
                                 ImporteMR = ImportePagado
                                 ' Written in es-PY (formato) whatever the current culture, then
@@ -276,7 +276,7 @@ Partial Public Class Cobranzas
                                     sql = ""
                                     sql = "INSERT INTO FACTURAAFECTADA(CODAFECTADA, CODCOBRANZA, CODVENTA, CODNUMEROCUOTA, CODMONEDA, CODFORCOBRO, IMPORTE, CODUSUARIO, CODEMPRESA, FECGRA)" & _
                                     " VALUES(" & codAfectada & ", " & codigo & ", " & _
-                                    DetFactura.Rows(j).Item("Codventa") & ", " & DetFactura.Rows(j).Item("Cuota") & ", " & codMonedaCobranza & ", " & ImporteRForm & ", " & ImporteMP & ", " & CodUsuario & ", " & CodEmpresa & ", Getdate())"
+                                    DetFactura.Rows(j).Item("Codventa") & ", " & DetFactura.Rows(j).Item("Cuota") & ", " & codMonedaCobranza & ", " & codFormaCobro & ", " & ImporteMP & ", " & CodUsuario & ", " & CodEmpresa & ", Getdate())"
                                     cms.CommandText = sql
                                     cms.ExecuteNonQuery()
 
@@ -307,7 +307,7 @@ Partial Public Class Cobranzas
                                     sql = ""
                                     sql = "INSERT INTO FACTURAAFECTADA2(CODAFECTADA2, CODCOBRANZA, CODPAGARE, NUMEROCUOTA, CODMONEDA, CODFORCOBRO, IMPORTE, CODUSUARIO, CODEMPRESA, FECGRA)" & _
                                     " VALUES(" & codAfectada & ", " & codigo & ", " & _
-                                    DetFactura.Rows(j).Item("CodPagare") & ", " & DetFactura.Rows(j).Item("Cuota") & ", " & codMonedaCobranza & ", " & ImporteRForm & ", " & ImporteMP & ", " & CodUsuario & ", " & CodEmpresa & ", Getdate())"
+                                    DetFactura.Rows(j).Item("CodPagare") & ", " & DetFactura.Rows(j).Item("Cuota") & ", " & codMonedaCobranza & ", " & codFormaCobro & ", " & ImporteMP & ", " & CodUsuario & ", " & CodEmpresa & ", Getdate())"
                                     cms.CommandText = sql
                                     cms.ExecuteNonQuery()
 
@@ -373,7 +373,7 @@ Partial Public Class Cobranzas
             If DetTarjeta.Rows.Count > 0 Then
 
                 Dim iTar As Integer
-                Dim nrotarjeta As Long = 0
+                Dim estadoTarjeta As Long = 0
                 Dim importeFP As Decimal
                 Dim importe23 As String
                 For iTar = 0 To DetTarjeta.Rows.Count - 1
@@ -387,7 +387,7 @@ Partial Public Class Cobranzas
 
                     sql = ""
                     sql = "INSERT INTO TARJETA(CODCOBRANZA, ESTADO, CODMONEDA, CODFORCOBRO," & _
-                    "CODTARJETA, NUMTARJETA, CODMONEDATAR, IMPORTE, COTIZACION1, COTIZACION2) VALUES (" & codigo & "," & nrotarjeta & ", " & DetTarjeta.Rows(iTar).Item("codmoneda") & ", " & DetTarjeta.Rows(iTar).Item("codTipoFP") & ", " & DetTarjeta.Rows(iTar).Item("codTarjeta") & ", @NUMTARJETA, " & DetTarjeta.Rows(iTar).Item("codmoneda") & ", @IMPORTE, @COTIZACION1, @COTIZACION2)"
+                    "CODTARJETA, NUMTARJETA, CODMONEDATAR, IMPORTE, COTIZACION1, COTIZACION2) VALUES (" & codigo & "," & estadoTarjeta & ", " & DetTarjeta.Rows(iTar).Item("codmoneda") & ", " & DetTarjeta.Rows(iTar).Item("codTipoFP") & ", " & DetTarjeta.Rows(iTar).Item("codTarjeta") & ", @NUMTARJETA, " & DetTarjeta.Rows(iTar).Item("codmoneda") & ", @IMPORTE, @COTIZACION1, @COTIZACION2)"
 
                     cms.CommandText = sql
                     cms.Parameters.Clear()
@@ -404,7 +404,7 @@ Partial Public Class Cobranzas
             If DetNCredito.Rows.Count > 0 Then
 
                 Dim iNota As Integer
-                Dim nronota As Long = 0
+                Dim estadoNota As Long = 0
                 Dim importeFP As Decimal
                 Dim importe231 As String
                 For iNota = 0 To DetNCredito.Rows.Count - 1
@@ -418,7 +418,7 @@ Partial Public Class Cobranzas
 
                     sql = ""
                     sql = "INSERT INTO NOTACREDITO(CODCOBRANZA, ESTADO, CODMONEDA, CODFORCOBRO," & _
-                    "CODCOMPROBANTE, NUMNOTACREDITO, CODMONEDANC, IMPORTE, COTIZACION1, COTIZACION2) VALUES (" & codigo & "," & nronota & ", " & DetNCredito.Rows(iNota).Item("codmoneda") & ", " & DetNCredito.Rows(iNota).Item("codTipoFP") & ", " & DetNCredito.Rows(iNota).Item("codTipCom") & ", @NROCREDITO, " & DetNCredito.Rows(iNota).Item("codmoneda") & ", @IMPORTE, @COTIZACION1, @COTIZACION2)"
+                    "CODCOMPROBANTE, NUMNOTACREDITO, CODMONEDANC, IMPORTE, COTIZACION1, COTIZACION2) VALUES (" & codigo & "," & estadoNota & ", " & DetNCredito.Rows(iNota).Item("codmoneda") & ", " & DetNCredito.Rows(iNota).Item("codTipoFP") & ", " & DetNCredito.Rows(iNota).Item("codTipCom") & ", @NROCREDITO, " & DetNCredito.Rows(iNota).Item("codmoneda") & ", @IMPORTE, @COTIZACION1, @COTIZACION2)"
 
                     cms.CommandText = sql
                     cms.Parameters.Clear()
