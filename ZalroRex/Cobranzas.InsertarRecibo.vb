@@ -342,13 +342,13 @@ Partial Public Class Cobranzas
 
                 Dim im As Integer
                 For im = 0 To DetCheque.Rows.Count - 1
-                    Dim importe1 As String
+                    Dim importeCheque As String
 
                     Dim totalCheques As Decimal
 
-                    importe1 = CStr(DetCheque.Rows(im).Item("importe"))
-                    importe1 = importe1.Replace(".", "")
-                    importe1 = importe1.Replace(",", ".")
+                    importeCheque = CStr(DetCheque.Rows(im).Item("importe"))
+                    importeCheque = importeCheque.Replace(".", "")
+                    importeCheque = importeCheque.Replace(",", ".")
 
                     Cotizacion1 = CStr(DetCheque.Rows(im).Item("cotizacion1"))
                     Cotizacion2 = CStr(DetCheque.Rows(im).Item("cotizacion2"))
@@ -360,7 +360,7 @@ Partial Public Class Cobranzas
                     cms.CommandText = sql
                     cms.Parameters.Clear()
                     cms.Parameters.Add(New SqlParameter("@FECHAVCTO", CStr(DetCheque.Rows(im).Item("Vencimiento"))))
-                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importe1))
+                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importeCheque))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION1", Funcion.Cadenas.Reemplazar(Cotizacion1, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION2", Funcion.Cadenas.Reemplazar(Cotizacion2, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@NUMCHEQUE", DetCheque.Rows(im).Item("numerocheque").ToString()))
@@ -375,12 +375,12 @@ Partial Public Class Cobranzas
                 Dim iTar As Integer
                 Dim estadoTarjeta As Long = 0
                 Dim importeFP As Decimal
-                Dim importe23 As String
+                Dim importeTarjeta As String
                 For iTar = 0 To DetTarjeta.Rows.Count - 1
 
-                    importe23 = CStr(DetTarjeta.Rows(iTar).Item("importe"))
-                    importe23 = importe23.Replace(".", "")
-                    importe23 = importe23.Replace(",", ".")
+                    importeTarjeta = CStr(DetTarjeta.Rows(iTar).Item("importe"))
+                    importeTarjeta = importeTarjeta.Replace(".", "")
+                    importeTarjeta = importeTarjeta.Replace(",", ".")
 
                     Cotizacion1 = CStr(DetTarjeta.Rows(iTar).Item("cotizacion1"))
                     Cotizacion2 = CStr(DetTarjeta.Rows(iTar).Item("cotizacion2"))
@@ -391,7 +391,7 @@ Partial Public Class Cobranzas
 
                     cms.CommandText = sql
                     cms.Parameters.Clear()
-                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importe23))
+                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importeTarjeta))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION1", Funcion.Cadenas.Reemplazar(Cotizacion1, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION2", Funcion.Cadenas.Reemplazar(Cotizacion2, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@NUMTARJETA", DetTarjeta.Rows(iTar).Item("numeroTarjeta").ToString()))
@@ -406,12 +406,12 @@ Partial Public Class Cobranzas
                 Dim iNota As Integer
                 Dim estadoNota As Long = 0
                 Dim importeFP As Decimal
-                Dim importe231 As String
+                Dim importeNota As String
                 For iNota = 0 To DetNCredito.Rows.Count - 1
 
-                    importe231 = CStr(DetNCredito.Rows(iNota).Item("importe"))
-                    importe231 = importe231.Replace(".", "")
-                    importe231 = importe231.Replace(",", ".")
+                    importeNota = CStr(DetNCredito.Rows(iNota).Item("importe"))
+                    importeNota = importeNota.Replace(".", "")
+                    importeNota = importeNota.Replace(",", ".")
 
                     Cotizacion1 = CStr(DetNCredito.Rows(iNota).Item("cotizacion1"))
                     Cotizacion2 = CStr(DetNCredito.Rows(iNota).Item("cotizacion2"))
@@ -422,7 +422,7 @@ Partial Public Class Cobranzas
 
                     cms.CommandText = sql
                     cms.Parameters.Clear()
-                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importe231))
+                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importeNota))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION1", Funcion.Cadenas.Reemplazar(Cotizacion1, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION2", Funcion.Cadenas.Reemplazar(Cotizacion2, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@NROCREDITO", DetNCredito.Rows(iNota).Item("NroCredito").ToString()))
@@ -439,12 +439,12 @@ Partial Public Class Cobranzas
 
                 Dim iDef As Integer
                 Dim importeFP As Decimal
-                Dim importe32 As String
+                Dim importeDefinido As String
                 For iDef = 0 To DetDefinido.Rows.Count - 1
 
-                    importe32 = CStr(DetDefinido.Rows(iDef).Item("importe"))
-                    importe32 = importe32.Replace(".", "")
-                    importe32 = importe32.Replace(",", ".")
+                    importeDefinido = CStr(DetDefinido.Rows(iDef).Item("importe"))
+                    importeDefinido = importeDefinido.Replace(".", "")
+                    importeDefinido = importeDefinido.Replace(",", ".")
                     Cotizacion1 = CStr(DetDefinido.Rows(iDef).Item("cotizacion1"))
                     Cotizacion2 = CStr(DetDefinido.Rows(iDef).Item("cotizacion2"))
 
@@ -467,7 +467,7 @@ Partial Public Class Cobranzas
                         "DESDEFINIDO, IMPORTE) VALUES (" & codDefinido2 & ", " & codigo & ", " & DetDefinido.Rows(iDef).Item("codmoneda") & ", " & DetDefinido.Rows(iDef).Item("codTipoFP") & ", @DESDEFINIDO, @IMPORTE)"
                     cms.CommandText = sql
                     cms.Parameters.Clear()
-                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importe32))
+                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importeDefinido))
                     cms.Parameters.Add(New SqlParameter("@DESDEFINIDO", DetDefinido.Rows(iDef).Item("DesDefinido").ToString()))
                     cms.ExecuteNonQuery()
                     cms.Parameters.Clear()
