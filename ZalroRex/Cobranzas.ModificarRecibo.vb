@@ -33,11 +33,11 @@ Partial Public Class Cobranzas
         Dim CantidadDecimales As Integer
         Dim CantidadDecimalesPrincipal As Integer
         Dim MontoDes As Decimal
-        Dim salioEnBreak As Integer
-        Dim salioEnBreak2 As Integer
+        Dim cuotaCompleta As Integer
+        Dim cuotaCompleta2 As Integer
         Dim imp As Decimal
         Dim imp1 As Decimal
-        Dim impMúltiple As Decimal
+        Dim impAplicado As Decimal
         Dim dfila As Integer
         Dim sdfila, sdfila2 As Integer
 
@@ -62,7 +62,7 @@ Partial Public Class Cobranzas
             Dim Cotizacion2rec As String
 
             Dim CodMoneda As Integer
-            Dim codpagos As Long
+            Dim codMonedaCuota As Long
             Dim SaldoCobroobservacion As Decimal
             Dim dfila2 As Integer
             dfila = 0
@@ -142,7 +142,7 @@ Partial Public Class Cobranzas
                             ' next form resumes from dfila.
                             If MontoDes > 0 Then
                                 dfila2 = 0
-                                codpagos = DetFactura.Rows(df).Item("CODMONEDA")
+                                codMonedaCuota = DetFactura.Rows(df).Item("CODMONEDA")
                                 cotdia = DetFactura.Rows(df).Item("COTIZACIONDEBITO")
                                 imp = DetFactura.Rows(df).Item("Importe") - aplicado(df)
                                 SaldoCobroobservacion = DetFactura.Rows(df).Item("SALDOMONEDAPRINCIPAL")
@@ -164,7 +164,7 @@ Partial Public Class Cobranzas
                                     Else
                                         If imp1 <= MontoDes Then
                                             MontoDes = MontoDes - imp1
-                                            salioEnBreak = 1
+                                            cuotaCompleta = 1
                                         End If
                                     End If
                                     ImporteCobrar = imp1
@@ -177,7 +177,7 @@ Partial Public Class Cobranzas
                                     ' covered, the result is capped at imp.
                                     imptot = Math.Round(imp1 / cotdia, cantdecimalindice)
                                     imp1 = Math.Round(imp1 / cotdia, cantdecimalindice)
-                                    If salioEnBreak = 1 Then
+                                    If cuotaCompleta = 1 Then
                                         If imp < imptot Then
                                             imptot = imp
                                             imp1 = imp
@@ -229,7 +229,7 @@ Partial Public Class Cobranzas
                     dfila = p
                     If imp > 0 Then
                         dfila2 = 0
-                        codpagos = DetFactura.Rows(p).Item("CODMONEDA")
+                        codMonedaCuota = DetFactura.Rows(p).Item("CODMONEDA")
                         cotdia = DetFactura.Rows(p).Item("COTIZACIONDEBITO")
                         imptot = DetFactura.Rows(p).Item("Importe")
                         SaldoCobroobservacion = DetFactura.Rows(p).Item("SALDOMONEDAPRINCIPAL")
@@ -237,24 +237,24 @@ Partial Public Class Cobranzas
                         Cotizacion = DetFactura.Rows(p).Item("CotizacionDia")
                         cantidaddecimalmonedaprincipal = DetFactura.Rows(p).Item("CantidadDecimales")
                         If imptot > 0 Then
-                            impMúltiple = imptot
+                            impAplicado = imptot
                             ' The applied amount is the smaller of the instalment's remaining
                             ' Importe and its receipt amount. For example, Importe 80 with
                             ' impRecibo 100 applies 80.
-                            If impMúltiple > imp Then
-                                impMúltiple = imp
+                            If impAplicado > imp Then
+                                impAplicado = imp
                                 imp = 0
                             Else
-                                If impMúltiple <= imp Then
-                                    imp = imp - impMúltiple
-                                    salioEnBreak2 = 1
+                                If impAplicado <= imp Then
+                                    imp = imp - impAplicado
+                                    cuotaCompleta2 = 1
                                 End If
                             End If
-                            impn = impMúltiple
-                            If salioEnBreak2 = 1 Then
+                            impn = impAplicado
+                            If cuotaCompleta2 = 1 Then
                                 If imptot < impn Then
                                     impn = imptot
-                                    impMúltiple = imptot
+                                    impAplicado = imptot
                                 End If
                             End If
                             CodMoneda2 = DetFactura.Rows(p).Item("CodMoneda")
@@ -265,7 +265,7 @@ Partial Public Class Cobranzas
                             AsignarParametro(com, "@Cotizacion2hoy", If(Cotizacion2hoy, ""))
                             AsignarParametro(com, "@Cotizacion1recibohoy", If(Cotizacion1recibohoy, ""))
                             AsignarParametro(com, "@Cotizacion2recibohoy", If(Cotizacion2recibohoy, ""))
-                            cadena = impMúltiple.ToString(formato)
+                            cadena = impAplicado.ToString(formato)
                             cadena2 = impn.ToString(formato)
                             cadena = cadena.Replace(".", "")
                             cadena = cadena.Replace(",", ".")
