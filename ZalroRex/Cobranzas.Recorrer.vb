@@ -12,7 +12,7 @@ Partial Public Class Cobranzas
     '***  Se Elimina una aplicacion de recibo y se restituyen los saldos ***
     '***********************************************************************
     Public Function EliminarAplicacionRecibo(ByVal valor_de_la_clave_primaria As String, ByVal DetFactura As DataTable, ByVal CodEmpresa As Long) As Boolean
-        Dim codigo1 As Integer
+        Dim codAplica As Integer
         cnn = New SqlConnection
         Dim csc As New BD.ABD
         cnn = csc.Abrir
@@ -78,12 +78,12 @@ Partial Public Class Cobranzas
             dr.Close()
             If DetFactura.Rows.Count > 0 Then
                 For j = 0 To DetFactura.Rows.Count - 1
-                    codigo1 = DetFactura.Rows(j)("Codaplica")
+                    codAplica = DetFactura.Rows(j)("Codaplica")
                     ImporteMonedaCobro = DetFactura.Rows(j)("Importe")
                     ' Only detail rows belonging to this application are restored. Rows with any
-                    ' other Codaplica are skipped silently. codigo1 is an Integer, so a Codaplica
+                    ' other Codaplica are skipped silently. codAplica is an Integer, so a Codaplica
                     ' above 2,147,483,647 throws and rolls back.
-                    If codigo1 = CodAplicada Then
+                    If codAplica = CodAplicada Then
                         ' CodPagare 0 marks an invoice installment in FACTURACOBRAR. Any other
                         ' value is a promissory note, whose installment and total are both raised
                         ' by the same amount. Example: Importe 150 on note 7, installment 2, adds
