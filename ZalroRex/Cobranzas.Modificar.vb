@@ -377,11 +377,11 @@ Partial Public Class Cobranzas
                 ' If the rollback itself fails while the connection is still attached, that error
                 ' is shown instead of the original one.
                 If trans.Connection IsNot Nothing Then
-                    MsgBox("Error" + Chr(13) + Chr(10) + ex2.Message)
+                    MsgBox("Error" + vbCrLf + ex2.Message)
                     Return False
                 End If
             End Try
-            MsgBox("Error" + Chr(13) + Chr(10) + ex.Message)
+            MsgBox("Error" + vbCrLf + ex.Message)
             Return False
         Finally
             ' The connection is closed on both success and failure.
