@@ -26,7 +26,7 @@ Partial Public Class Cobranzas
         Dim FaltanteMRPrincipal As Decimal
         Dim ImportePagado As Decimal
         Dim estado As Integer
-        Dim codPagare As Long
+        Dim cuota As Long
         Dim Cotizacion1, Cotizacion2 As String
         Dim codAfectada As Long
         Dim existeRecibo As Integer
@@ -57,7 +57,7 @@ Partial Public Class Cobranzas
             Dim existeMPCobranza As Integer = 0
             Dim i As Integer
             Dim ImporteRFP As String
-            Dim ImporteRForm As Long
+            Dim codFormaCobro As Long
             If detFormaCobro.Rows.Count > 0 Then
                 For i = 0 To detFormaCobro.Rows.Count - 1
                     ImporteRFP = detFormaCobro.Rows(i).Item("importe")
@@ -80,7 +80,7 @@ Partial Public Class Cobranzas
                     Finally
                         dr.Close()
                     End Try
-                    ImporteRForm = detFormaCobro.Rows(i).Item("CodTipoCobro")
+                    codFormaCobro = detFormaCobro.Rows(i).Item("CodTipoCobro")
 
                     Cotizacion1 = CStr(detFormaCobro.Rows(i).Item("cotizacion1"))
                     Cotizacion2 = CStr(detFormaCobro.Rows(i).Item("cotizacion2"))
@@ -174,17 +174,17 @@ Partial Public Class Cobranzas
                             cms.Parameters.Clear()
 
 
-                            Dim CantBill As String
+                            Dim valorBillete As String
                             Dim kk As Integer
                             For kk = 0 To dtBilletes.Rows.Count - 1
                                 If dtBilletes.Rows(kk).Item("LINEACOBRO") = i Then
-                                    CantBill = dtBilletes.Rows(kk).Item("VALOR")
-                                    CantBill = CantBill.Replace(".", "")
-                                    CantBill = CantBill.Replace(",", ".")
+                                    valorBillete = dtBilletes.Rows(kk).Item("VALOR")
+                                    valorBillete = valorBillete.Replace(".", "")
+                                    valorBillete = valorBillete.Replace(",", ".")
 
                                     sql = sql & "INSERT INTO DESGLOSEBILLETEDET(CODDESGLOSE, CODMONEDA, CODBILLETE, CANTIDAD, IMPORTE) " & _
                                     " VALUES (" & codDesglose & ", " & detFormaCobro.Rows(i).Item("CodMoneda") & ", " & dtBilletes.Rows(kk).Item("CODBILLETE") & ",  " & dtBilletes.Rows(kk).Item("CANTIDAD") & ", @VALOR" & kk & "  )"
-                                    cms.Parameters.Add(New SqlParameter("@VALOR" & kk, CantBill))
+                                    cms.Parameters.Add(New SqlParameter("@VALOR" & kk, valorBillete))
                                 End If
                             Next
                             dr.Close()
@@ -218,7 +218,7 @@ Partial Public Class Cobranzas
 
                             importeCuota = DetFactura.Rows(j).Item("Importe")
                             total = DetFactura.Rows(j).Item("SALDOMONEDAPRINCIPAL")
-                            codPagare = DetFactura.Rows(j).Item("CUOTA")
+                            cuota = DetFactura.Rows(j).Item("CUOTA")
                             cotizacion = DetFactura.Rows(j).Item("CotizacionDia")
                             canDecimalMoneda = DetFactura.Rows(j).Item("CantidadDecimales")
 
@@ -242,10 +242,10 @@ Partial Public Class Cobranzas
                                 End If
                                 Dim ImporteP As String
                                 Dim ImporteMR As String
-                                Dim ImporteSP As String
+                                Dim strCodMoneda As String
                                 Dim ImporteMP As String
                                 Dim ImportePR As String
-                                ImporteSP = DetFactura.Rows(j).Item("CodMoneda")
+                                strCodMoneda = DetFactura.Rows(j).Item("CodMoneda")
                                 ImporteP = FaltanteMRPrincipal
                                 ImporteMR = ImportePagado
                                 ' Written in es-PY (formato) whatever the current culture, then
@@ -276,7 +276,7 @@ Partial Public Class Cobranzas
                                     sql = ""
                                     sql = "INSERT INTO FACTURAAFECTADA(CODAFECTADA, CODCOBRANZA, CODVENTA, CODNUMEROCUOTA, CODMONEDA, CODFORCOBRO, IMPORTE, CODUSUARIO, CODEMPRESA, FECGRA)" & _
                                     " VALUES(" & codAfectada & ", " & codigo & ", " & _
-                                    DetFactura.Rows(j).Item("Codventa") & ", " & DetFactura.Rows(j).Item("Cuota") & ", " & codMonedaCobranza & ", " & ImporteRForm & ", " & ImporteMP & ", " & CodUsuario & ", " & CodEmpresa & ", Getdate())"
+                                    DetFactura.Rows(j).Item("Codventa") & ", " & DetFactura.Rows(j).Item("Cuota") & ", " & codMonedaCobranza & ", " & codFormaCobro & ", " & ImporteMP & ", " & CodUsuario & ", " & CodEmpresa & ", Getdate())"
                                     cms.CommandText = sql
                                     cms.ExecuteNonQuery()
 
@@ -307,7 +307,7 @@ Partial Public Class Cobranzas
                                     sql = ""
                                     sql = "INSERT INTO FACTURAAFECTADA2(CODAFECTADA2, CODCOBRANZA, CODPAGARE, NUMEROCUOTA, CODMONEDA, CODFORCOBRO, IMPORTE, CODUSUARIO, CODEMPRESA, FECGRA)" & _
                                     " VALUES(" & codAfectada & ", " & codigo & ", " & _
-                                    DetFactura.Rows(j).Item("CodPagare") & ", " & DetFactura.Rows(j).Item("Cuota") & ", " & codMonedaCobranza & ", " & ImporteRForm & ", " & ImporteMP & ", " & CodUsuario & ", " & CodEmpresa & ", Getdate())"
+                                    DetFactura.Rows(j).Item("CodPagare") & ", " & DetFactura.Rows(j).Item("Cuota") & ", " & codMonedaCobranza & ", " & codFormaCobro & ", " & ImporteMP & ", " & CodUsuario & ", " & CodEmpresa & ", Getdate())"
                                     cms.CommandText = sql
                                     cms.ExecuteNonQuery()
 
@@ -342,13 +342,13 @@ Partial Public Class Cobranzas
 
                 Dim im As Integer
                 For im = 0 To DetCheque.Rows.Count - 1
-                    Dim importe1 As String
+                    Dim importeCheque As String
 
                     Dim totalCheques As Decimal
 
-                    importe1 = CStr(DetCheque.Rows(im).Item("importe"))
-                    importe1 = importe1.Replace(".", "")
-                    importe1 = importe1.Replace(",", ".")
+                    importeCheque = CStr(DetCheque.Rows(im).Item("importe"))
+                    importeCheque = importeCheque.Replace(".", "")
+                    importeCheque = importeCheque.Replace(",", ".")
 
                     Cotizacion1 = CStr(DetCheque.Rows(im).Item("cotizacion1"))
                     Cotizacion2 = CStr(DetCheque.Rows(im).Item("cotizacion2"))
@@ -360,7 +360,7 @@ Partial Public Class Cobranzas
                     cms.CommandText = sql
                     cms.Parameters.Clear()
                     cms.Parameters.Add(New SqlParameter("@FECHAVCTO", CStr(DetCheque.Rows(im).Item("Vencimiento"))))
-                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importe1))
+                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importeCheque))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION1", Funcion.Cadenas.Reemplazar(Cotizacion1, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION2", Funcion.Cadenas.Reemplazar(Cotizacion2, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@NUMCHEQUE", DetCheque.Rows(im).Item("numerocheque").ToString()))
@@ -373,25 +373,25 @@ Partial Public Class Cobranzas
             If DetTarjeta.Rows.Count > 0 Then
 
                 Dim iTar As Integer
-                Dim nrotarjeta As Long = 0
+                Dim estadoTarjeta As Long = 0
                 Dim importeFP As Decimal
-                Dim importe23 As String
+                Dim importeTarjeta As String
                 For iTar = 0 To DetTarjeta.Rows.Count - 1
 
-                    importe23 = CStr(DetTarjeta.Rows(iTar).Item("importe"))
-                    importe23 = importe23.Replace(".", "")
-                    importe23 = importe23.Replace(",", ".")
+                    importeTarjeta = CStr(DetTarjeta.Rows(iTar).Item("importe"))
+                    importeTarjeta = importeTarjeta.Replace(".", "")
+                    importeTarjeta = importeTarjeta.Replace(",", ".")
 
                     Cotizacion1 = CStr(DetTarjeta.Rows(iTar).Item("cotizacion1"))
                     Cotizacion2 = CStr(DetTarjeta.Rows(iTar).Item("cotizacion2"))
 
                     sql = ""
                     sql = "INSERT INTO TARJETA(CODCOBRANZA, ESTADO, CODMONEDA, CODFORCOBRO," & _
-                    "CODTARJETA, NUMTARJETA, CODMONEDATAR, IMPORTE, COTIZACION1, COTIZACION2) VALUES (" & codigo & "," & nrotarjeta & ", " & DetTarjeta.Rows(iTar).Item("codmoneda") & ", " & DetTarjeta.Rows(iTar).Item("codTipoFP") & ", " & DetTarjeta.Rows(iTar).Item("codTarjeta") & ", @NUMTARJETA, " & DetTarjeta.Rows(iTar).Item("codmoneda") & ", @IMPORTE, @COTIZACION1, @COTIZACION2)"
+                    "CODTARJETA, NUMTARJETA, CODMONEDATAR, IMPORTE, COTIZACION1, COTIZACION2) VALUES (" & codigo & "," & estadoTarjeta & ", " & DetTarjeta.Rows(iTar).Item("codmoneda") & ", " & DetTarjeta.Rows(iTar).Item("codTipoFP") & ", " & DetTarjeta.Rows(iTar).Item("codTarjeta") & ", @NUMTARJETA, " & DetTarjeta.Rows(iTar).Item("codmoneda") & ", @IMPORTE, @COTIZACION1, @COTIZACION2)"
 
                     cms.CommandText = sql
                     cms.Parameters.Clear()
-                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importe23))
+                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importeTarjeta))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION1", Funcion.Cadenas.Reemplazar(Cotizacion1, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION2", Funcion.Cadenas.Reemplazar(Cotizacion2, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@NUMTARJETA", DetTarjeta.Rows(iTar).Item("numeroTarjeta").ToString()))
@@ -404,25 +404,25 @@ Partial Public Class Cobranzas
             If DetNCredito.Rows.Count > 0 Then
 
                 Dim iNota As Integer
-                Dim nronota As Long = 0
+                Dim estadoNota As Long = 0
                 Dim importeFP As Decimal
-                Dim importe231 As String
+                Dim importeNota As String
                 For iNota = 0 To DetNCredito.Rows.Count - 1
 
-                    importe231 = CStr(DetNCredito.Rows(iNota).Item("importe"))
-                    importe231 = importe231.Replace(".", "")
-                    importe231 = importe231.Replace(",", ".")
+                    importeNota = CStr(DetNCredito.Rows(iNota).Item("importe"))
+                    importeNota = importeNota.Replace(".", "")
+                    importeNota = importeNota.Replace(",", ".")
 
                     Cotizacion1 = CStr(DetNCredito.Rows(iNota).Item("cotizacion1"))
                     Cotizacion2 = CStr(DetNCredito.Rows(iNota).Item("cotizacion2"))
 
                     sql = ""
                     sql = "INSERT INTO NOTACREDITO(CODCOBRANZA, ESTADO, CODMONEDA, CODFORCOBRO," & _
-                    "CODCOMPROBANTE, NUMNOTACREDITO, CODMONEDANC, IMPORTE, COTIZACION1, COTIZACION2) VALUES (" & codigo & "," & nronota & ", " & DetNCredito.Rows(iNota).Item("codmoneda") & ", " & DetNCredito.Rows(iNota).Item("codTipoFP") & ", " & DetNCredito.Rows(iNota).Item("codTipCom") & ", @NROCREDITO, " & DetNCredito.Rows(iNota).Item("codmoneda") & ", @IMPORTE, @COTIZACION1, @COTIZACION2)"
+                    "CODCOMPROBANTE, NUMNOTACREDITO, CODMONEDANC, IMPORTE, COTIZACION1, COTIZACION2) VALUES (" & codigo & "," & estadoNota & ", " & DetNCredito.Rows(iNota).Item("codmoneda") & ", " & DetNCredito.Rows(iNota).Item("codTipoFP") & ", " & DetNCredito.Rows(iNota).Item("codTipCom") & ", @NROCREDITO, " & DetNCredito.Rows(iNota).Item("codmoneda") & ", @IMPORTE, @COTIZACION1, @COTIZACION2)"
 
                     cms.CommandText = sql
                     cms.Parameters.Clear()
-                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importe231))
+                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importeNota))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION1", Funcion.Cadenas.Reemplazar(Cotizacion1, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@COTIZACION2", Funcion.Cadenas.Reemplazar(Cotizacion2, ",", ".")))
                     cms.Parameters.Add(New SqlParameter("@NROCREDITO", DetNCredito.Rows(iNota).Item("NroCredito").ToString()))
@@ -439,12 +439,12 @@ Partial Public Class Cobranzas
 
                 Dim iDef As Integer
                 Dim importeFP As Decimal
-                Dim importe32 As String
+                Dim importeDefinido As String
                 For iDef = 0 To DetDefinido.Rows.Count - 1
 
-                    importe32 = CStr(DetDefinido.Rows(iDef).Item("importe"))
-                    importe32 = importe32.Replace(".", "")
-                    importe32 = importe32.Replace(",", ".")
+                    importeDefinido = CStr(DetDefinido.Rows(iDef).Item("importe"))
+                    importeDefinido = importeDefinido.Replace(".", "")
+                    importeDefinido = importeDefinido.Replace(",", ".")
                     Cotizacion1 = CStr(DetDefinido.Rows(iDef).Item("cotizacion1"))
                     Cotizacion2 = CStr(DetDefinido.Rows(iDef).Item("cotizacion2"))
 
@@ -467,7 +467,7 @@ Partial Public Class Cobranzas
                         "DESDEFINIDO, IMPORTE) VALUES (" & codDefinido2 & ", " & codigo & ", " & DetDefinido.Rows(iDef).Item("codmoneda") & ", " & DetDefinido.Rows(iDef).Item("codTipoFP") & ", @DESDEFINIDO, @IMPORTE)"
                     cms.CommandText = sql
                     cms.Parameters.Clear()
-                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importe32))
+                    cms.Parameters.Add(New SqlParameter("@IMPORTE", importeDefinido))
                     cms.Parameters.Add(New SqlParameter("@DESDEFINIDO", DetDefinido.Rows(iDef).Item("DesDefinido").ToString()))
                     cms.ExecuteNonQuery()
                     cms.Parameters.Clear()
