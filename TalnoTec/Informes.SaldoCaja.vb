@@ -14,7 +14,7 @@ Partial Public Class Informes
 #Region " Informe de saldos de cajas "
 
     Public Function infSaldoCaja(ByVal desdeCaja As String, ByVal hastaCaja As String, ByVal desdeFecha As String, ByVal hastaFecha As String, ByVal desdeHora As String, ByVal hastaHora As String, ByVal hora As Boolean, ByVal codMoneda As Long, ByVal moneda As String, ByVal cotizacion As String, ByVal canDecimales As Integer, ByVal condiciones As String, ByVal NumTurnoDesde As String, ByVal NumturnoHasta As String, ByVal desturno1 As String, ByVal desturno2 As String, ByVal NUMAPERTURA As String) As DataSet
-        Dim Fecha As String
+        Dim numCierre As String
         ds.Clear()
         sql = ""
         ' Instruccion sql para optener los datos de empresa
@@ -135,9 +135,9 @@ Partial Public Class Informes
             While dr.Read
 
                 ' Averigua si el parametro Numero de cierre ha cambiado
-                If Fecha <> CStr(dr("NUMCIERRE")) Then
+                If numCierre <> CStr(dr("NUMCIERRE")) Then
 
-                    Fecha = CStr(dr("NUMCIERRE"))
+                    numCierre = CStr(dr("NUMCIERRE"))
                     sql = ""
                     sql = "SELECT CS.SALDOCIERRE AS IMPORTE, " & vbCrLf & _
                     "(CS.SALDOCIERRE * CS.COTIZACION1) AS IMPORTEINFORME, " & vbCrLf & _
