@@ -126,8 +126,8 @@ Partial Public Class Informes
 
         ticket.AddHeaderLine("")
         Dim numlinea As Long = 0
-        Dim downloadsize, id1 As Decimal
-        downloadsize = 0
+        Dim sumaImportes, id1 As Decimal
+        sumaImportes = 0
         Cliente = ""
         NombreProducto = ""
         CodProducto = ""
@@ -184,7 +184,7 @@ Partial Public Class Informes
 
                 ' Running sum of the line amounts. Together with the sale discount it gives TOTAL
                 ' A PAGAR.
-                downloadsize += CDbl(Rtext.Text)
+                sumaImportes += CDbl(Rtext.Text)
                 Rdescuento.Text = dr("DESCUENTO")
 
 
@@ -285,7 +285,7 @@ Partial Public Class Informes
         Dim total1 As Decimal = 0
         ' Amount due is the sum of line amounts minus the sale discount, with the discount rounded
         ' to the money decimals. For example, 150000 - 5000 = 145000.
-        total1 = downloadsize - Math.Round(CDec(Rdescuento.Text), candecimales)
+        total1 = sumaImportes - Math.Round(CDec(Rdescuento.Text), candecimales)
 
         Dim Rtext1 As New TxtMoneda.TxtMoneda
         Rtext1.TxtMonedaDecimales = candecimales
