@@ -21,7 +21,7 @@ Partial Public Class Informes
         Dim Rpagado As New TxtMoneda.TxtMoneda
         Dim RDescEspecial As New TxtMoneda.TxtMoneda
 
-        Dim NumVenta, Cliente, Cedula, dircliente, fecha, vendedor, F51, F52, DirSuc, TelEmp, Sucursal, DirSucursal, modpago, telef, CodProducto, NombreProducto As String
+        Dim NumVenta, Cliente, Cedula, dircliente, fecha, vendedor, NomEmp, RucEmp, DirSuc, TelEmp, Sucursal, DirSucursal, modpago, telef, CodProducto, NombreProducto As String
         Dim TotalExenta, id, totaliva, topeiva, gravada, tope1iva, gravada1, iva1, totiva, iva2, iva22 As Decimal
         Dim RucCliente As String
         Dim CamAux1, CamAux2 As String
@@ -75,8 +75,8 @@ Partial Public Class Informes
             dr = cmd.ExecuteReader
             Do While dr.Read
 
-                F51 = RecortaCaracteres(CStr(dr("NOMFANTASIA")), 40)
-                F52 = RecortaCaracteres(CStr("R.U.C. " + dr("RUC")), 40)
+                NomEmp = RecortaCaracteres(CStr(dr("NOMFANTASIA")), 40)
+                RucEmp = RecortaCaracteres(CStr("R.U.C. " + dr("RUC")), 40)
                 DirSuc = RecortaCaracteres(CStr(dr("DIRECCION")), 40)
                 TelEmp = RecortaCaracteres(CStr("TEL. " & dr("TELEFONO")), 40)
 
@@ -84,8 +84,8 @@ Partial Public Class Informes
                 ' matches no row, the receipt has no company lines.
                 ticket.AddHeaderLine(RecortaCaracteres("* * * * *", 40))
                 ticket.AddHeaderLine("")
-                ticket.AddHeaderLine(F51)
-                ticket.AddHeaderLine(F52)
+                ticket.AddHeaderLine(NomEmp)
+                ticket.AddHeaderLine(RucEmp)
                 ticket.AddHeaderLine(DirSuc)
                 ticket.AddHeaderLine(TelEmp)
             Loop
