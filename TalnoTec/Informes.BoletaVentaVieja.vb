@@ -24,7 +24,7 @@ Partial Public Class Informes
         Dim NumVenta, Cliente, Cedula, dircliente, fecha, vendedor, NomEmp, RucEmp, DirSuc, TelEmp, Sucursal, DirSucursal, modpago, telef, CodProducto, NombreProducto As String
         Dim TotalExenta, id, totaliva, topeiva, gravada, tope1iva, gravada1, iva1, totiva, iva2, iva22 As Decimal
         Dim RucCliente As String
-        Dim CamAux1, CamAux2 As String
+        Dim strImporte, strPrecio As String
         totaliva = 0
         tope1iva = 0
         topeiva = 0
@@ -208,17 +208,17 @@ Partial Public Class Informes
                 modpago = dr("MODALIDADPAGO")
 
                 ticket.AddItem(NombreProducto, "", "")
-                CamAux2 = RPrecio.Text
-                CamAux1 = Rtext.Text
+                strPrecio = RPrecio.Text
+                strImporte = Rtext.Text
                 ' Commas are removed so the price and amount columns keep fixed widths. Quantity
                 ' is padded to 13, price to 9 and amount to 10.
-                CamAux2 = CamAux2.Replace(",", "")
-                CamAux1 = CamAux1.Replace(",", "")
+                strPrecio = strPrecio.Replace(",", "")
+                strImporte = strImporte.Replace(",", "")
                 ' Running sum of the per-line discount amounts. After the last row, RDescEspecial
                 ' holds the sale total.
                 desc2 = desc2 + dr("IMPORTEDESCUENTO")
                 RDescEspecial.Text = CStr(desc2)
-                ticket.AddItem(CStr(Math.Round(dr("CANTIDAD"), 2)).PadLeft(13), "", CamAux2.PadLeft(9) & CamAux1.PadLeft(10))
+                ticket.AddItem(CStr(Math.Round(dr("CANTIDAD"), 2)).PadLeft(13), "", strPrecio.PadLeft(9) & strImporte.PadLeft(10))
 
                 ' Only lines taxed at 5 or 10 add to a taxable total. Other rates and zero add to
                 ' neither.
