@@ -76,7 +76,7 @@ Partial Public Class Informes
         Dim detallecabecera8 As String
 
         Dim detallecabecera As String
-        Dim partirnombrefan As Int32
+        Dim minimarket As Int32
 
         Try
             sql = "SELECT RTRIM(E.NOMFANTASIA) AS NOMFANTASIA, " & vbCrLf &
@@ -113,13 +113,13 @@ Partial Public Class Informes
                 detallecabecera6 = RecortaCaracteres("ESTACIONES DE SERVICIO", 40)
 
                 detallecabecera8 = RecortaCaracteres("MINIMARKET", 40)
-                partirdir = CInt(dr("MINIMARKET"))
-                partirnombrefan = CInt(dr("PARTIRDIR"))
+                minimarket = CInt(dr("MINIMARKET"))
+                partirdir = CInt(dr("PARTIRDIR"))
                 ticket1.AddHeaderLine(RecortaCaracteres("* * * * *", 40))
                 ticket1.AddHeaderLine("")
                 ticket1.AddHeaderLine(detallecabecera)
 
-                If partirdir = 1 Then
+                If minimarket = 1 Then
                     ticket1.AddHeaderLine(detallecabecera6)
                     ticket1.AddHeaderLine(detallecabecera8)
                 Else
@@ -127,7 +127,7 @@ Partial Public Class Informes
                 End If
 
                 ticket1.AddHeaderLine(detallecabecera3)
-                If partirnombrefan > 0 Then
+                If partirdir > 0 Then
                     ticket1.AddHeaderLine(detallecabecera4)
                     ticket1.AddHeaderLine(detallecabecera5)
                 Else
