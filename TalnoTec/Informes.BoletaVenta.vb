@@ -9,7 +9,7 @@ Partial Public Class Informes
         Dim txttotal As New TxtMoneda.TxtMoneda
         Dim txtcantidad As New TxtMoneda.TxtMoneda
         Dim txtdescuentomodal As New TxtMoneda.TxtMoneda
-        Dim txtcatnidad As New TxtMoneda.TxtMoneda
+        Dim txtprecio As New TxtMoneda.TxtMoneda
         Dim total2 As Decimal
         Dim timbrado As String
         Dim validez As String
@@ -51,7 +51,7 @@ Partial Public Class Informes
         txttotal.Clear()
         txtcantidad.Clear()
         txtdescuentomodal.Clear()
-        txtcatnidad.Clear()
+        txtprecio.Clear()
         txtcambio.Clear()
         txtivamodal.Clear()
 
@@ -62,7 +62,7 @@ Partial Public Class Informes
         txttotal.TxtMonedaDecimales = candecimales
         txtcantidad.TxtMonedaDecimales = 2
         txtdescuentomodal.TxtMonedaDecimales = candecimales
-        txtcatnidad.TxtMonedaDecimales = candecimales
+        txtprecio.TxtMonedaDecimales = candecimales
         txtcambio.TxtMonedaDecimales = candecimales
 
         ''''''AGREGAR CABECERA DE LAS BOLETAS
@@ -201,8 +201,8 @@ Partial Public Class Informes
 
                 secuenciaTicket = secuenciaTicket + 1
                 codProducto = dr("CODPRODUCTO")
-                txtcatnidad.Text = dr("PRECIOVENTA")
-                txtcatnidad.TextoSQL(txtcatnidad.Text)
+                txtprecio.Text = dr("PRECIOVENTA")
+                txtprecio.TextoSQL(txtprecio.Text)
                 txttotal.Text = dr("IMPORTELINEA")
                 txttotal.TextoSQL(txttotal.Text)
                 total2 = total2 + txttotal.Text
@@ -228,7 +228,7 @@ Partial Public Class Informes
 
                 Dim strprecio As String
                 Dim strimporte As String
-                strprecio = txtcatnidad.Text
+                strprecio = txtprecio.Text
                 strimporte = txttotal.Text
                 strprecio = strprecio.Replace(",", "")
                 strimporte = strimporte.Replace(",", "")
