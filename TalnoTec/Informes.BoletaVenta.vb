@@ -27,7 +27,7 @@ Partial Public Class Informes
         Dim ruccliente As String
         Dim sucursal As String
         Dim diasucursal As String
-        Dim tipoVenta As String
+        Dim fechaVenta As String
         Dim modalidadpago As String
         Dim txtcambio As New TxtMoneda.TxtMoneda
         Dim txtivamodal As New TxtMoneda.TxtMoneda
@@ -214,7 +214,7 @@ Partial Public Class Informes
                 diasucursal = dr("SUCURSAL")
                 sucursal = dr("DIRECCION")
                 descripcion = dr("DESCRIPCION")
-                tipoVenta = dr("FECHA")
+                fechaVenta = dr("FECHA")
                 txtcantidad.Text = dr("CANTIDAD")
                 txtcantidad.TextoSQL(txtcantidad.Text)
                 vendedor = dr("DESVENDEDOR")
@@ -279,7 +279,7 @@ Partial Public Class Informes
             ticket1.AddHeaderLine(RecortaCaracteres("F A C T U R A  C R E D I T O", 40))
         End If
 
-        ticket1.AddSubHeaderLine(RecortaCaracteres("FECHA   : " & tipoVenta.Trim & " " & boleta, 40))
+        ticket1.AddSubHeaderLine(RecortaCaracteres("FECHA   : " & fechaVenta.Trim & " " & boleta, 40))
         ticket1.AddSubHeaderLine(RecortaCaracteres("NUMERO  : " & nrofactura.Trim, 40))
         ticket1.AddSubHeaderLine(RecortaCaracteres("CLIENTE : " & nombreCliente.Trim, 40))
         If ruccliente.Trim <> "" Then
