@@ -11,7 +11,7 @@ Partial Public Class Informes
         Dim txtdescuentomodal As New TxtMoneda.TxtMoneda
         Dim txtprecio As New TxtMoneda.TxtMoneda
         Dim total2 As Decimal
-        Dim timbrado As String
+        Dim iniciovalidez As String
         Dim validez As String
         Dim timbradonumero As String
         Dim nrofactura As String
@@ -146,14 +146,14 @@ Partial Public Class Informes
         cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),NROTIMBRADO,103)),'') from DETPC WHERE IP = @IpMaquina AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & ""
         timbradonumero = cmd.ExecuteScalar
         cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),INICIOVALIDEZ,103)),'') from DETPC WHERE IP = @IpMaquina AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & ""
-        timbrado = cmd.ExecuteScalar
+        iniciovalidez = cmd.ExecuteScalar
         cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),VALIDEZ,103)),'') from DETPC WHERE IP = @IpMaquina AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & ""
         validez = cmd.ExecuteScalar
         cmd.Parameters.Clear()
 
         ''Cabecera de boleta de venta con numero de timbrado
         ticket1.AddHeaderLine(RecortaCaracteres("NRO. TIMBRADO " & timbradonumero, 40))
-        ticket1.AddHeaderLine(RecortaCaracteres("VIGENCIA DESDE " & timbrado, 40))
+        ticket1.AddHeaderLine(RecortaCaracteres("VIGENCIA DESDE " & iniciovalidez, 40))
         ticket1.AddHeaderLine(RecortaCaracteres("VIGENCIA HASTA " & validez, 40))
         ticket1.AddHeaderLine("")
 
