@@ -26,7 +26,7 @@ Partial Public Class Informes
         Dim Telcliente As String
         Dim ruccliente As String
         Dim sucursal As String
-        Dim diasucursal As String
+        Dim dirsucursal As String
         Dim fechaVenta As String
         Dim modalidadpago As String
         Dim txtcambio As New TxtMoneda.TxtMoneda
@@ -162,7 +162,7 @@ Partial Public Class Informes
         nombreCliente = ""
         descripcion = ""
         codProducto = ""
-        sucursal = ""
+        dirsucursal = ""
         vendedor = ""
         Dircliente = ""
         Telcliente = ""
@@ -211,8 +211,8 @@ Partial Public Class Informes
                 nombreCliente = dr("CLIENTE")
                 ruccliente = dr("RUC")
                 idcliente = dr("CEDULA")
-                diasucursal = dr("SUCURSAL")
-                sucursal = dr("DIRECCION")
+                sucursal = dr("SUCURSAL")
+                dirsucursal = dr("DIRECCION")
                 descripcion = dr("DESCRIPCION")
                 fechaVenta = dr("FECHA")
                 txtcantidad.Text = dr("CANTIDAD")
