@@ -113,7 +113,7 @@ Partial Public Class Informes
         Dim row As DataRow
         Dim i As Integer
         Dim ZS As Int64
-        Dim ZP As Int64
+        Dim cantidadFilas As Int64
         Dim ZG As String
         Dim ZH As Integer
         Dim ZB As Integer
@@ -123,7 +123,7 @@ Partial Public Class Informes
         Try
 
             ZS = 0
-            ZP = 0
+            cantidadFilas = 0
             ZG = " "
             ZH = 0
             ZB = 0
@@ -144,7 +144,7 @@ Partial Public Class Informes
 
                 ds.Tables("Detalle").Rows.Add(row)
 
-                ZP = ZP + 1
+                cantidadFilas = cantidadFilas + 1
 
             Next
 
