@@ -48,7 +48,7 @@ Partial Public Class Informes
         Dim codProducto As Long
         Dim cajaanterior, obs, numMoneda, concepto, marca, sucursal, cotizacion1, cotizOriginal As String
         Dim codigoBarra As String
-        Dim co, precioVenta, total As Decimal
+        Dim coeficiente, precioVenta, total As Decimal
         Dim cantidadG, cantidadNeto1, CantidadDiferencias, totalImporteDiferencias, totImporteDifgasoleo As Decimal
         Dim importeF, saldoInicialF, cantPurgaTot, TotalImporteDif, precioVentaGasoleoDet As Decimal
         Dim cantGasoleo, total_gasoleo, totalImporteGasoleo As Decimal
@@ -459,9 +459,9 @@ Partial Public Class Informes
                 row("Campo7") = cotizOriginal
                 row("Numero1") = dr1("CANTIDADDEVUELTA")
                 row("Numero2") = dr1("TOTALIMPORTEDEVUELTO")
-                co = dr1("COHEFICIENTE")
+                coeficiente = dr1("COHEFICIENTE")
                 precioVenta = dr1("PRECIOVENTA")
-                row("Numero3") = Math.Round(((co * precioVenta) / cotizacion), canDecimales)
+                row("Numero3") = Math.Round(((coeficiente * precioVenta) / cotizacion), canDecimales)
                 row("Numero5") = dr1("ULTIMOCOSTO")
                 ds.Tables("Detalle").Rows.Add(row)
             Loop
@@ -732,13 +732,13 @@ Partial Public Class Informes
                     row("Numero22") = dr1("MEDICION_FINAL")
                     row("Numero18") = dr1("TOTALIMPORTEDESCUENTOVENTA") + dr1("TOTALIMPORTEDESCUENTOEXPEDICION")
                     totalImporteRemises = totalImporteRemises + dr1("TOTALIMPORTEDESCUENTOVENTA_CONTADO")
-                    co = dr1("COHEFICIENTE")
+                    coeficiente = dr1("COHEFICIENTE")
                     If dr1("PRECIOVENTA") > 0 Then
                         precioVenta = dr1("PRECIOVENTA")
                     Else
                         precioVenta = dr1("PRECIOVENTAEXP")
                     End If
-                    row("Numero3") = Math.Round(((co * precioVenta) / cotizacion), canDecimales)
+                    row("Numero3") = Math.Round(((coeficiente * precioVenta) / cotizacion), canDecimales)
 
                     row("Numero5") = dr1("ULTIMOCOSTO")
 
@@ -971,13 +971,13 @@ Partial Public Class Informes
                 row("Numero4") = dr1("TOTALIMPORTECREDITO") + dr1("TOTALIMPORTECREDITOEXPEDICION")
                 row("Numero6") = dr1("TOTALIMPORTECONTADO")
                 row("Numero19") = dr1("TOTALIMPORTEDESCUENTOVENTA") + dr1("TOTALIMPORTEDESCUENTOEXPEDICION")
-                co = dr1("COHEFICIENTE")
+                coeficiente = dr1("COHEFICIENTE")
                 If dr1("PRECIOVENTA") > 0 Then
                     precioVenta = dr1("PRECIOVENTA")
                 Else
                     precioVenta = dr1("PRECIOVENTAEXP")
                 End If
-                row("Numero3") = Math.Round(((co * precioVenta) / cotizacion), canDecimales)
+                row("Numero3") = Math.Round(((coeficiente * precioVenta) / cotizacion), canDecimales)
                 row("Numero5") = dr1("ULTIMOCOSTO")
 
                 ds.Tables("Detalle").Rows.Add(row)
