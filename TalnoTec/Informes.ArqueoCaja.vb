@@ -46,7 +46,7 @@ Partial Public Class Informes
 
         Dim codCaja As String
         Dim codProducto As Long
-        Dim cajaanterior, obs, numMoneda, concepto, marca, sucursal, cotizacion1, cotizOriginal As String
+        Dim cajaanterior, obs, numMoneda, concepto, marca, sucursal, fechaInforme, cotizOriginal As String
         Dim codigoBarra As String
         Dim coeficiente, precioVenta, total As Decimal
         Dim cantidadG, cantidadNeto1, CantidadDiferencias, totalImporteDiferencias, totImporteDifgasoleo As Decimal
@@ -333,7 +333,7 @@ Partial Public Class Informes
                     concepto = ""
                     marca = ""
                     sucursal = ""
-                    cotizacion1 = desdeFecha
+                    fechaInforme = desdeFecha
                     cotizOriginal = ""
 
                     If dr1("IMPORTEINFORME") >= 0 Then
@@ -343,7 +343,7 @@ Partial Public Class Informes
                         row("Campo3") = "0"
                         row("Campo4") = marca
                         row("Campo5") = sucursal
-                        row("Campo6") = cotizacion1
+                        row("Campo6") = fechaInforme
                         row("Campo7") = cotizOriginal
                         row("Campo10") = dr1("CODPRODUCTO")
                         row("Numero1") = dr1("IMPORTEINFORME")
@@ -455,7 +455,7 @@ Partial Public Class Informes
                 row("Campo3") = "1"
                 row("Campo4") = dr1("CODIGOBARRA")
                 row("Campo5") = sucursal
-                row("Campo6") = cotizacion1
+                row("Campo6") = fechaInforme
                 row("Campo7") = cotizOriginal
                 row("Numero1") = dr1("CANTIDADDEVUELTA")
                 row("Numero2") = dr1("TOTALIMPORTEDEVUELTO")
@@ -714,7 +714,7 @@ Partial Public Class Informes
                     row("Campo3") = "2"
                     row("Campo4") = dr1("CODIGOBARRA")
                     row("Campo5") = sucursal
-                    row("Campo6") = cotizacion1
+                    row("Campo6") = fechaInforme
                     row("Campo7") = cotizOriginal
 
                     codProductoVenta = dr1("CODPRODUCTO")
@@ -816,7 +816,7 @@ Partial Public Class Informes
                     row("Campo3") = "3"
                     row("Campo4") = marca
                     row("Campo5") = sucursal
-                    row("Campo6") = cotizacion1
+                    row("Campo6") = fechaInforme
                     row("Campo7") = cotizOriginal
 
                     row("Numero1") = Math.Round(dr1("IMPORTEINFORME") / cotizacion, canDecimales)
@@ -964,7 +964,7 @@ Partial Public Class Informes
                 End If
                 row("Campo4") = dr1("CODIGOBARRA")
                 row("Campo5") = sucursal
-                row("Campo6") = cotizacion1
+                row("Campo6") = fechaInforme
                 row("Campo7") = cotizOriginal
                 row("Numero1") = dr1("CANTIDADCREDITOVENTA") + dr1("CANTIDADCREDITOEXPEDICION")
                 row("Numero2") = dr1("CANTIDADCONTADOVENTA")
@@ -1130,7 +1130,7 @@ Partial Public Class Informes
                 concepto = ""
                 marca = ""
                 sucursal = ""
-                cotizacion1 = desdeFecha
+                fechaInforme = desdeFecha
                 cotizOriginal = ""
 
                 row("Campo1") = dr1("DESFORCOBRO")
