@@ -9,9 +9,9 @@ Partial Public Class Informes
         Dim txttotal As New TxtMoneda.TxtMoneda
         Dim txtcantidad As New TxtMoneda.TxtMoneda
         Dim txtdescuentomodal As New TxtMoneda.TxtMoneda
-        Dim txtcatnidad As New TxtMoneda.TxtMoneda
+        Dim txtprecio As New TxtMoneda.TxtMoneda
         Dim total2 As Decimal
-        Dim timbrado As String
+        Dim iniciovalidez As String
         Dim validez As String
         Dim timbradonumero As String
         Dim nrofactura As String
@@ -26,8 +26,8 @@ Partial Public Class Informes
         Dim Telcliente As String
         Dim ruccliente As String
         Dim sucursal As String
-        Dim diasucursal As String
-        Dim tipoVenta As String
+        Dim dirsucursal As String
+        Dim fechaVenta As String
         Dim modalidadpago As String
         Dim txtcambio As New TxtMoneda.TxtMoneda
         Dim txtivamodal As New TxtMoneda.TxtMoneda
@@ -51,7 +51,7 @@ Partial Public Class Informes
         txttotal.Clear()
         txtcantidad.Clear()
         txtdescuentomodal.Clear()
-        txtcatnidad.Clear()
+        txtprecio.Clear()
         txtcambio.Clear()
         txtivamodal.Clear()
 
@@ -62,7 +62,7 @@ Partial Public Class Informes
         txttotal.TxtMonedaDecimales = candecimales
         txtcantidad.TxtMonedaDecimales = 2
         txtdescuentomodal.TxtMonedaDecimales = candecimales
-        txtcatnidad.TxtMonedaDecimales = candecimales
+        txtprecio.TxtMonedaDecimales = candecimales
         txtcambio.TxtMonedaDecimales = candecimales
 
         ''''''AGREGAR CABECERA DE LAS BOLETAS
@@ -76,7 +76,7 @@ Partial Public Class Informes
         Dim detallecabecera8 As String
 
         Dim detallecabecera As String
-        Dim partirnombrefan As Int32
+        Dim minimarket As Int32
 
         Try
             sql = "SELECT RTRIM(E.NOMFANTASIA) AS NOMFANTASIA, " & vbCrLf &
@@ -113,13 +113,13 @@ Partial Public Class Informes
                 detallecabecera6 = RecortaCaracteres("ESTACIONES DE SERVICIO", 40)
 
                 detallecabecera8 = RecortaCaracteres("MINIMARKET", 40)
-                partirdir = CInt(dr("MINIMARKET"))
-                partirnombrefan = CInt(dr("PARTIRDIR"))
+                minimarket = CInt(dr("MINIMARKET"))
+                partirdir = CInt(dr("PARTIRDIR"))
                 ticket1.AddHeaderLine(RecortaCaracteres("* * * * *", 40))
                 ticket1.AddHeaderLine("")
                 ticket1.AddHeaderLine(detallecabecera)
 
-                If partirdir = 1 Then
+                If minimarket = 1 Then
                     ticket1.AddHeaderLine(detallecabecera6)
                     ticket1.AddHeaderLine(detallecabecera8)
                 Else
@@ -127,7 +127,7 @@ Partial Public Class Informes
                 End If
 
                 ticket1.AddHeaderLine(detallecabecera3)
-                If partirnombrefan > 0 Then
+                If partirdir > 0 Then
                     ticket1.AddHeaderLine(detallecabecera4)
                     ticket1.AddHeaderLine(detallecabecera5)
                 Else
@@ -146,14 +146,14 @@ Partial Public Class Informes
         cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),NROTIMBRADO,103)),'') from DETPC WHERE IP = @IpMaquina AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & ""
         timbradonumero = cmd.ExecuteScalar
         cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),INICIOVALIDEZ,103)),'') from DETPC WHERE IP = @IpMaquina AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & ""
-        timbrado = cmd.ExecuteScalar
+        iniciovalidez = cmd.ExecuteScalar
         cmd.CommandText = "select isnull((CONVERT(VARCHAR(10),VALIDEZ,103)),'') from DETPC WHERE IP = @IpMaquina AND CODEMPRESA= " & empCodigo & " AND CODSUCURSAL = " & Codsucursal & " AND CODCOMPROBANTE = " & CodComprobante & ""
         validez = cmd.ExecuteScalar
         cmd.Parameters.Clear()
 
         ''Cabecera de boleta de venta con numero de timbrado
         ticket1.AddHeaderLine(RecortaCaracteres("NRO. TIMBRADO " & timbradonumero, 40))
-        ticket1.AddHeaderLine(RecortaCaracteres("VIGENCIA DESDE " & timbrado, 40))
+        ticket1.AddHeaderLine(RecortaCaracteres("VIGENCIA DESDE " & iniciovalidez, 40))
         ticket1.AddHeaderLine(RecortaCaracteres("VIGENCIA HASTA " & validez, 40))
         ticket1.AddHeaderLine("")
 
@@ -162,7 +162,7 @@ Partial Public Class Informes
         nombreCliente = ""
         descripcion = ""
         codProducto = ""
-        sucursal = ""
+        dirsucursal = ""
         vendedor = ""
         Dircliente = ""
         Telcliente = ""
@@ -201,8 +201,8 @@ Partial Public Class Informes
 
                 secuenciaTicket = secuenciaTicket + 1
                 codProducto = dr("CODPRODUCTO")
-                txtcatnidad.Text = dr("PRECIOVENTA")
-                txtcatnidad.TextoSQL(txtcatnidad.Text)
+                txtprecio.Text = dr("PRECIOVENTA")
+                txtprecio.TextoSQL(txtprecio.Text)
                 txttotal.Text = dr("IMPORTELINEA")
                 txttotal.TextoSQL(txttotal.Text)
                 total2 = total2 + txttotal.Text
@@ -211,10 +211,10 @@ Partial Public Class Informes
                 nombreCliente = dr("CLIENTE")
                 ruccliente = dr("RUC")
                 idcliente = dr("CEDULA")
-                diasucursal = dr("SUCURSAL")
-                sucursal = dr("DIRECCION")
+                sucursal = dr("SUCURSAL")
+                dirsucursal = dr("DIRECCION")
                 descripcion = dr("DESCRIPCION")
-                tipoVenta = dr("FECHA")
+                fechaVenta = dr("FECHA")
                 txtcantidad.Text = dr("CANTIDAD")
                 txtcantidad.TextoSQL(txtcantidad.Text)
                 vendedor = dr("DESVENDEDOR")
@@ -228,7 +228,7 @@ Partial Public Class Informes
 
                 Dim strprecio As String
                 Dim strimporte As String
-                strprecio = txtcatnidad.Text
+                strprecio = txtprecio.Text
                 strimporte = txttotal.Text
                 strprecio = strprecio.Replace(",", "")
                 strimporte = strimporte.Replace(",", "")
@@ -279,7 +279,7 @@ Partial Public Class Informes
             ticket1.AddHeaderLine(RecortaCaracteres("F A C T U R A  C R E D I T O", 40))
         End If
 
-        ticket1.AddSubHeaderLine(RecortaCaracteres("FECHA   : " & tipoVenta.Trim & " " & boleta, 40))
+        ticket1.AddSubHeaderLine(RecortaCaracteres("FECHA   : " & fechaVenta.Trim & " " & boleta, 40))
         ticket1.AddSubHeaderLine(RecortaCaracteres("NUMERO  : " & nrofactura.Trim, 40))
         ticket1.AddSubHeaderLine(RecortaCaracteres("CLIENTE : " & nombreCliente.Trim, 40))
         If ruccliente.Trim <> "" Then

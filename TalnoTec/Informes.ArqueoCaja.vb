@@ -46,9 +46,9 @@ Partial Public Class Informes
 
         Dim codCaja As String
         Dim codProducto As Long
-        Dim cajaanterior, obs, numMoneda, concepto, marca, sucursal, cotizacion1, cotizOriginal As String
+        Dim cajaanterior, obs, numMoneda, concepto, marca, sucursal, fechaInforme, cotizOriginal As String
         Dim codigoBarra As String
-        Dim co, precioVenta, total As Decimal
+        Dim coeficiente, precioVenta, total As Decimal
         Dim cantidadG, cantidadNeto1, CantidadDiferencias, totalImporteDiferencias, totImporteDifgasoleo As Decimal
         Dim importeF, saldoInicialF, cantPurgaTot, TotalImporteDif, precioVentaGasoleoDet As Decimal
         Dim cantGasoleo, total_gasoleo, totalImporteGasoleo As Decimal
@@ -333,7 +333,7 @@ Partial Public Class Informes
                     concepto = ""
                     marca = ""
                     sucursal = ""
-                    cotizacion1 = desdeFecha
+                    fechaInforme = desdeFecha
                     cotizOriginal = ""
 
                     If dr1("IMPORTEINFORME") >= 0 Then
@@ -343,7 +343,7 @@ Partial Public Class Informes
                         row("Campo3") = "0"
                         row("Campo4") = marca
                         row("Campo5") = sucursal
-                        row("Campo6") = cotizacion1
+                        row("Campo6") = fechaInforme
                         row("Campo7") = cotizOriginal
                         row("Campo10") = dr1("CODPRODUCTO")
                         row("Numero1") = dr1("IMPORTEINFORME")
@@ -455,13 +455,13 @@ Partial Public Class Informes
                 row("Campo3") = "1"
                 row("Campo4") = dr1("CODIGOBARRA")
                 row("Campo5") = sucursal
-                row("Campo6") = cotizacion1
+                row("Campo6") = fechaInforme
                 row("Campo7") = cotizOriginal
                 row("Numero1") = dr1("CANTIDADDEVUELTA")
                 row("Numero2") = dr1("TOTALIMPORTEDEVUELTO")
-                co = dr1("COHEFICIENTE")
+                coeficiente = dr1("COHEFICIENTE")
                 precioVenta = dr1("PRECIOVENTA")
-                row("Numero3") = Math.Round(((co * precioVenta) / cotizacion), canDecimales)
+                row("Numero3") = Math.Round(((coeficiente * precioVenta) / cotizacion), canDecimales)
                 row("Numero5") = dr1("ULTIMOCOSTO")
                 ds.Tables("Detalle").Rows.Add(row)
             Loop
@@ -714,7 +714,7 @@ Partial Public Class Informes
                     row("Campo3") = "2"
                     row("Campo4") = dr1("CODIGOBARRA")
                     row("Campo5") = sucursal
-                    row("Campo6") = cotizacion1
+                    row("Campo6") = fechaInforme
                     row("Campo7") = cotizOriginal
 
                     codProductoVenta = dr1("CODPRODUCTO")
@@ -732,13 +732,13 @@ Partial Public Class Informes
                     row("Numero22") = dr1("MEDICION_FINAL")
                     row("Numero18") = dr1("TOTALIMPORTEDESCUENTOVENTA") + dr1("TOTALIMPORTEDESCUENTOEXPEDICION")
                     totalImporteRemises = totalImporteRemises + dr1("TOTALIMPORTEDESCUENTOVENTA_CONTADO")
-                    co = dr1("COHEFICIENTE")
+                    coeficiente = dr1("COHEFICIENTE")
                     If dr1("PRECIOVENTA") > 0 Then
                         precioVenta = dr1("PRECIOVENTA")
                     Else
                         precioVenta = dr1("PRECIOVENTAEXP")
                     End If
-                    row("Numero3") = Math.Round(((co * precioVenta) / cotizacion), canDecimales)
+                    row("Numero3") = Math.Round(((coeficiente * precioVenta) / cotizacion), canDecimales)
 
                     row("Numero5") = dr1("ULTIMOCOSTO")
 
@@ -816,7 +816,7 @@ Partial Public Class Informes
                     row("Campo3") = "3"
                     row("Campo4") = marca
                     row("Campo5") = sucursal
-                    row("Campo6") = cotizacion1
+                    row("Campo6") = fechaInforme
                     row("Campo7") = cotizOriginal
 
                     row("Numero1") = Math.Round(dr1("IMPORTEINFORME") / cotizacion, canDecimales)
@@ -964,20 +964,20 @@ Partial Public Class Informes
                 End If
                 row("Campo4") = dr1("CODIGOBARRA")
                 row("Campo5") = sucursal
-                row("Campo6") = cotizacion1
+                row("Campo6") = fechaInforme
                 row("Campo7") = cotizOriginal
                 row("Numero1") = dr1("CANTIDADCREDITOVENTA") + dr1("CANTIDADCREDITOEXPEDICION")
                 row("Numero2") = dr1("CANTIDADCONTADOVENTA")
                 row("Numero4") = dr1("TOTALIMPORTECREDITO") + dr1("TOTALIMPORTECREDITOEXPEDICION")
                 row("Numero6") = dr1("TOTALIMPORTECONTADO")
                 row("Numero19") = dr1("TOTALIMPORTEDESCUENTOVENTA") + dr1("TOTALIMPORTEDESCUENTOEXPEDICION")
-                co = dr1("COHEFICIENTE")
+                coeficiente = dr1("COHEFICIENTE")
                 If dr1("PRECIOVENTA") > 0 Then
                     precioVenta = dr1("PRECIOVENTA")
                 Else
                     precioVenta = dr1("PRECIOVENTAEXP")
                 End If
-                row("Numero3") = Math.Round(((co * precioVenta) / cotizacion), canDecimales)
+                row("Numero3") = Math.Round(((coeficiente * precioVenta) / cotizacion), canDecimales)
                 row("Numero5") = dr1("ULTIMOCOSTO")
 
                 ds.Tables("Detalle").Rows.Add(row)
@@ -1130,7 +1130,7 @@ Partial Public Class Informes
                 concepto = ""
                 marca = ""
                 sucursal = ""
-                cotizacion1 = desdeFecha
+                fechaInforme = desdeFecha
                 cotizOriginal = ""
 
                 row("Campo1") = dr1("DESFORCOBRO")

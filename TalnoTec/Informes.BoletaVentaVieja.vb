@@ -21,10 +21,10 @@ Partial Public Class Informes
         Dim Rpagado As New TxtMoneda.TxtMoneda
         Dim RDescEspecial As New TxtMoneda.TxtMoneda
 
-        Dim NumVenta, Cliente, Cedula, dircliente, fecha, vendedor, F51, F52, DirSuc, TelEmp, Sucursal, DirSucursal, modpago, telef, CodProducto, NombreProducto As String
+        Dim NumVenta, Cliente, Cedula, dircliente, fecha, vendedor, NomEmp, RucEmp, DirSuc, TelEmp, Sucursal, DirSucursal, modpago, telef, CodProducto, NombreProducto As String
         Dim TotalExenta, id, totaliva, topeiva, gravada, tope1iva, gravada1, iva1, totiva, iva2, iva22 As Decimal
         Dim RucCliente As String
-        Dim CamAux1, CamAux2 As String
+        Dim strImporte, strPrecio As String
         totaliva = 0
         tope1iva = 0
         topeiva = 0
@@ -75,8 +75,8 @@ Partial Public Class Informes
             dr = cmd.ExecuteReader
             Do While dr.Read
 
-                F51 = RecortaCaracteres(CStr(dr("NOMFANTASIA")), 40)
-                F52 = RecortaCaracteres(CStr("R.U.C. " + dr("RUC")), 40)
+                NomEmp = RecortaCaracteres(CStr(dr("NOMFANTASIA")), 40)
+                RucEmp = RecortaCaracteres(CStr("R.U.C. " + dr("RUC")), 40)
                 DirSuc = RecortaCaracteres(CStr(dr("DIRECCION")), 40)
                 TelEmp = RecortaCaracteres(CStr("TEL. " & dr("TELEFONO")), 40)
 
@@ -84,8 +84,8 @@ Partial Public Class Informes
                 ' matches no row, the receipt has no company lines.
                 ticket.AddHeaderLine(RecortaCaracteres("* * * * *", 40))
                 ticket.AddHeaderLine("")
-                ticket.AddHeaderLine(F51)
-                ticket.AddHeaderLine(F52)
+                ticket.AddHeaderLine(NomEmp)
+                ticket.AddHeaderLine(RucEmp)
                 ticket.AddHeaderLine(DirSuc)
                 ticket.AddHeaderLine(TelEmp)
             Loop
@@ -126,8 +126,8 @@ Partial Public Class Informes
 
         ticket.AddHeaderLine("")
         Dim numlinea As Long = 0
-        Dim downloadsize, id1 As Decimal
-        downloadsize = 0
+        Dim sumaImportes, id1 As Decimal
+        sumaImportes = 0
         Cliente = ""
         NombreProducto = ""
         CodProducto = ""
@@ -184,7 +184,7 @@ Partial Public Class Informes
 
                 ' Running sum of the line amounts. Together with the sale discount it gives TOTAL
                 ' A PAGAR.
-                downloadsize += CDbl(Rtext.Text)
+                sumaImportes += CDbl(Rtext.Text)
                 Rdescuento.Text = dr("DESCUENTO")
 
 
@@ -208,17 +208,17 @@ Partial Public Class Informes
                 modpago = dr("MODALIDADPAGO")
 
                 ticket.AddItem(NombreProducto, "", "")
-                CamAux2 = RPrecio.Text
-                CamAux1 = Rtext.Text
+                strPrecio = RPrecio.Text
+                strImporte = Rtext.Text
                 ' Commas are removed so the price and amount columns keep fixed widths. Quantity
                 ' is padded to 13, price to 9 and amount to 10.
-                CamAux2 = CamAux2.Replace(",", "")
-                CamAux1 = CamAux1.Replace(",", "")
+                strPrecio = strPrecio.Replace(",", "")
+                strImporte = strImporte.Replace(",", "")
                 ' Running sum of the per-line discount amounts. After the last row, RDescEspecial
                 ' holds the sale total.
                 desc2 = desc2 + dr("IMPORTEDESCUENTO")
                 RDescEspecial.Text = CStr(desc2)
-                ticket.AddItem(CStr(Math.Round(dr("CANTIDAD"), 2)).PadLeft(13), "", CamAux2.PadLeft(9) & CamAux1.PadLeft(10))
+                ticket.AddItem(CStr(Math.Round(dr("CANTIDAD"), 2)).PadLeft(13), "", strPrecio.PadLeft(9) & strImporte.PadLeft(10))
 
                 ' Only lines taxed at 5 or 10 add to a taxable total. Other rates and zero add to
                 ' neither.
@@ -285,7 +285,7 @@ Partial Public Class Informes
         Dim total1 As Decimal = 0
         ' Amount due is the sum of line amounts minus the sale discount, with the discount rounded
         ' to the money decimals. For example, 150000 - 5000 = 145000.
-        total1 = downloadsize - Math.Round(CDec(Rdescuento.Text), candecimales)
+        total1 = sumaImportes - Math.Round(CDec(Rdescuento.Text), candecimales)
 
         Dim Rtext1 As New TxtMoneda.TxtMoneda
         Rtext1.TxtMonedaDecimales = candecimales
