@@ -20,7 +20,7 @@ namespace Funcion
         private CultureInfo formato;
         private DateTime fecha, bb;
 
-        private int temp, cual, A1, A2, A3;
+        private int posicion, cual, rojo, verde, azul;
         private string cargando;
 
         private string TextoCuenta1, TextoCuenta2;
@@ -449,56 +449,56 @@ namespace Funcion
         {
             try
             {
-                A1 = 0;
-                A2 = 0;
-                A3 = 0;
+                rojo = 0;
+                verde = 0;
+                azul = 0;
                 cual = 1;
                 cargando = "";
                 //se supone que este for es para revisar cada valor de objeto.sustring
 
-                for (temp = 0; temp <= Strings.Len(objeto) - 1; temp++)
+                for (posicion = 0; posicion <= Strings.Len(objeto) - 1; posicion++)
                 {
-                    if (objeto.Substring(temp, 1).CompareTo(",") == 0)
+                    if (objeto.Substring(posicion, 1).CompareTo(",") == 0)
                     {
                         switch (cual)
                         {
                             case 2:
                                 {
-                                    A2 = Conversions.ToInteger(cargando);
+                                    verde = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 3;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
 
                             case 1:
                                 {
-                                    A1 = Conversions.ToInteger(cargando);
+                                    rojo = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 2;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
                         }
 
                     }
 
-                    cargando = cargando + objeto.Substring(temp, 1);
-                    if (temp == Strings.Len(objeto) - 1)
+                    cargando = cargando + objeto.Substring(posicion, 1);
+                    if (posicion == Strings.Len(objeto) - 1)
                     {
-                        A3 = Conversions.ToInteger(cargando);
+                        azul = Conversions.ToInteger(cargando);
                         cargando = "";
                         cual = 0;
-                        temp += 1;
+                        posicion += 1;
                     }
                 }
 
-                return A1;
+                return rojo;
             }
             catch (Exception ex)
             {
                 Exception e = ex;
-                return A1;
+                return rojo;
             }
         }
 
@@ -506,54 +506,54 @@ namespace Funcion
         {
             try
             {
-                A1 = 0;
-                A2 = 0;
-                A3 = 0;
+                rojo = 0;
+                verde = 0;
+                azul = 0;
                 cual = 1;
                 cargando = "";
-                for (temp = 0; temp <= Strings.Len(objeto) - 1; temp++)
+                for (posicion = 0; posicion <= Strings.Len(objeto) - 1; posicion++)
                 {
-                    if (objeto.Substring(temp, 1).CompareTo(",") == 0)
+                    if (objeto.Substring(posicion, 1).CompareTo(",") == 0)
                     {
                         switch (cual)
                         {
                             case 2:
                                 {
-                                    A2 = Conversions.ToInteger(cargando);
+                                    verde = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 3;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
 
                             case 1:
                                 {
-                                    A1 = Conversions.ToInteger(cargando);
+                                    rojo = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 2;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
                         }
 
                     }
 
-                    cargando = cargando + objeto.Substring(temp, 1);
-                    if (temp == Strings.Len(objeto) - 1)
+                    cargando = cargando + objeto.Substring(posicion, 1);
+                    if (posicion == Strings.Len(objeto) - 1)
                     {
-                        A3 = Conversions.ToInteger(cargando);
+                        azul = Conversions.ToInteger(cargando);
                         cargando = "";
                         cual = 0;
-                        temp += 1;
+                        posicion += 1;
                     }
                 }
 
-                return A2;
+                return verde;
             }
             catch (Exception ex)
             {
                 Exception e = ex;
-                return A2;
+                return verde;
             }
         }
 
@@ -561,54 +561,54 @@ namespace Funcion
         {
             try
             {
-                A1 = 0;
-                A2 = 0;
-                A3 = 0;
+                rojo = 0;
+                verde = 0;
+                azul = 0;
                 cual = 1;
                 cargando = "";
-                for (temp = 0; temp <= Strings.Len(objeto) - 1; temp++)
+                for (posicion = 0; posicion <= Strings.Len(objeto) - 1; posicion++)
                 {
-                    if (objeto.Substring(temp, 1).CompareTo(",") == 0)
+                    if (objeto.Substring(posicion, 1).CompareTo(",") == 0)
                     {
                         switch (cual)
                         {
                             case 2:
                                 {
-                                    A2 = Conversions.ToInteger(cargando);
+                                    verde = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 3;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
 
                             case 1:
                                 {
-                                    A1 = Conversions.ToInteger(cargando);
+                                    rojo = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 2;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
                         }
 
                     }
 
-                    cargando = cargando + objeto.Substring(temp, 1);
-                    if (temp == Strings.Len(objeto) - 1)
+                    cargando = cargando + objeto.Substring(posicion, 1);
+                    if (posicion == Strings.Len(objeto) - 1)
                     {
-                        A3 = Conversions.ToInteger(cargando);
+                        azul = Conversions.ToInteger(cargando);
                         cargando = "";
                         cual = 0;
-                        temp += 1;
+                        posicion += 1;
                     }
                 }
 
-                return A3;
+                return azul;
             }
             catch (Exception ex)
             {
                 Exception e = ex;
-                return A3;
+                return azul;
             }
         }
 
