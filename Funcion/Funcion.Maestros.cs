@@ -111,8 +111,8 @@ namespace Funcion
 		{
 			ser = new ABD();
 			cnn = ser.Abrir();
-			b = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
-			strFecha = b;
+			strAhora = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
+			strFecha = strAhora;
 			try {
 				sql = "";
 				sql = "UPDATE " + nombre_tabla + " SET " + nombre_campo_usuario + " = " + Conversions.ToInteger(codigo_usuario) + ", " + nombre_campo_fecha_de_grabacion + " = '" + strFecha + "', " + nombre_campo_prioridad + " = 0 WHERE " + nombre_campo_empresa + " = @empresa ";
@@ -208,8 +208,8 @@ namespace Funcion
 			cnn = new SqlConnection();
 			cnn = ser.Abrir();
 			if (string.Compare(fecha, "no hay") == 0) {
-				b = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
-				strFecha = b;
+				strAhora = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
+				strFecha = strAhora;
 				fecha = strFecha;
 			}
 			sql = "";

@@ -68,8 +68,8 @@ namespace Funcion
 	        cnn = ser.Abrir();
 	        SqlCommand cmd1 = cnn.CreateCommand();
 
-            b = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
-	        strFecha = b;
+            strAhora = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
+	        strFecha = strAhora;
 	        //Declara un objeto del tipo SqlTransaction
             SqlTransaction trans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "UpdateModulo");
 	        //Se le asigna una conexion

@@ -15,7 +15,7 @@ namespace Funcion
         private System.Data.SqlClient.SqlDataAdapter da;
         private System.Data.SqlClient.SqlConnection cnn;
 
-        private string a, b, c, strFecha;
+        private string strHoy, strAhora, strFechaHora, strFecha;
 
         private CultureInfo formato;
         private DateTime fecha, bb;
@@ -45,8 +45,8 @@ namespace Funcion
 
             System.Data.SqlClient.SqlCommand cmd = cnn.CreateCommand();
 
-            b = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
-            strFecha = b;
+            strAhora = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
+            strFecha = strAhora;
 
             System.Data.SqlClient.SqlTransaction tran = cnn.BeginTransaction(System.Data.IsolationLevel.ReadCommitted, "InsertarGlobal");
 
@@ -116,11 +116,11 @@ namespace Funcion
         public string fechahora()
         {
             //Obtenemos la hora actual del sistema
-            b = DateAndTime.Now.Hour + ":" + DateAndTime.Now.Minute + ":" + DateAndTime.Now.Second;
-            a = DateAndTime.Now.Day + "/" + DateAndTime.Now.Month + "/" + DateAndTime.Now.Year;
+            strAhora = DateAndTime.Now.Hour + ":" + DateAndTime.Now.Minute + ":" + DateAndTime.Now.Second;
+            strHoy = DateAndTime.Now.Day + "/" + DateAndTime.Now.Month + "/" + DateAndTime.Now.Year;
             //Juntamos la hora y la fecha
-            c = a + " " + b;
-            return c;
+            strFechaHora = strHoy + " " + strAhora;
+            return strFechaHora;
         }
 
         //esta funcion es parecida a la de arriba pero a diferencia de esta muestra el valor maximo de un campo de una tabla
