@@ -302,7 +302,7 @@ namespace Funcion
 			int BandAnular;
 			SqlCommand comando = cnn.CreateCommand();
 			comando.Connection = cnn;
-			int s, i, mod, d, l, v, c, p;
+			int mostrarBotones, insertar, mod, eliminar, descuento, limiteCredito, imprimir, vencidas;
 			try
 			{
 				sql = "SELECT M.CODMODULO, S.CODSISTEMAS, MU.CODUSUARIO, (MU.[SELECT])AS S, (MU.[INSERT])AS I , (MU.[UPDATE])AS U, (MU.[DELETE]) AS D, (MU.[PRINT])AS P, (MU.VENCIDAS)AS V, (MU.LIMITECREDITO)AS L, (MU.[DESC])AS DC,(MU.ANULAR)AS A FROM MODULOS M, SISTEMAS S, MODULOUSUARIO MU WHERE S.NUMSISTEMAS = @NUMSISTEMAS AND MU.CODUSUARIO = " + StringType.FromLong(Codigo_De_Usuario) + " " + "AND " + "M.DESMODULO = @DESMODULO " + "AND M.CODMODULO = MU.CODMODULO AND M.CODSISTEMAS = S.CODSISTEMAS ";
@@ -316,30 +316,30 @@ namespace Funcion
 				Interaction.MsgBox("Error" + "\r\n" + ex.Message);
 			}
 			dr = comando.ExecuteReader();
-			s = 0;
-			i = 0;
+			mostrarBotones = 0;
+			insertar = 0;
 			mod = 0;
-			d = 0;
-			l = 0;
-			c = 0;
-			v = 0;
-			p = 0;
+			eliminar = 0;
+			descuento = 0;
+			imprimir = 0;
+			limiteCredito = 0;
+			vencidas = 0;
 			BandAnular = 0;
 			while (dr.Read())
 			{
-				s = Conversions.ToInteger(dr["S"]);
-				i = Conversions.ToInteger(dr["I"]);
+				mostrarBotones = Conversions.ToInteger(dr["S"]);
+				insertar = Conversions.ToInteger(dr["I"]);
 				mod = Conversions.ToInteger(dr["U"]);
-				d = Conversions.ToInteger(dr["D"]);
-				c = Conversions.ToInteger(dr["P"]);
-				p = Conversions.ToInteger(dr["V"]);
-				v = Conversions.ToInteger(dr["L"]);
-				l = Conversions.ToInteger(dr["DC"]);
+				eliminar = Conversions.ToInteger(dr["D"]);
+				imprimir = Conversions.ToInteger(dr["P"]);
+				vencidas = Conversions.ToInteger(dr["V"]);
+				limiteCredito = Conversions.ToInteger(dr["L"]);
+				descuento = Conversions.ToInteger(dr["DC"]);
 				BandAnular = Conversions.ToInteger(dr["A"]);
 			}
 			try
 			{
-				if (s == 0)
+				if (mostrarBotones == 0)
 				{
 					BotonPrimero.Visible = false;
 					BotonAnterior.Visible = false;
@@ -355,7 +355,7 @@ namespace Funcion
 					BotonUltimo.Visible = true;
 					BotonBuscar.Visible = true;
 				}
-				if (i == 0)
+				if (insertar == 0)
 				{
 					BotonNuevo.Visible = false;
 				}
@@ -371,7 +371,7 @@ namespace Funcion
 				{
 					BotonModificar.Visible = true;
 				}
-				if (d == 0)
+				if (eliminar == 0)
 				{
 					BotonBorrar.Visible = false;
 				}
@@ -379,7 +379,7 @@ namespace Funcion
 				{
 					BotonBorrar.Visible = true;
 				}
-				if (s == 0 & i == 0 & mod == 0 & d == 0)
+				if (mostrarBotones == 0 & insertar == 0 & mod == 0 & eliminar == 0)
 				{
 					return false;
 				}
