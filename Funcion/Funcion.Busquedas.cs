@@ -236,8 +236,7 @@ namespace Funcion
 			}
 			catch (SqlException ex)
 			{
-				SqlException err = ex;
-				Interaction.MsgBox(err.Message);
+				Interaction.MsgBox(ex.Message);
 				ser.Cerrar(ref cnn);
 			}
 			finally

@@ -336,8 +336,7 @@ namespace Funcion
         public string textomes(ref int mes)
         {
             string[] meses = { null, "Enero", "Febrero", "Marzo", "Abril", "Mayo", "Junio", "Julio", "Agosto", "Setiembre", "Octubre", "Noviembre", "Diciembre" };
-            string textomes = meses[mes];
-            return textomes;
+            return meses[mes];
         }
 
         public DataTable Sueldo(ref long empresa)

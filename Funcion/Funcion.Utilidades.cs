@@ -63,8 +63,7 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                Exception error = ex;
-                Interaction.MsgBox(error.ToString());
+                Interaction.MsgBox(ex.ToString());
             }
             finally
             {
@@ -487,8 +486,7 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                Exception error = ex;
-                Interaction.MsgBox(error.ToString());
+                Interaction.MsgBox(ex.ToString());
             }
             finally
             {
@@ -528,8 +526,7 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                Exception error = ex;
-                Interaction.MsgBox(error.ToString());
+                Interaction.MsgBox(ex.ToString());
             }
             finally
             {
@@ -559,8 +556,7 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                Exception error = ex;
-                Interaction.MsgBox(error.ToString());
+                Interaction.MsgBox(ex.ToString());
             }
 
             return dr;

@@ -313,8 +313,7 @@ namespace Funcion
 	        //Comprueba si es que existe algun error al conectar con la base de datos
 	        cnn = ser.Abrir();
 	        ser.Cerrar(ref cnn);
-	        object valor = default(object);
-	        return valor;
+	        return default(object);
 	    }
 	    #endregion
         #region MostrarComprobantes

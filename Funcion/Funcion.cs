@@ -68,8 +68,7 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                Exception e = ex;
-                Interaction.MsgBox(e.ToString());
+                Interaction.MsgBox(ex.ToString());
                 try
                 {
                     tran.Rollback("InsertarGlobal");
@@ -159,8 +158,7 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                Exception e = ex;
-                Interaction.MsgBox(e.ToString());
+                Interaction.MsgBox(ex.ToString());
             }
 
             return 0;
