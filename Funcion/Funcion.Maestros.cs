@@ -84,8 +84,8 @@ namespace Funcion
 			ser = new ABD();
 			cnn = ser.Abrir();
 			sql = "";
-			sql = "select case when (select count(*) from " + nombre_tabla + " where " + nombre_campo_empresa + " = " + Conversions.ToInteger(codigo_empresa) + " and " + campo_prioridad + " = 1) <= 0";
-			sql += "  then 'False' when (select count(*) from " + nombre_tabla + " where " + nombre_campo_empresa + " = " + Conversions.ToInteger(codigo_empresa) + " and " + campo_prioridad + " = 1) > 0  then 'True' end as Existe ";
+			sql = "select case when (select count(*) from " + nombre_tabla + " where " + nombre_campo_empresa + " = " + codigo_empresa + " and " + campo_prioridad + " = 1) <= 0";
+			sql += "  then 'False' when (select count(*) from " + nombre_tabla + " where " + nombre_campo_empresa + " = " + codigo_empresa + " and " + campo_prioridad + " = 1) > 0  then 'True' end as Existe ";
 			
 			try {
 				cmd = new SqlCommand(sql, cnn);
@@ -115,7 +115,7 @@ namespace Funcion
 			strFecha = strAhora;
 			try {
 				sql = "";
-				sql = "UPDATE " + nombre_tabla + " SET " + nombre_campo_usuario + " = " + Conversions.ToInteger(codigo_usuario) + ", " + nombre_campo_fecha_de_grabacion + " = '" + strFecha + "', " + nombre_campo_prioridad + " = 0 WHERE " + nombre_campo_empresa + " = @empresa ";
+				sql = "UPDATE " + nombre_tabla + " SET " + nombre_campo_usuario + " = " + codigo_usuario + ", " + nombre_campo_fecha_de_grabacion + " = '" + strFecha + "', " + nombre_campo_prioridad + " = 0 WHERE " + nombre_campo_empresa + " = @empresa ";
 				cmd = new SqlCommand(sql, cnn);
 				cmd.Parameters.AddWithValue("@empresa", codigo_empresa ?? "");
 				cmd.ExecuteNonQuery();
