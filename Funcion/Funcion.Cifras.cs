@@ -16,7 +16,7 @@ namespace Funcion
 	{
 		public static string NumeroaLetras2(decimal vnum)
 		{
-			string o = null;
+			string grupo = null;
 			decimal _num = vnum;
 
 			object[] t2 = new object[10];
@@ -68,90 +68,90 @@ namespace Funcion
 
 			vnum = Conversion.Int(vnum);
 
-			string X;
-			long Ln;
-			long nF;
+			string cifras;
+			long largo;
+			long largoGrupo;
 
-			X = Conversion.Str(vnum).TrimStart();
+			cifras = Conversion.Str(vnum).TrimStart();
 
-			Ln = Strings.Len(X);
+			largo = Strings.Len(cifras);
 
-			long s1 = 0;
-			string p = "   ";
-			string q = "   ";
-			string r = "   ";
-			string s = "   ";
+			long grupos = 0;
+			string grupoUnidades = "   ";
+			string grupoMiles = "   ";
+			string grupoMillones = "   ";
+			string grupoMilMillones = "   ";
 			string Resultado = "";
-			Ln = Strings.Len(X);
+			largo = Strings.Len(cifras);
 
-			switch(Ln)
+			switch(largo)
 			{
 				case 1:
 				case 2:
 				case 3:
-					s1 = 1;
-					p = X;
+					grupos = 1;
+					grupoUnidades = cifras;
 					break;
 				case 4:
 				case 5:
 				case 6:
-					s1 = 2;
-					q = X.Substring(0,(int)(Ln - 3));
-					p = Strings.Right(X,3);
+					grupos = 2;
+					grupoMiles = cifras.Substring(0,(int)(largo - 3));
+					grupoUnidades = Strings.Right(cifras,3);
 					break;
 				case 7:
 				case 8:
 				case 9:
-					s1 = 3;
-					r = X.Substring(0,(int)(Ln - 6));
-					q = X.Substring((int)(Ln - 6), 3);
-					p = Strings.Right(X,3);
+					grupos = 3;
+					grupoMillones = cifras.Substring(0,(int)(largo - 6));
+					grupoMiles = cifras.Substring((int)(largo - 6), 3);
+					grupoUnidades = Strings.Right(cifras,3);
 					break;
 				case 10:
 				case 11:
 				case 12:
-					s1 = 4;
-					s = X.Substring(0,(int)(Ln - 9));
-					r = X.Substring((int)(Ln - 9), 3);
-					q = X.Substring((int)(Ln - 6), 3);
-					p = Strings.Right(X,3);
+					grupos = 4;
+					grupoMilMillones = cifras.Substring(0,(int)(largo - 9));
+					grupoMillones = cifras.Substring((int)(largo - 9), 3);
+					grupoMiles = cifras.Substring((int)(largo - 6), 3);
+					grupoUnidades = Strings.Right(cifras,3);
 					break;
 			}
 
 
-			for(i = s1;i >= 1;i--)
+			for(i = grupos;i >= 1;i--)
 			{
 
 				switch(i)
 				{
 					case 4:
-						o = s;
+						grupo = grupoMilMillones;
 						break;
 					case 3:
-						o = r;
+						grupo = grupoMillones;
 						break;
 					case 2:
-						o = q;
+						grupo = grupoMiles;
 						break;
 					case 1:
-						o = p;
+						grupo = grupoUnidades;
 						break;
 				}
 
-				nF = Strings.Len(o);
+				largoGrupo = Strings.Len(grupo);
 				sinY = 0;
 				salir = false;
 
-				if(Conversion.Val(o) != 0)
+				if(Conversion.Val(grupo) != 0)
 				{
-					j = nF;
+					j = largoGrupo;
 					while(j > 0 && !salir)
 					{
 
 						switch(j)
 						{
 							case 3:
-								if(Conversion.Val(o) == 100)
+								if(Conversion.Val(grupo) == 100)
 								{
 									Resultado += "CIEN ";
 									salir = true;
@@ -159,8 +159,8 @@ namespace Funcion
 								}
 								else 
 
-									Resultado += t5[(int)(System.Math.Round(Conversion.Val(o.Substring(0,1))))];
-								if(o.Substring(1,2) == "00")
+									Resultado += t5[(int)(System.Math.Round(Conversion.Val(grupo.Substring(0,1))))];
+								if(grupo.Substring(1,2) == "00")
 								{
 									salir = true;
 									break;
@@ -168,20 +168,20 @@ namespace Funcion
 
 								break;
 							case 2:
-								if(Conversion.Val(o.Substring((int)(nF - 2), 1)) != 0)
+								if(Conversion.Val(grupo.Substring((int)(largoGrupo - 2), 1)) != 0)
 								{
-									if(Conversion.Val(o.Substring((int)(nF - 2), 2)) > 10 && Conversion.Val(o.Substring((int)(nF - 2), 2)) < 16)
+									if(Conversion.Val(grupo.Substring((int)(largoGrupo - 2), 2)) > 10 && Conversion.Val(grupo.Substring((int)(largoGrupo - 2), 2)) < 16)
 									{
 
 
-										Resultado += t4[(int)(System.Math.Round(Conversion.Val(o.Substring((int)(nF - 2), 2))))];
+										Resultado += t4[(int)(System.Math.Round(Conversion.Val(grupo.Substring((int)(largoGrupo - 2), 2))))];
 										salir = true;
 										break;
 									}
 									else 
 
-										Resultado += t3[(int)(System.Math.Round(Conversion.Val(o.Substring((int)(nF - 2), 1))))];
-									if(o.Substring((int)(nF - 1), 1) == "0")
+										Resultado += t3[(int)(System.Math.Round(Conversion.Val(grupo.Substring((int)(largoGrupo - 2), 1))))];
+									if(grupo.Substring((int)(largoGrupo - 1), 1) == "0")
 									{
 										salir = true;
 										break;
@@ -190,13 +190,13 @@ namespace Funcion
 								else{sinY = 1;}
 								break;
 							case 1:
-								if(Conversion.Val(o) > 9 && sinY == 0)
+								if(Conversion.Val(grupo) > 9 && sinY == 0)
 									Resultado += "Y ";
-								if(Conversion.Val(o.Substring((int)(nF - 1), 1)) == 1 && i == 1)
+								if(Conversion.Val(grupo.Substring((int)(largoGrupo - 1), 1)) == 1 && i == 1)
 									Resultado += "UNO ";
 								else 
 
-									Resultado += t2[(int)(System.Math.Round(Conversion.Val(o.Substring((int)(nF - 1), 1))))];
+									Resultado += t2[(int)(System.Math.Round(Conversion.Val(grupo.Substring((int)(largoGrupo - 1), 1))))];
 
 								break;
 						}
@@ -205,18 +205,18 @@ namespace Funcion
 
 
 
-					if(i == 4 && Conversion.Val(o) == 1)
+					if(i == 4 && Conversion.Val(grupo) == 1)
 						Resultado += "MIL ";
 					else 
 					{
-						if(i == 3 && Conversion.Val(o) == 1)
+						if(i == 3 && Conversion.Val(grupo) == 1)
 							Resultado += "MILLON ";
 						else 
 
 							Resultado += t6[(int)i];
 					}
 				}
-				else if(i == 3 && Conversion.Val(s) != 0)
+				else if(i == 3 && Conversion.Val(grupoMilMillones) != 0)
 					Resultado += t6[3];
 			}
 
