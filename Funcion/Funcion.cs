@@ -245,7 +245,7 @@ namespace Funcion
         public string AsientoDeDonde(long Codigo_De_Empresa, long Codigo_De_Asiento)
         {
             string resultado = null;
-            string aux;
+            string codigo;
             ser = new BD.ABD();
             cnn = ser.Abrir();
             try
@@ -259,8 +259,8 @@ namespace Funcion
                 {
 
                     dr.Read();
-                    aux = Conversions.ToString(dr["Resultado"]);
-                    if (!(aux.CompareTo("") == 0) && !(Conversions.ToDouble(aux) == 0d))
+                    codigo = Conversions.ToString(dr["Resultado"]);
+                    if (!(codigo.CompareTo("") == 0) && !(Conversions.ToDouble(codigo) == 0d))
                     {
                         resultado = " Compras";
                         return resultado;
@@ -282,8 +282,8 @@ namespace Funcion
                 {
 
                     dr.Read();
-                    aux = Conversions.ToString(dr["Resultado"]);
-                    if (!(aux.CompareTo("") == 0) && !(Conversions.ToDouble(aux) == 0d))
+                    codigo = Conversions.ToString(dr["Resultado"]);
+                    if (!(codigo.CompareTo("") == 0) && !(Conversions.ToDouble(codigo) == 0d))
                     {
                         resultado = " Ventas";
                         return resultado;
