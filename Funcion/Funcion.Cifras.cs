@@ -240,13 +240,13 @@ namespace Funcion
 
 
 
-			int _narriba, _Asunto;
+			int _narriba, _largo;
 
 			_narriba = 1;
 
-			_Asunto = _cifra.Length;
+			_largo = _cifra.Length;
 
-			for(int _i = _Asunto;_i >= 2 ;_i--)
+			for(int _i = _largo;_i >= 2 ;_i--)
 			{
 				if(_narriba == 3)
 				{
