@@ -111,25 +111,25 @@ namespace Funcion
 
                 if (consulta.HasRows)
                 {
-                    decimal n;
+                    decimal costoMovimiento;
                     while (consulta.Read())
                     {
                         CANTIDADMOVIMIENTO = Convert.ToDecimal(consulta["CANTIDADMOVIMIENTO"]);
 
                         if (Convert.ToString(consulta["TIPOMOV"]) == "COMPRA")
-                            n = Convert.ToDecimal(consulta["COSTO"]);
+                            costoMovimiento = Convert.ToDecimal(consulta["COSTO"]);
                         else
-                            n = AJUSTECOSTO;
+                            costoMovimiento = AJUSTECOSTO;
 
                         if (Convert.ToDecimal(consulta["TIPOMOVIMIENTO"]) == 1)
                         {
                             VALORACTUAL = decimal.Add(VALORACTUAL, CANTIDADMOVIMIENTO);
-                            ULTIMOCOSTOPROMEDIO = decimal.Add(ULTIMOCOSTOPROMEDIO, decimal.Multiply(n, CANTIDADMOVIMIENTO));
+                            ULTIMOCOSTOPROMEDIO = decimal.Add(ULTIMOCOSTOPROMEDIO, decimal.Multiply(costoMovimiento, CANTIDADMOVIMIENTO));
                         }
                         else
                         {
                             VALORACTUAL = decimal.Subtract(VALORACTUAL, CANTIDADMOVIMIENTO);
-                            ULTIMOCOSTOPROMEDIO = decimal.Subtract(ULTIMOCOSTOPROMEDIO, decimal.Multiply(n, CANTIDADMOVIMIENTO));
+                            ULTIMOCOSTOPROMEDIO = decimal.Subtract(ULTIMOCOSTOPROMEDIO, decimal.Multiply(costoMovimiento, CANTIDADMOVIMIENTO));
                         }
 
                         if (VALORACTUAL != 0)
