@@ -15,12 +15,12 @@ namespace Funcion
         private System.Data.SqlClient.SqlDataAdapter da;
         private System.Data.SqlClient.SqlConnection cnn;
 
-        private string a, b, c, strFecha;
+        private string strHoy, strAhora, strFechaHora, strFecha;
 
         private CultureInfo formato;
         private DateTime fecha, bb;
 
-        private int temp, cual, A1, A2, A3;
+        private int posicion, cual, rojo, verde, azul;
         private string cargando;
 
         private string TextoCuenta1, TextoCuenta2;
@@ -45,8 +45,8 @@ namespace Funcion
 
             System.Data.SqlClient.SqlCommand cmd = cnn.CreateCommand();
 
-            b = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
-            strFecha = b;
+            strAhora = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
+            strFecha = strAhora;
 
             System.Data.SqlClient.SqlTransaction tran = cnn.BeginTransaction(System.Data.IsolationLevel.ReadCommitted, "InsertarGlobal");
 
@@ -68,8 +68,7 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                Exception e = ex;
-                Interaction.MsgBox(e.ToString());
+                Interaction.MsgBox(ex.ToString());
                 try
                 {
                     tran.Rollback("InsertarGlobal");
@@ -116,11 +115,11 @@ namespace Funcion
         public string fechahora()
         {
             //Obtenemos la hora actual del sistema
-            b = DateAndTime.Now.Hour + ":" + DateAndTime.Now.Minute + ":" + DateAndTime.Now.Second;
-            a = DateAndTime.Now.Day + "/" + DateAndTime.Now.Month + "/" + DateAndTime.Now.Year;
+            strAhora = DateAndTime.Now.Hour + ":" + DateAndTime.Now.Minute + ":" + DateAndTime.Now.Second;
+            strHoy = DateAndTime.Now.Day + "/" + DateAndTime.Now.Month + "/" + DateAndTime.Now.Year;
             //Juntamos la hora y la fecha
-            c = a + " " + b;
-            return c;
+            strFechaHora = strHoy + " " + strAhora;
+            return strFechaHora;
         }
 
         //esta funcion es parecida a la de arriba pero a diferencia de esta muestra el valor maximo de un campo de una tabla
@@ -159,8 +158,7 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                Exception e = ex;
-                Interaction.MsgBox(e.ToString());
+                Interaction.MsgBox(ex.ToString());
             }
 
             return 0;
@@ -247,7 +245,7 @@ namespace Funcion
         public string AsientoDeDonde(long Codigo_De_Empresa, long Codigo_De_Asiento)
         {
             string resultado = null;
-            string aux;
+            string codigo;
             ser = new BD.ABD();
             cnn = ser.Abrir();
             try
@@ -261,8 +259,8 @@ namespace Funcion
                 {
 
                     dr.Read();
-                    aux = Conversions.ToString(dr["Resultado"]);
-                    if (!(aux.CompareTo("") == 0) && !(Conversions.ToDouble(aux) == 0d))
+                    codigo = Conversions.ToString(dr["Resultado"]);
+                    if (!(codigo.CompareTo("") == 0) && !(Conversions.ToDouble(codigo) == 0d))
                     {
                         resultado = " Compras";
                         return resultado;
@@ -284,8 +282,8 @@ namespace Funcion
                 {
 
                     dr.Read();
-                    aux = Conversions.ToString(dr["Resultado"]);
-                    if (!(aux.CompareTo("") == 0) && !(Conversions.ToDouble(aux) == 0d))
+                    codigo = Conversions.ToString(dr["Resultado"]);
+                    if (!(codigo.CompareTo("") == 0) && !(Conversions.ToDouble(codigo) == 0d))
                     {
                         resultado = " Ventas";
                         return resultado;
@@ -449,56 +447,56 @@ namespace Funcion
         {
             try
             {
-                A1 = 0;
-                A2 = 0;
-                A3 = 0;
+                rojo = 0;
+                verde = 0;
+                azul = 0;
                 cual = 1;
                 cargando = "";
                 //se supone que este for es para revisar cada valor de objeto.sustring
 
-                for (temp = 0; temp <= Strings.Len(objeto) - 1; temp++)
+                for (posicion = 0; posicion <= Strings.Len(objeto) - 1; posicion++)
                 {
-                    if (objeto.Substring(temp, 1).CompareTo(",") == 0)
+                    if (objeto.Substring(posicion, 1).CompareTo(",") == 0)
                     {
                         switch (cual)
                         {
                             case 2:
                                 {
-                                    A2 = Conversions.ToInteger(cargando);
+                                    verde = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 3;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
 
                             case 1:
                                 {
-                                    A1 = Conversions.ToInteger(cargando);
+                                    rojo = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 2;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
                         }
 
                     }
 
-                    cargando = cargando + objeto.Substring(temp, 1);
-                    if (temp == Strings.Len(objeto) - 1)
+                    cargando = cargando + objeto.Substring(posicion, 1);
+                    if (posicion == Strings.Len(objeto) - 1)
                     {
-                        A3 = Conversions.ToInteger(cargando);
+                        azul = Conversions.ToInteger(cargando);
                         cargando = "";
                         cual = 0;
-                        temp += 1;
+                        posicion += 1;
                     }
                 }
 
-                return A1;
+                return rojo;
             }
             catch (Exception ex)
             {
                 Exception e = ex;
-                return A1;
+                return rojo;
             }
         }
 
@@ -506,54 +504,54 @@ namespace Funcion
         {
             try
             {
-                A1 = 0;
-                A2 = 0;
-                A3 = 0;
+                rojo = 0;
+                verde = 0;
+                azul = 0;
                 cual = 1;
                 cargando = "";
-                for (temp = 0; temp <= Strings.Len(objeto) - 1; temp++)
+                for (posicion = 0; posicion <= Strings.Len(objeto) - 1; posicion++)
                 {
-                    if (objeto.Substring(temp, 1).CompareTo(",") == 0)
+                    if (objeto.Substring(posicion, 1).CompareTo(",") == 0)
                     {
                         switch (cual)
                         {
                             case 2:
                                 {
-                                    A2 = Conversions.ToInteger(cargando);
+                                    verde = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 3;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
 
                             case 1:
                                 {
-                                    A1 = Conversions.ToInteger(cargando);
+                                    rojo = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 2;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
                         }
 
                     }
 
-                    cargando = cargando + objeto.Substring(temp, 1);
-                    if (temp == Strings.Len(objeto) - 1)
+                    cargando = cargando + objeto.Substring(posicion, 1);
+                    if (posicion == Strings.Len(objeto) - 1)
                     {
-                        A3 = Conversions.ToInteger(cargando);
+                        azul = Conversions.ToInteger(cargando);
                         cargando = "";
                         cual = 0;
-                        temp += 1;
+                        posicion += 1;
                     }
                 }
 
-                return A2;
+                return verde;
             }
             catch (Exception ex)
             {
                 Exception e = ex;
-                return A2;
+                return verde;
             }
         }
 
@@ -561,54 +559,54 @@ namespace Funcion
         {
             try
             {
-                A1 = 0;
-                A2 = 0;
-                A3 = 0;
+                rojo = 0;
+                verde = 0;
+                azul = 0;
                 cual = 1;
                 cargando = "";
-                for (temp = 0; temp <= Strings.Len(objeto) - 1; temp++)
+                for (posicion = 0; posicion <= Strings.Len(objeto) - 1; posicion++)
                 {
-                    if (objeto.Substring(temp, 1).CompareTo(",") == 0)
+                    if (objeto.Substring(posicion, 1).CompareTo(",") == 0)
                     {
                         switch (cual)
                         {
                             case 2:
                                 {
-                                    A2 = Conversions.ToInteger(cargando);
+                                    verde = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 3;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
 
                             case 1:
                                 {
-                                    A1 = Conversions.ToInteger(cargando);
+                                    rojo = Conversions.ToInteger(cargando);
                                     cargando = "";
                                     cual = 2;
-                                    temp += 1;
+                                    posicion += 1;
                                     break;
                                 }
                         }
 
                     }
 
-                    cargando = cargando + objeto.Substring(temp, 1);
-                    if (temp == Strings.Len(objeto) - 1)
+                    cargando = cargando + objeto.Substring(posicion, 1);
+                    if (posicion == Strings.Len(objeto) - 1)
                     {
-                        A3 = Conversions.ToInteger(cargando);
+                        azul = Conversions.ToInteger(cargando);
                         cargando = "";
                         cual = 0;
-                        temp += 1;
+                        posicion += 1;
                     }
                 }
 
-                return A3;
+                return azul;
             }
             catch (Exception ex)
             {
                 Exception e = ex;
-                return A3;
+                return azul;
             }
         }
 

@@ -68,8 +68,8 @@ namespace Funcion
 	        cnn = ser.Abrir();
 	        SqlCommand cmd1 = cnn.CreateCommand();
 
-            b = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
-	        strFecha = b;
+            strAhora = Conversions.ToString(DateTime.Parse(Conversions.ToString(DateAndTime.Now), formato));
+	        strFecha = strAhora;
 	        //Declara un objeto del tipo SqlTransaction
             SqlTransaction trans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "UpdateModulo");
 	        //Se le asigna una conexion
@@ -313,8 +313,7 @@ namespace Funcion
 	        //Comprueba si es que existe algun error al conectar con la base de datos
 	        cnn = ser.Abrir();
 	        ser.Cerrar(ref cnn);
-	        object valor = default(object);
-	        return valor;
+	        return default(object);
 	    }
 	    #endregion
         #region MostrarComprobantes
