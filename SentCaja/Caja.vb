@@ -133,7 +133,7 @@ Public Class Caja
             myTrans.Commit()
             Return True
         Catch ex As Exception
-            Debug.Print(ex.Message.ToString)
+            Debug.Print(ex.Message)
             Try
                 myTrans.Rollback("ModificarCaja")
             Catch ex2 As SqlClient.SqlException
