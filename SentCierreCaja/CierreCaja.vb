@@ -531,14 +531,14 @@ Public Class CierreCaja
             cmd.Parameters.AddWithValue("@DESDEFECHA", If(desdeFecha, ""))
             dr1 = cmd.ExecuteReader
             Dim saldoCaja As Double = 0
-            Dim x As System.Data.DataTable = New System.Data.DataTable("detVentasCombustible")
+            Dim detVentasCombustible As System.Data.DataTable = New System.Data.DataTable("detVentasCombustible")
             Dim cantidadCredito As Double
             Dim cantidadFinal As Double
             Dim importeTotal As Double
             Dim saldoFinalFac As Double
 
             cant = 0
-            x = New System.Data.DataTable("detVentasCombustible")
+            detVentasCombustible = New System.Data.DataTable("detVentasCombustible")
 
             colLin = New System.Data.DataColumn("Lin", GetType(Long))
             colCodigo = New System.Data.DataColumn("Codigo", GetType(String))
@@ -550,17 +550,17 @@ Public Class CierreCaja
             colPrecio = New System.Data.DataColumn("Precio", GetType(String))
             colTotal_Importe = New System.Data.DataColumn("Total_Importe", GetType(String))
 
-            x.Columns.Add(colLin)
-            x.Columns.Add(colCodigo)
-            x.Columns.Add(colDescripcion)
-            x.Columns.Add(colCantidad)
-            x.Columns.Add(colCantidad_Credito)
-            x.Columns.Add(colCantidad_Contado)
-            x.Columns.Add(colCantidad_afacturar)
-            x.Columns.Add(colPrecio)
-            x.Columns.Add(colTotal_Importe)
+            detVentasCombustible.Columns.Add(colLin)
+            detVentasCombustible.Columns.Add(colCodigo)
+            detVentasCombustible.Columns.Add(colDescripcion)
+            detVentasCombustible.Columns.Add(colCantidad)
+            detVentasCombustible.Columns.Add(colCantidad_Credito)
+            detVentasCombustible.Columns.Add(colCantidad_Contado)
+            detVentasCombustible.Columns.Add(colCantidad_afacturar)
+            detVentasCombustible.Columns.Add(colPrecio)
+            detVentasCombustible.Columns.Add(colTotal_Importe)
 
-            dt = x.Copy
+            dt = detVentasCombustible.Copy
             Dim ventaTotalDesc As Double
             While dr1.Read
                     If Not IsDBNull(dr1("IMPORTEINFORME")) Then
@@ -578,15 +578,15 @@ Public Class CierreCaja
                         cantidadPurga = dr1("CANTIDADPURGA")
                         cantidadAnulada = saldoCaja - cantidadAnulada - cantidadPurga
                         cantidadTotal += cantidadAnulada
-                        lin = x.Rows.Count + 1
-                        fila = x.NewRow()
+                        lin = detVentasCombustible.Rows.Count + 1
+                        fila = detVentasCombustible.NewRow()
                         fila("Lin") = lin
-                        x.Rows.Add(fila)
-                        x.Rows(lin - 1).Item("Codigo") = dr1("CODIGOBARRA")
-                        x.Rows(lin - 1).Item("Descripcion") = dr1("DESPRODUCTO")
-                        x.Rows(lin - 1).Item("Cantidad") = cantidadAnulada
-                        x.Rows(lin - 1).Item("Precio") = importe_A_FACTURAR
-                        x.Rows(lin - 1).Item("Total_Importe") = Math.Round(cantidadAnulada * importe_A_FACTURAR, 0)
+                        detVentasCombustible.Rows.Add(fila)
+                        detVentasCombustible.Rows(lin - 1).Item("Codigo") = dr1("CODIGOBARRA")
+                        detVentasCombustible.Rows(lin - 1).Item("Descripcion") = dr1("DESPRODUCTO")
+                        detVentasCombustible.Rows(lin - 1).Item("Cantidad") = cantidadAnulada
+                        detVentasCombustible.Rows(lin - 1).Item("Precio") = importe_A_FACTURAR
+                        detVentasCombustible.Rows(lin - 1).Item("Total_Importe") = Math.Round(cantidadAnulada * importe_A_FACTURAR, 0)
                     End If
                 End While
                 cantidadFinal = (cantidadTotal - cantidadCredito)
@@ -744,10 +744,10 @@ Public Class CierreCaja
                     Dim cantidadVenta As Double = 0
                     Dim importeVenta As Double = 0
                     Dim j As Long
-                    For j = 0 To x.Rows.Count - 1
-                        If x.Rows(j).Item("CODIGO").ToString.Trim = dr1("CODIGOBARRA") Then
-                            cantidadVenta += x.Rows(j).Item("cantidad")
-                            importeVenta = importeVenta + x.Rows(j).Item("Total_Importe")
+                    For j = 0 To detVentasCombustible.Rows.Count - 1
+                        If detVentasCombustible.Rows(j).Item("CODIGO").ToString.Trim = dr1("CODIGOBARRA") Then
+                            cantidadVenta += detVentasCombustible.Rows(j).Item("cantidad")
+                            importeVenta = importeVenta + detVentasCombustible.Rows(j).Item("Total_Importe")
                         End If
                     Next
                     ventaTotal = cantidadVenta - cantidadCredito - saldoCaja
