@@ -216,13 +216,11 @@ Public Class CierreCaja
 
         Try
             cnn = New SqlClient.SqlConnection
-            Dim dr As SqlClient.SqlDataReader
             Dim stockMaximo As String
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch exc As Exception
             MsgBox(exc.ToString)
         End Try
@@ -289,14 +287,12 @@ Public Class CierreCaja
 
         Try
             cnn = New SqlClient.SqlConnection
-            Dim dr As SqlClient.SqlDataReader
             Dim stockMaximo As String
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@FECHACIERRE", If(Fecha_cierre, ""))
-            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch exc As Exception
             MsgBox(exc.ToString)
             ser.Cerrar(cnn)
