@@ -36,7 +36,7 @@ Public Class CobroFacturas
         Dim llave As Integer
         Dim linea As Integer
         cnn = ser.Abrir()
-        Dim valor, codComprobante As Long
+        Dim codIngreso, codComprobante As Long
         myTrans = cnn.BeginTransaction(Data.IsolationLevel.ReadCommitted, "InsertarIngreso")
         cmd.Connection = cnn
         cmd.Transaction = myTrans
@@ -45,12 +45,12 @@ Public Class CobroFacturas
             ' ends, so two tills saving at the same time get different codes. Every child row
             ' below reuses this same value.
             cmd.CommandText = "SELECT ISNULL(MAX(CODINGRESO), 0) + 1 FROM CAJAINGRESOS WITH (UPDLOCK, HOLDLOCK)"
-            valor = cmd.ExecuteScalar()
+            codIngreso = cmd.ExecuteScalar()
             sql = ""
             sql = "INSERT INTO CAJAINGRESOS(CODINGRESO, TIPOINGRESO, CODUSUARIO, CODEMPRESA, " & vbNewLine & _
                         "NUMCAJA, CODMONEDA, COTIZACION1, COTIZACION2, VUELTO, FECINGRESO, FECGRA,  " & vbNewLine & _
                         "OBSERVACION, CODTURNO,NUMAPERTURA) " & vbNewLine & _
-                  "VALUES(" & valor & ", 0, " & codUsuario & ", " & codEmpresa & ", " & vbNewLine & _
+                  "VALUES(" & codIngreso & ", 0, " & codUsuario & ", " & codEmpresa & ", " & vbNewLine & _
                         numCaja & ", " & codMoneda & ", @cotizacion1, @cotizacion2, @vuelto, " & vbNewLine & _
                         "@fechaIngreso, GETDATE(), '', " & codTurno & _
                         ", ISNULL((SELECT NUMAPERTURA FROM CAJAAPERTURA WHERE CODTURNO = " & codTurno & " AND NUMCAJA = " & numCaja & " AND FECAPERTURA = @fechaIngreso),NULL))"
@@ -64,7 +64,7 @@ Public Class CobroFacturas
             cmd.Parameters.Clear()
             For llave = 0 To dtFacturasCobradas.Rows.Count - 1
                 sql = ""
-                sql = "INSERT INTO CAJAFACTURASCOBRADAS(CODINGRESO, CODVENTA) VALUES(" & valor & ", @codVenta)"
+                sql = "INSERT INTO CAJAFACTURASCOBRADAS(CODINGRESO, CODVENTA) VALUES(" & codIngreso & ", @codVenta)"
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@codVenta", dtFacturasCobradas.Rows(llave).Item("CodVenta"))
                 cmd.CommandText = sql
@@ -89,7 +89,7 @@ Public Class CobroFacturas
                 ' CODFORMACOBRO is the caller's Linea, so Linea values must be unique within one
                 ' receipt. Cheques, cards and credit notes point back to their payment method by
                 ' this number.
-                sql = "INSERT INTO CAJAFORMACOBRO(CODFORMACOBRO, CODINGRESO, CODFORCOBRO, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE) VALUES(@linea, " & valor & ", @codForCobro, @codMonedaForma, @cotizacionForma1, @cotizacionForma2, @importe)"
+                sql = "INSERT INTO CAJAFORMACOBRO(CODFORMACOBRO, CODINGRESO, CODFORCOBRO, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE) VALUES(@linea, " & codIngreso & ", @codForCobro, @codMonedaForma, @cotizacionForma1, @cotizacionForma2, @importe)"
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@linea", dtFormaCobro.Rows(llave).Item("Linea"))
                 cmd.Parameters.AddWithValue("@codForCobro", dtFormaCobro.Rows(llave).Item("CodForCobro"))
@@ -122,7 +122,7 @@ Public Class CobroFacturas
                 strImporte = strImporte.Replace(",", ".")
                 'Cheques
                 sql = ""
-                sql = "INSERT INTO CAJACHEQUESRECIBIDOS(CODFORMACOBRO, CODINGRESO, CODBANCO, NUMCHEQUE, CODMONEDA, CODSUCURSAL, CODESTADO, CODUSUARIO, CODEMPRESA, FECHAVCTO, IMPORTE, COTIZACION1, COTIZACION2, FECGRA, LIBRADOR) VALUES(" & linea & ", " & valor & ", @codBanco, @numero, @codMonedaForma, " & codSucursal & ", @codEstado, " & codUsuario & ", " & codEmpresa & ", @vencimiento, @importe, @cotizacionForma1, @cotizacionForma2, GETDATE(), @librador)"
+                sql = "INSERT INTO CAJACHEQUESRECIBIDOS(CODFORMACOBRO, CODINGRESO, CODBANCO, NUMCHEQUE, CODMONEDA, CODSUCURSAL, CODESTADO, CODUSUARIO, CODEMPRESA, FECHAVCTO, IMPORTE, COTIZACION1, COTIZACION2, FECGRA, LIBRADOR) VALUES(" & linea & ", " & codIngreso & ", @codBanco, @numero, @codMonedaForma, " & codSucursal & ", @codEstado, " & codUsuario & ", " & codEmpresa & ", @vencimiento, @importe, @cotizacionForma1, @cotizacionForma2, GETDATE(), @librador)"
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@codBanco", dtCheque.Rows(llave).Item("CodBanco"))
                 cmd.Parameters.AddWithValue("@codMonedaForma", fila.Item("CodMoneda"))
@@ -154,7 +154,7 @@ Public Class CobroFacturas
                 sql = ""
                 ' Cards are stored with ESTADO 0. Their amount and rates come from the matching
                 ' payment method row.
-                sql = "INSERT CAJATARJETAS(CODFORMACOBRO, CODINGRESO, CODTARJETA, NUMTARJETA, IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(" & linea & ", " & valor & ", @codTarjeta, @numero, @importe, 0, @codMonedaForma, @cotizacionForma1, @cotizacionForma2)"
+                sql = "INSERT CAJATARJETAS(CODFORMACOBRO, CODINGRESO, CODTARJETA, NUMTARJETA, IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(" & linea & ", " & codIngreso & ", @codTarjeta, @numero, @importe, 0, @codMonedaForma, @cotizacionForma1, @cotizacionForma2)"
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@codTarjeta", dtTarjeta.Rows(llave).Item("CodTarjeta"))
                 cmd.Parameters.AddWithValue("@importe", strImporte)
@@ -186,7 +186,7 @@ Public Class CobroFacturas
                 strImporte = strImporte.Replace(",", ".")
                 'Notas de Credito
                 sql = ""
-                sql = "INSERT CAJANOTACREDITO(CODFORMACOBRO, CODINGRESO, CODCOMPROBANTE, NUMNOTACREDITO, IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(" & linea & ", " & valor & ", " & codComprobante & ", @numero, @importe, 0, @codMonedaForma, @cotizacionForma1, @cotizacionForma2)"
+                sql = "INSERT CAJANOTACREDITO(CODFORMACOBRO, CODINGRESO, CODCOMPROBANTE, NUMNOTACREDITO, IMPORTE, ESTADO, CODMONEDA, COTIZACION1, COTIZACION2) VALUES(" & linea & ", " & codIngreso & ", " & codComprobante & ", @numero, @importe, 0, @codMonedaForma, @cotizacionForma1, @cotizacionForma2)"
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@importe", strImporte)
                 cmd.Parameters.AddWithValue("@codMonedaForma", fila.Item("CodMoneda"))
@@ -200,7 +200,7 @@ Public Class CobroFacturas
             ' The audit call receives cmd, which still carries the open transaction, so the audit
             ' entry is committed or rolled back with the receipt. Parameters are cleared first so
             ' it starts from an empty set.
-            auditoria.InsertarMovimiento("Caja - Cobro Factura Contado", max.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codSucursal, codEmpresa), max.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numCaja, codEmpresa), valor, max.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa), cotizacion1, cotizacion2, fechaIngreso, fechaIngreso, "", "", dtFacturasCobradas.Rows.Count, 1, 0, 0, codUsuario, codEmpresa, cmd)
+            auditoria.InsertarMovimiento("Caja - Cobro Factura Contado", max.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codSucursal, codEmpresa), max.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numCaja, codEmpresa), codIngreso, max.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa), cotizacion1, cotizacion2, fechaIngreso, fechaIngreso, "", "", dtFacturasCobradas.Rows.Count, 1, 0, 0, codUsuario, codEmpresa, cmd)
 
             myTrans.Commit()
             Return True
