@@ -378,8 +378,7 @@ Public Class CobroFacturas
             ' The reader is returned still open on its connection. The caller must close it, which
             ' closes the connection too. On an error the message is shown and the function returns
             ' Nothing.
-            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
@@ -404,8 +403,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
@@ -429,8 +427,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
@@ -448,8 +445,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
@@ -468,8 +464,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
@@ -495,8 +490,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            Dim dr As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
