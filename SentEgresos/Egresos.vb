@@ -271,13 +271,11 @@ Public Class Egresos
               "AND M.CODEMPRESA = " & codigo_empresa & " " & _
               "AND C.FECHAMOVIMIENTO = (SELECT MAX(CO.FECHAMOVIMIENTO) FROM COTIZACION CO WHERE CO.CODMONEDA = M.CODMONEDA)"
         Try
-            Dim Rec As SqlDataReader
             cnn = New SqlConnection
             cnn = ser.Abrir
             comando.Connection = cnn
             comando.CommandText = sql
-            Rec = comando.ExecuteReader(CommandBehavior.CloseConnection)
-            RecorrerCotizacion = Rec
+            RecorrerCotizacion = comando.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.ToString)
             ' On error the result is Nothing.
