@@ -261,7 +261,6 @@ Public Class Ingresos
         "WHERE(M.CODMONEDA = C.CODMONEDA) " & _
         "AND M.CODEMPRESA = " & codigo_empresa & _
         " AND C.FECHAMOVIMIENTO = (SELECT MAX(CO.FECHAMOVIMIENTO) FROM COTIZACION CO WHERE CO.CODMONEDA = M.CODMONEDA)"
-        Dim dr As SqlClient.SqlDataReader
         ' The reader needs the open connection, so nothing is closed here. The caller owns the
         ' reader, and closing it closes the connection. On error, the function returns Nothing.
         Try
@@ -269,8 +268,7 @@ Public Class Ingresos
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
         Finally
 
