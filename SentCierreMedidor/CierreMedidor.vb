@@ -173,7 +173,6 @@ Public Class CierreMedidor
         End Try
     End Function
     Public Function RecorrerCotizacion(ByVal codigo_empresa As Integer) As SqlClient.SqlDataReader
-        Dim dr As SqlClient.SqlDataReader
         Dim cmd As New SqlClient.SqlCommand
         Dim fecha_grabada As String
         sql = ""
@@ -190,10 +189,9 @@ Public Class CierreMedidor
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             ' The reader is returned open on its connection, so the caller has to close it, which
             ' closes the connection too. After an error the result is Nothing.
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.ToString)
             ser.Cerrar(cnn)
@@ -317,7 +315,6 @@ Public Class CierreMedidor
         End Try
     End Function
     Function DsRecorrerFormasCobroCierre(ByVal numcaja As Long, ByVal codigo_empresa As Long, ByVal Fecha_cierre As String, ByVal codturno As Long) As SqlClient.SqlDataReader
-        Dim dr As SqlClient.SqlDataReader
         Dim cmd As New SqlClient.SqlCommand
         Dim fecha_grabada As String
         sql = ""
@@ -339,10 +336,9 @@ Public Class CierreMedidor
             cmd.Connection = cnn
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@FECHACIERRE", Fecha_cierre)
-            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             ' The reader is returned open and the caller closes it, which closes the connection
             ' too. After an error the result is Nothing.
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.ToString)
             ser.Cerrar(cnn)
