@@ -241,7 +241,6 @@ Public Class AperturaCaja
     End Function
     Public Function RecorrerCotizacion(ByVal codigo_empresa As Integer) As SqlDataReader
 
-        Dim dr As SqlDataReader
         Dim cmd As New SqlCommand
 
         sql = ""
@@ -260,9 +259,7 @@ Public Class AperturaCaja
 
             cmd.CommandText = sql
 
-            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
         Catch oExcepcion As Exception
             MsgBox(oExcepcion.ToString)
@@ -327,7 +324,6 @@ Public Class AperturaCaja
     Public Function DsRecorrerFormasCobroApertura(ByVal numcaja As Long, ByVal codigo_empresa As Long _
                                                         , ByVal Fecha_APERTURA As String, ByVal codturno As Long) As SqlDataReader
 
-        Dim dr As SqlDataReader
         Dim cmd As New SqlCommand
 
         sql = ""
@@ -350,9 +346,7 @@ Public Class AperturaCaja
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@FECHAAPERTURA", If(Fecha_APERTURA, ""))
 
-            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-
-            Return dr
+            Return cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
         Catch oExcepcion As Exception
             MsgBox(oExcepcion.ToString)
