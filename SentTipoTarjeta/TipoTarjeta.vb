@@ -18,7 +18,7 @@ Public Class TipoTarjeta
     Dim strFecha As String
     Dim formato As New System.Globalization.CultureInfo("es-PY", True)
     Dim fecha As Date
-    Dim fechaActual As Date
+    Dim fechaGrabacion As Date
 
     Public Function Insertar(ByVal codtarjeta As Integer, ByVal codUsuario As Integer, ByVal codEmpresa As String, ByVal numtipotarje As String, ByVal destarjeta As String, ByVal codcliente As String, ByVal comision As String, ByVal ivacomision As String, ByVal renta As String, ByVal ivarenta As String) As Integer
         cnn = New SqlClient.SqlConnection()
@@ -34,10 +34,10 @@ Public Class TipoTarjeta
             codtarjeta = 1
         End If
         '** variables para la fecha
-        fechaActual = Date.Parse(Now, formato)
+        fechaGrabacion = Date.Parse(Now, formato)
         ' The timestamp goes to FECGRA as text, so SQL Server converts it using its own date
         ' settings.
-        strFecha = CStr(fechaActual)
+        strFecha = CStr(fechaGrabacion)
         ' Snapshot isolation needs ALLOW_SNAPSHOT_ISOLATION on the database; without it the INSERT
         ' fails and the method returns 0.
         myTrans = cnn.BeginTransaction(IsolationLevel.Snapshot, "TipoTarjetaInsertar")
@@ -130,8 +130,8 @@ Public Class TipoTarjeta
         Dim command As SqlClient.SqlCommand
         command = cnn.CreateCommand
         '** variables para la fecha
-        fechaActual = Date.Parse(Now, formato)
-        strFecha = CStr(fechaActual)
+        fechaGrabacion = Date.Parse(Now, formato)
+        strFecha = CStr(fechaGrabacion)
         myTrans = cnn.BeginTransaction(IsolationLevel.Snapshot, "TipoTarjetaModificar")
         command.Connection = cnn
         command.Transaction = myTrans
