@@ -137,7 +137,7 @@ Friend Class DiaCaja
     End Function
 End Class
 
-' Cash-register reports (003 Informes) on a day of registers 1 and 2, with register 3 and another day outside
+' Cash-register reports (TalnoTec Informes) on a day of registers 1 and 2, with register 3 and another day outside
 ' the range the caller's conditions ask for.
 Public Class InformesCajaTests
     Inherits InformesDatos

@@ -1,4 +1,4 @@
-' Listings of master data (003 Informes): each report lists the rows of its company only, and where
+' Listings of master data (TalnoTec Informes): each report lists the rows of its company only, and where
 ' it takes a tipo, 1 orders by the zero-padded number and anything else by the code as text.
 Public Class InformesListadosTests
     Inherits InformesDatos
