@@ -5,7 +5,7 @@ Public Class IngresosTests
     Private ReadOnly alquiler As Long = NuevoTipoEgreso(emp, "I1", "ALQUILER COBRADO", 1, 0)
     Private ReadOnly efectivo As Long = NuevaFormaCobro(emp, "EFECTIVO")
 
-    ' Two receipts of one collector confirmed into one cash income by 004 CobranzaCobrador; returns its CODINGRESO.
+    ' Two receipts of one collector confirmed into one cash income by SentCobranzaCobrador; returns its CODINGRESO.
     Private Function IngresoDeCobranzas() As Long
         Dim recibo As Long = NuevoComprobante(emp, "REC", "0")
         NuevaCobranza(emp, emp.Cobrador, efectivo, recibo, "0000012", 100000D, "10/11/2026")

@@ -43,7 +43,7 @@ Friend Module MovimientosDatos
         Return cod
     End Function
 
-    ' The day's pending collections (004 RecorrerCobranzas), all confirmed into the register's cash under one income type.
+    ' The day's pending collections (SentCobranzaCobrador's RecorrerCobranzas), all confirmed into the register's cash under one income type.
     Friend Sub TomarCobranzas(ByVal emp As Empresa, ByVal fecha As String, ByVal caja As Long, ByVal concepto As Long, ByVal turno As Long)
         Dim cobranzas As New SentCobranzaCobrador.CobranzaCobrador
         Dim dt As DataTable = Tabla(cobranzas.RecorrerCobranzas(emp.Codigo, fecha))
