@@ -1,4 +1,4 @@
-' Collection receipts (002 ZalroRex.Cobranzas). The instalments a receipt collects come from sales and
+' Collection receipts (ZalroRex.Cobranzas). The instalments a receipt collects come from sales and
 ' promissory notes, made here with plain INSERTs of the columns the receipts read.
 Public Class CobranzasTests
     Private ReadOnly emp As New Empresa

@@ -32,7 +32,7 @@ Friend Module MovimientosDatos
         Return CLng(Ejecutar("SELECT CODCOMPROBANTE FROM TIPOCOMPROBANTE WHERE CODEMPRESA = @p0 AND NUMTIPOCOMPRO = @p1", emp.Codigo, numero))
     End Function
 
-    ' A collector's receipt in one payment form, applied to no instalment, recorded by 002 Cobranzas.Insertar_Recibo:
+    ' A collector's receipt in one payment form, applied to no instalment, recorded by ZalroRex Cobranzas.Insertar_Recibo:
     ' it waits in CAJAFACTURASCREDITO to be taken into cash. Returns CODCOBRANZA.
     Friend Function NuevaCobranza(ByVal emp As Empresa, ByVal cobrador As Long, ByVal forma As Long, ByVal comprobante As Long, _
             ByVal recibo As String, ByVal importe As Decimal, ByVal fechaProceso As String) As Long
