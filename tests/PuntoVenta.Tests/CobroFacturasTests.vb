@@ -26,7 +26,7 @@ Public Class CobroFacturasTests
         Next
     End Sub
 
-    ' The register opened for the day as the program opens it (010 AperturaCaja); returns NUMAPERTURA.
+    ' The register opened for the day as the program opens it (sentAperturaCaja); returns NUMAPERTURA.
     Private Function Abrir() As Long
         Return CajasDePrueba.Abrir(emp, caja, 1, "10/11/2026", Saldos(emp, efectivo, "50.000"))
     End Function
