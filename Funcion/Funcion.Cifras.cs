@@ -19,48 +19,48 @@ namespace Funcion
 			string grupo = null;
 			decimal _num = vnum;
 
-			object[] t2 = new object[10];
-			object[] t3 = new object[10];
-			object[] t4 = new object[16];
-			object[] t5 = new object[10];
-			object[] t6 = new object[5];
+			object[] vNumeros = new object[10];
+			object[] vDecenas = new object[10];
+			object[] vEspeciales = new object[16];
+			object[] vCentenas = new object[10];
+			object[] vTiraLetras = new object[5];
 
-			t2[1] = "UN ";
-			t2[2] = "DOS ";
-			t2[3] = "TRES ";
-			t2[4] = "CUATRO ";
-			t2[5] = "CINCO ";
-			t2[6] = "SEIS ";
-			t2[7] = "SIETE ";
-			t2[8] = "OCHO ";
-			t2[9] = "NUEVE ";
-			t3[1] = "DIEZ ";
-			t3[2] = "VEINTE ";
-			t3[3] = "TREINTA ";
-			t3[4] = "CUARENTA ";
-			t3[5] = "CINCUENTA ";
-			t3[6] = "SESENTA ";
-			t3[7] = "SETENTA ";
-			t3[8] = "OCHENTA ";
-			t3[9] = "NOVENTA ";
-			t4[11] = "ONCE ";
-			t4[12] = "DOCE ";
-			t4[13] = "TRECE ";
-			t4[14] = "CATORCE ";
-			t4[15] = "QUINCE ";
-			t5[1] = "CIENTO ";
-			t5[2] = "DOSCIENTOS ";
-			t5[3] = "TRESCIENTOS ";
-			t5[4] = "CUATROCIENTOS ";
-			t5[5] = "QUINIENTOS ";
-			t5[6] = "SEISCIENTOS ";
-			t5[7] = "SETECIENTOS ";
-			t5[8] = "OCHOCIENTOS ";
-			t5[9] = "NOVECIENTOS ";
-			t6[1] = "";
-			t6[2] = "MIL ";
-			t6[3] = "MILLONES ";
-			t6[4] = "MIL ";
+			vNumeros[1] = "UN ";
+			vNumeros[2] = "DOS ";
+			vNumeros[3] = "TRES ";
+			vNumeros[4] = "CUATRO ";
+			vNumeros[5] = "CINCO ";
+			vNumeros[6] = "SEIS ";
+			vNumeros[7] = "SIETE ";
+			vNumeros[8] = "OCHO ";
+			vNumeros[9] = "NUEVE ";
+			vDecenas[1] = "DIEZ ";
+			vDecenas[2] = "VEINTE ";
+			vDecenas[3] = "TREINTA ";
+			vDecenas[4] = "CUARENTA ";
+			vDecenas[5] = "CINCUENTA ";
+			vDecenas[6] = "SESENTA ";
+			vDecenas[7] = "SETENTA ";
+			vDecenas[8] = "OCHENTA ";
+			vDecenas[9] = "NOVENTA ";
+			vEspeciales[11] = "ONCE ";
+			vEspeciales[12] = "DOCE ";
+			vEspeciales[13] = "TRECE ";
+			vEspeciales[14] = "CATORCE ";
+			vEspeciales[15] = "QUINCE ";
+			vCentenas[1] = "CIENTO ";
+			vCentenas[2] = "DOSCIENTOS ";
+			vCentenas[3] = "TRESCIENTOS ";
+			vCentenas[4] = "CUATROCIENTOS ";
+			vCentenas[5] = "QUINIENTOS ";
+			vCentenas[6] = "SEISCIENTOS ";
+			vCentenas[7] = "SETECIENTOS ";
+			vCentenas[8] = "OCHOCIENTOS ";
+			vCentenas[9] = "NOVECIENTOS ";
+			vTiraLetras[1] = "";
+			vTiraLetras[2] = "MIL ";
+			vTiraLetras[3] = "MILLONES ";
+			vTiraLetras[4] = "MIL ";
 			long i;
 			long j;
 			long sinY;
@@ -159,7 +159,7 @@ namespace Funcion
 								}
 								else 
 
-									Resultado += t5[(int)(System.Math.Round(Conversion.Val(grupo.Substring(0,1))))];
+									Resultado += vCentenas[(int)(System.Math.Round(Conversion.Val(grupo.Substring(0,1))))];
 								if(grupo.Substring(1,2) == "00")
 								{
 									salir = true;
@@ -174,13 +174,13 @@ namespace Funcion
 									{
 
 
-										Resultado += t4[(int)(System.Math.Round(Conversion.Val(grupo.Substring((int)(largoGrupo - 2), 2))))];
+										Resultado += vEspeciales[(int)(System.Math.Round(Conversion.Val(grupo.Substring((int)(largoGrupo - 2), 2))))];
 										salir = true;
 										break;
 									}
 									else 
 
-										Resultado += t3[(int)(System.Math.Round(Conversion.Val(grupo.Substring((int)(largoGrupo - 2), 1))))];
+										Resultado += vDecenas[(int)(System.Math.Round(Conversion.Val(grupo.Substring((int)(largoGrupo - 2), 1))))];
 									if(grupo.Substring((int)(largoGrupo - 1), 1) == "0")
 									{
 										salir = true;
@@ -196,7 +196,7 @@ namespace Funcion
 									Resultado += "UNO ";
 								else 
 
-									Resultado += t2[(int)(System.Math.Round(Conversion.Val(grupo.Substring((int)(largoGrupo - 1), 1))))];
+									Resultado += vNumeros[(int)(System.Math.Round(Conversion.Val(grupo.Substring((int)(largoGrupo - 1), 1))))];
 
 								break;
 						}
@@ -213,11 +213,11 @@ namespace Funcion
 							Resultado += "MILLON ";
 						else 
 
-							Resultado += t6[(int)i];
+							Resultado += vTiraLetras[(int)i];
 					}
 				}
 				else if(i == 3 && Conversion.Val(grupoMilMillones) != 0)
-					Resultado += t6[3];
+					Resultado += vTiraLetras[3];
 			}
 
 			if(_num != Conversion.Int(_num))
