@@ -14,7 +14,7 @@ namespace Funcion
             long CODIGOMONEDAUNIVERSAL = 0;
             SqlDataReader consulta4 = null, consulta = null, consulta2 = null;
 
-            decimal CANTIDADMOVIMIENTO, COSTOUNITARIO, ULTIMOCOSTOPROMEDIO, STOCKACTUAL, VALORACTUAL, ULTIMOCOSTO = 0, AJUSTECOSTO = 0, COSTOCIERRE = 0;
+            decimal CANTIDADMOVIMIENTO, COSTOUNITARIO, VALORACTUAL, STOCKACTUAL, ULTIMOCOSTO = 0, ULTIMOCOSTOPROMEDIO = 0, COSTOCIERRE = 0;
 
             ABD ABD1 = new ABD();
             ABD ABD2 = new ABD();
@@ -34,10 +34,9 @@ namespace Funcion
             CANTIDADMOVIMIENTO = 0;
             COSTOUNITARIO = 0;
             decimal STOCKINICIAL = 0;
-            ULTIMOCOSTOPROMEDIO = 0;
             VALORACTUAL = 0;
             STOCKACTUAL = 0;
-            AJUSTECOSTO = 0;
+            ULTIMOCOSTOPROMEDIO = 0;
 
             while (consulta4.Read())
             {
@@ -78,9 +77,9 @@ namespace Funcion
                 cmd.Parameters.AddWithValue("@FECHAHASTA", HastaFecha ?? "");
                 consulta = cmd.ExecuteReader();
 
-                VALORACTUAL = STOCKINICIAL;
-                ULTIMOCOSTOPROMEDIO = decimal.Multiply(STOCKINICIAL, COSTOCIERRE);
-                if (ULTIMOCOSTOPROMEDIO == 0)
+                STOCKACTUAL = STOCKINICIAL;
+                VALORACTUAL = decimal.Multiply(STOCKINICIAL, COSTOCIERRE);
+                if (VALORACTUAL == 0)
                 {
                     sql = "";
                     sql = "DECLARE @HASTA DATETIME, @PRODUCTO numeric(9), @DESSUCURSAL VARCHAR(5), @HASSUCURSAL VARCHAR(5), @empre numeric(9), @mone numeric(9) " + " SET @EMPRE  = " + Convert.ToString(EmpCodigo) + " SET @HASTA  = @FECHAHASTA SET @PRODUCTO = '" + Convert.ToString(codproducto) + "' " + " SET @MONE = '" + Convert.ToString(CODIGOMONEDAUNIVERSAL) + "' " + " SELECT  (CD.COSTOUNITARIO*C.COTIZACION1) /  " + " ISNULL((SELECT FACTORVENTA FROM COTIZACION WHERE FECHAMOVIMIENTO = (SELECT MAX(FECHAMOVIMIENTO) AS MAXIMO FROM COTIZACION WHERE CODEMPRESA = @EMPRE AND CODMONEDA = @MONE  AND FECHAMOVIMIENTO <= C.FECHACOMPRA)AND CODEMPRESA = @EMPRE AND CODMONEDA = @MONE),1) " + " AS COSTOUNITARIO   FROM COMPRASDETALLE CD, COMPRAS C, PRODUCTOSUCURSAL PS WHERE C.FECHACOMPRA =  " + " (SELECT MIN(C.FECHACOMPRA) AS MINIMO FROM COMPRASDETALLE CD, COMPRAS C, PRODUCTOSUCURSAL PS WHERE  " + " CD.CODPRODUCTO = @PRODUCTO AND  C.CODEMPRESA = @EMPRE  AND C.CODCOMPRA = CD.CODCOMPRA  AND CD.CODPRODUCTO = PS.CODPRODUCTO  AND CAST(CONVERT(CHAR(10), C.FECHACOMPRA,103) AS DATETIME) >= CAST(CONVERT(CHAR(10), PS.ULTIMOINVENTARIO,103) AS DATETIME)  AND CAST(CONVERT(CHAR(10), C.FECHACOMPRA,103) AS DATETIME) <= (CAST(@HASTA AS DATETIME)))  " + " AND CD.CODPRODUCTO = @PRODUCTO AND  C.CODEMPRESA = @EMPRE  AND C.CODCOMPRA = CD.CODCOMPRA  AND CD.CODPRODUCTO = PS.CODPRODUCTO  AND CAST(CONVERT(CHAR(10), C.FECHACOMPRA,103) AS DATETIME) >= CAST(CONVERT(CHAR(10), PS.ULTIMOINVENTARIO,103) AS DATETIME)  AND CAST(CONVERT(CHAR(10), C.FECHACOMPRA,103) AS DATETIME) <= (CAST(@HASTA AS DATETIME))  ORDER BY NUMCOMPRA DESC ";
@@ -93,18 +92,18 @@ namespace Funcion
                     consulta2.Close();
 
                     if (decimal.Compare(STOCKINICIAL, 0) > 0)
-                        ULTIMOCOSTOPROMEDIO = decimal.Multiply(STOCKINICIAL, COSTOUNITARIO);
-                    AJUSTECOSTO = COSTOUNITARIO;
+                        VALORACTUAL = decimal.Multiply(STOCKINICIAL, COSTOUNITARIO);
+                    ULTIMOCOSTOPROMEDIO = COSTOUNITARIO;
                 }
 
-                if (decimal.Compare(ULTIMOCOSTOPROMEDIO, 0) == 0 && decimal.Compare(ULTIMOCOSTO, 0) > 0 && decimal.Compare(AJUSTECOSTO, 0) == 0)
+                if (decimal.Compare(VALORACTUAL, 0) == 0 && decimal.Compare(ULTIMOCOSTO, 0) > 0 && decimal.Compare(ULTIMOCOSTOPROMEDIO, 0) == 0)
                 {
-                    AJUSTECOSTO = ULTIMOCOSTO;
+                    ULTIMOCOSTOPROMEDIO = ULTIMOCOSTO;
 
                     if (decimal.Compare(STOCKINICIAL, 0) > 0)
                     {
-                        ULTIMOCOSTOPROMEDIO = decimal.Multiply(STOCKINICIAL, ULTIMOCOSTO);
-                        ULTIMOCOSTOPROMEDIO = Math.Round(ULTIMOCOSTOPROMEDIO, candecimal);
+                        VALORACTUAL = decimal.Multiply(STOCKINICIAL, ULTIMOCOSTO);
+                        VALORACTUAL = Math.Round(VALORACTUAL, candecimal);
                     }
                 }
 
@@ -119,37 +118,35 @@ namespace Funcion
                         if (Convert.ToString(consulta["TIPOMOV"]) == "COMPRA")
                             costoMovimiento = Convert.ToDecimal(consulta["COSTO"]);
                         else
-                            costoMovimiento = AJUSTECOSTO;
+                            costoMovimiento = ULTIMOCOSTOPROMEDIO;
 
                         if (Convert.ToDecimal(consulta["TIPOMOVIMIENTO"]) == 1)
                         {
-                            VALORACTUAL = decimal.Add(VALORACTUAL, CANTIDADMOVIMIENTO);
-                            ULTIMOCOSTOPROMEDIO = decimal.Add(ULTIMOCOSTOPROMEDIO, decimal.Multiply(costoMovimiento, CANTIDADMOVIMIENTO));
+                            STOCKACTUAL = decimal.Add(STOCKACTUAL, CANTIDADMOVIMIENTO);
+                            VALORACTUAL = decimal.Add(VALORACTUAL, decimal.Multiply(costoMovimiento, CANTIDADMOVIMIENTO));
                         }
                         else
                         {
-                            VALORACTUAL = decimal.Subtract(VALORACTUAL, CANTIDADMOVIMIENTO);
-                            ULTIMOCOSTOPROMEDIO = decimal.Subtract(ULTIMOCOSTOPROMEDIO, decimal.Multiply(costoMovimiento, CANTIDADMOVIMIENTO));
+                            STOCKACTUAL = decimal.Subtract(STOCKACTUAL, CANTIDADMOVIMIENTO);
+                            VALORACTUAL = decimal.Subtract(VALORACTUAL, decimal.Multiply(costoMovimiento, CANTIDADMOVIMIENTO));
                         }
 
-                        if (VALORACTUAL != 0)
-                            AJUSTECOSTO = Math.Round(decimal.Divide(ULTIMOCOSTOPROMEDIO, VALORACTUAL), candecimal);
+                        if (STOCKACTUAL != 0)
+                            ULTIMOCOSTOPROMEDIO = Math.Round(decimal.Divide(VALORACTUAL, STOCKACTUAL), candecimal);
                     }
                 }
                 else
                 {
-                    if (VALORACTUAL != 0 && ULTIMOCOSTOPROMEDIO != 0)
-                        AJUSTECOSTO = Math.Round(decimal.Divide(ULTIMOCOSTOPROMEDIO, VALORACTUAL), candecimal);
+                    if (STOCKACTUAL != 0 && VALORACTUAL != 0)
+                        ULTIMOCOSTOPROMEDIO = Math.Round(decimal.Divide(VALORACTUAL, STOCKACTUAL), candecimal);
                 }
 
-                STOCKACTUAL = AJUSTECOSTO;
-                return STOCKACTUAL;
+                return ULTIMOCOSTOPROMEDIO;
             }
             catch (Exception ex)
             {
                 MessageBox.Show(ex.Message);
-                STOCKACTUAL = 0;
-                return STOCKACTUAL;
+                return 0;
             }
             finally
             {
